@@ -1,0 +1,3 @@
+namespace edu.obrelia.zalbemex {
+    public class EmptyPlaceholder { public EmptyPlaceholder() { } }
+}

@@ -1,0 +1,8 @@
+Namespace postprocessing
+Public Class OutputFileReader
+    
+
+    Public Sub New()
+    End Sub
+End Class
+End Namespace
