@@ -58,7 +58,7 @@ Namespace archive
             'Copy files to temp folder
             For Each sourcePath As String In _filesToCompress
                 Dim fileName As String = Path.GetFileName(sourcePath)
-                Dim destination As String = Path.Join(tempfolder2, fileName)
+                Dim destination As String = Path.Combine(tempfolder2, fileName)
                 ' Files are copied flat by file name, so of two added paths with the same name
                 ' only the last one is kept.
                 File.Copy(sourcePath, destination, True)

@@ -614,7 +614,7 @@ Public Class Draw2DCanvas
                 .toMatrixCoordination(yValueRange, parentPanel.viewTransform(0))
                 Dim yValueOnPlot As Double = yValueRange(0).Y
 
-                .mFlowPatternPlot = New ScatterPlot(Nothing, "", "", New RectangleF(0.0, 0.0, 10, 4.5))
+                .mFlowPatternPlot = New ScatterPlot(Nothing, "", "", New XRectangle2D(0, 0, 10, 4.5))
                 .mFlowPatternPlot.isRandomColor = False
                 ' There is one point list per distinct pattern value. Hashtable enumeration order
                 ' is unspecified, so the series order can differ between rebuilds.

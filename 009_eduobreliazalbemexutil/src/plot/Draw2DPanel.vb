@@ -307,7 +307,7 @@ Public Class Draw2DPanel
         Return mouseMode
     End Function
 
-    Public Function getAxisColor() As Color
+    Public Function getAxisColor() As Color Implements Drawable2D.getAxisColor
         Return Color.Black
     End Function
 
@@ -531,7 +531,7 @@ Public Class Draw2DPanel
 
     End Sub
 
-    Public Function getStringList() As LinkedList(Of String)
+    Public Function getStringList() As LinkedList(Of String) Implements Drawable2D.getStringList
 
         Dim returnList As New LinkedList(Of String)
 

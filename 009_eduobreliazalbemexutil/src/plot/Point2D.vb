@@ -62,6 +62,12 @@ Public Class Point2D
     Public Overloads Function toPointFinLogScale() As Point2D
         Return New Point2D(CDbl(FormatNumber(Math.Log10(x), 2)), CDbl(FormatNumber(Math.Log10(y), 2)))
     End Function
+    Public Function toPointF() As PointF
+        Return New PointF(CSng(x), CSng(y))
+    End Function
+    Public Shared Widening Operator CType(p As PointF) As Point2D
+        Return New Point2D(p.X, p.Y)
+    End Operator
     Public Shared Function distance(p1 As Point2D, p2 As Point2D) As Double
         Return Math.Sqrt(Math.Pow(p1.x - p2.x, 2.0) + Math.Pow(p1.y - p2.y, 2.0))
     End Function

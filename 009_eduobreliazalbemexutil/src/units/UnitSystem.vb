@@ -95,8 +95,8 @@ Public Class UnitSystem
 
         ' Only mutable systems are ever written to this file, so the two fixed systems are always
         ' rebuilt from the dictionaries above and never come from disk.
-        mSettingsFilePath = Path.Join(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "Multicorp", "Settings", "UnitSystem.xml")
-        If Path.Exists(mSettingsFilePath) Then
+        mSettingsFilePath = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "Multicorp", "Settings", "UnitSystem.xml")
+        If File.Exists(mSettingsFilePath) Then
             Load()
         Else
             SelectedUnitSystem = UnitSystems.FirstOrDefault
