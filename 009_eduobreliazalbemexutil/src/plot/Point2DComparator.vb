@@ -11,6 +11,9 @@ Public Class Point2DComparator
     ''' so an unstable sort may swap them.
     ''' </summary>
     Public Function Compare(x As Object, y As Object) As Integer Implements IComparer.Compare
+        ' The canvas sorts PointF arrays; those are taken as Point2D.
+        If TypeOf x Is PointF Then x = CType(DirectCast(x, PointF), Point2D)
+        If TypeOf y Is PointF Then y = CType(DirectCast(y, PointF), Point2D)
         Dim point1 As Point2D = CType(x, Point2D)
         Dim point2 As Point2D = CType(y, Point2D)
         Dim dis1 As Double = Math.Sqrt(Math.Pow(compatingPoint.getX() - point1.getX(), 2.0) + Math.Pow(compatingPoint.getY() - point1.getY(), 2.0))

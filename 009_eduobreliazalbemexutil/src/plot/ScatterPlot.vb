@@ -8,6 +8,7 @@ Namespace plot
    ''' while it is Nothing, and the hard box is kept exactly as given.
    ''' </summary>
    Public Class ScatterPlot
+      Implements Drawable2D
       Private mSeriesGroup As List(Of Series)
       'default x and y axis limits.
       Private mBoundingBox As XRectangle2D
@@ -20,6 +21,7 @@ Namespace plot
       ''' </summary>
       Private myColors() As Color = {Colors.Red, Colors.Lime, Colors.Purple, Colors.Coral, Colors.Gold, Colors.Salmon, Colors.SkyBlue, Colors.HotPink, Colors.Cyan, Colors.ForestGreen, Colors.Gray}
       Private mTitle As String
+      Private mGraphFont As FontFamily = FontFamily.GenericSansSerif
 
       ''' <summary>
       ''' A Nothing array gives an empty plot rather than an error; array elements are added as they
@@ -50,7 +52,7 @@ Namespace plot
             mIsRandomColor = value
          End Set
       End Property
-      Public Property Title As String
+      Public Property Title As String Implements Drawable2D.title
          Get
             Return mTitle
          End Get
@@ -154,8 +156,8 @@ Namespace plot
          End Set
       End Property
 
-      Public Property XAxisName As String
-      Public Property YAxisName As String
+      Public Property XAxisName As String Implements Drawable2D.XAxisName
+      Public Property YAxisName As String Implements Drawable2D.YAxisName
 
       Private Sub computeBoundingBox()
          Try
@@ -232,7 +234,7 @@ Namespace plot
          Return myColors(index)
       End Function
 
-      Public Function getAxisColor() As Color
+      Public Function getAxisColor() As Color Implements Drawable2D.getAxisColor
          Try
             ' A single series lends its line colour to the axis; any other count, none included,
             ' gives black.
@@ -254,10 +256,10 @@ Namespace plot
          Return titles
       End Function
 
-      Public Function getColorOfSeries() As List(Of String)
-         Dim seriesColors As List(Of String) = New List(Of String)
+      Public Function getColorOfSeries() As List(Of Color)
+         Dim seriesColors As List(Of Color) = New List(Of Color)
          For i = 0 To mSeriesGroup.Count - 1
-            seriesColors.Add(mSeriesGroup(i).LineColor.ToString)
+            seriesColors.Add(mSeriesGroup(i).LineColor)
          Next
          Return seriesColors
       End Function
@@ -290,7 +292,7 @@ Namespace plot
          Next
       End Sub
 
-      Public Sub clear()
+      Public Sub clear() Implements Drawable2D.clear
          ' Only the points of each series are cleared; the series stay in the list.
          If mSeriesGroup Is Nothing Or mSeriesGroup.Count = 0 Then Return
          For Each s As Series In mSeriesGroup
@@ -299,5 +301,54 @@ Namespace plot
             End If
          Next
       End Sub
+
+      ''' <summary>
+      ''' The shapes of every series in data units, built anew on each call. With isRandomColor the
+      ''' series take the palette colours first.
+      ''' </summary>
+      Public Function getDrawList() As List(Of ShapeElement) Implements Drawable2D.getDrawList
+         If mIsRandomColor Then createSeriesColors()
+         Dim drawList As New List(Of ShapeElement)
+         For Each s As Series In mSeriesGroup
+            If s IsNot Nothing Then drawList.AddRange(s.getDrawList())
+         Next
+         Return drawList
+      End Function
+
+      Public Sub makeDrawSets() Implements Drawable2D.makeDrawSets
+         createBoundingBox()
+      End Sub
+
+      ''' <summary>
+      ''' Every point of every series as a PointF, which the canvas picks the nearest from.
+      ''' </summary>
+      Public Function giveSelectables() As Collection Implements Drawable2D.giveSelectables
+         Dim selectables As New Collection
+         For Each s As Series In mSeriesGroup
+            For Each p As Point2D In s.points
+               If p IsNot Nothing Then selectables.Add(p.toPointF)
+            Next
+         Next
+         Return selectables
+      End Function
+
+      Public Function getStringList() As LinkedList(Of String) Implements Drawable2D.getStringList
+         Return New LinkedList(Of String)
+      End Function
+
+      Public Function getPosition() As PointF Implements Drawable2D.getPosition
+         Return New PointF
+      End Function
+
+      Public Sub setPosition(ByVal p As PointF) Implements Drawable2D.setPosition
+      End Sub
+
+      Public Sub setGraphFont(ByVal ff As FontFamily) Implements Drawable2D.setGraphFont
+         mGraphFont = ff
+      End Sub
+
+      Public Function getGraphFont() As FontFamily Implements Drawable2D.getGraphFont
+         Return mGraphFont
+      End Function
    End Class
 End Namespace

@@ -208,5 +208,32 @@ Namespace plot
         Public Sub setPoints(ByVal ps As ArrayList)
             Me.mPoints = ps
         End Sub
+
+        ''' <summary>
+        ''' The series as shapes in data units: a line between neighbouring points unless the style is
+        ''' Discrete_Points, and a marker on every point for the two point styles.
+        ''' </summary>
+        Public Function getDrawList() As List(Of ShapeElement)
+            Dim shapes As New List(Of ShapeElement)
+            Dim previous As Point2D = Nothing
+            For Each p As Point2D In mPoints
+                If p Is Nothing Then Continue For
+                If mStyle <> SeriesStyle.Discrete_Points AndAlso previous IsNot Nothing Then
+                    Dim line As New ShapeElement(previous, p)
+                    line.BorderColor = mLineColor
+                    line.BorderWidth = mLineThickness
+                    shapes.Add(line)
+                End If
+                If mStyle = SeriesStyle.Discrete_Points OrElse mStyle = SeriesStyle.Connected_Points Then
+                    Dim marker As New ShapeElement(p)
+                    marker.BorderColor = mLineColor
+                    marker.FillColor = mPointFillColor
+                    marker.PointSize = mPointSize
+                    shapes.Add(marker)
+                End If
+                previous = p
+            Next
+            Return shapes
+        End Function
     End Class
 End Namespace

@@ -4,6 +4,7 @@ Namespace randomNumber
    ''' </summary>
    Public MustInherit Class Distribution
       Protected mSeed As Long
+      Private mRandom As Random
 
       Public Sub New()
 
@@ -14,6 +15,15 @@ Namespace randomNumber
 
       Public Sub setSeed(ByVal seed As Long)
          mSeed = seed
+         mRandom = Nothing
       End Sub
+
+      ''' <summary>
+      ''' One generator per distribution, seeded from mSeed on first use, so successive samples differ.
+      ''' </summary>
+      Protected Function getRandom() As Random
+         If mRandom Is Nothing Then mRandom = New Random(mSeed)
+         Return mRandom
+      End Function
    End Class
 End Namespace

@@ -19,13 +19,13 @@ Namespace randomNumber
             mSeed = seed
         End Sub
         Public Overrides Function calLowerBound() As Double
-            Return Math.Exp(mLogSD * (mLogMean - 3 * mLogSD)) + mOffset
+            Return Math.Exp(mLogMean - 3 * mLogSD) + mOffset
         End Function
         Public Overrides Function calUpperBound() As Double
-            Return Math.Exp(mLogSD * (mLogMean + 3 * mLogSD)) + mOffset
+            Return Math.Exp(mLogMean + 3 * mLogSD) + mOffset
         End Function
         Public Overrides Function nextDouble() As Double
-            Dim theRandom As New Random(mSeed)
+            Dim theRandom As Random = getRandom()
             Dim x1, x2, w As Double
             w = 3.0
             While w >= 1.0

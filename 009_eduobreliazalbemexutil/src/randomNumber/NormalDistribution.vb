@@ -23,7 +23,7 @@ Namespace randomNumber
             Return mMean + 3.0 * mSD
         End Function
         Public Overrides Function nextDouble() As Double
-            Dim theRandom As New Random(mSeed)
+            Dim theRandom As Random = getRandom()
             Dim x1, x2, w As Double
             ' Starting w at 3 makes the loop run at least once.
             w = 3.0

@@ -21,7 +21,7 @@ Namespace randomNumber
             Return mMax
         End Function
         Public Overrides Function nextDouble() As Double
-            Dim theRandom As New Random(mSeed)
+            Dim theRandom As Random = getRandom()
             Dim theNumber As Double = theRandom.NextDouble
             ' Inverse CDF split at the CDF value of the mode. With min 0, max 10 and mode 2 the
             ' split is 0.2, and u = 0.2 gives sqrt(10 * 2 * 0.2) = 2. Needs max > min.

@@ -19,7 +19,7 @@ Namespace randomNumber
             Return mMax
         End Function
         Public Overrides Function nextDouble() As Double
-            Dim random1 As New Random(mSeed)
+            Dim random1 As Random = getRandom()
             ' NextDouble lies in [0, 1), so samples lie in [min, max) and max is never returned;
             ' min 2, max 6 and u 0.25 give 3.
             Return mMin + (mMax - mMin) * random1.NextDouble

@@ -24,7 +24,7 @@ Namespace randomNumber
             Return mBeta * Math.Pow(-Math.Log(0.0015), 1.0 / mAlpha) + mOffset
         End Function
         Public Overrides Function nextDouble() As Double
-            Dim theRandom As New Random(mSeed)
+            Dim theRandom As Random = getRandom()
             ' Inverse CDF with scale mBeta and shape mAlpha, shifted by mOffset.
             Return mOffset + mBeta * Math.Pow(-Math.Log(theRandom.NextDouble), 1.0 / mAlpha)
         End Function

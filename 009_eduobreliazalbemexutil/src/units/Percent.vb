@@ -24,9 +24,10 @@ Namespace units
 
         Public Overrides Function convertTo(ByVal value As Double, ByRef fromUnit As Unit, ByRef toUnit As Unit, ByVal parameter As Double, Optional ByVal isIntervalValue As Boolean = False) As Double
             Dim convertedValue As Double
-            ' Both units are ignored here: 50 with scale 100 and parameter 2 gives 1.
-            convertedValue = value / scaleFactor * parameter
-            Return convertedValue
+            ' The value goes from fromUnit to the base fraction, times the parameter, then into
+            ' toUnit: 50 %Mol with parameter 2 gives 1 bar, or 14.5 psi.
+            convertedValue = Me.getBaseUnit().convertFrom(value, fromUnit, isIntervalValue) * parameter
+            Return toUnit.convertFrom(convertedValue, toUnit.getUnitType.getBaseUnit(), isIntervalValue)
         End Function
     End Class
 End Namespace

@@ -6,9 +6,8 @@ Namespace units
             MyBase.New(name, base)
         End Sub
         Public Overrides Function convertFrom(ByVal value As Double, ByRef fromUnit As Unit, ByRef toUnit As Unit, ByVal dependedParameter As Double, Optional ByVal isIntervalValue As Boolean = False) As Double
-            ' Delegates to the source unit's type, passing toUnit before fromUnit, the reverse of
-            ' this method's parameter order.
-            Return fromUnit.getUnitType.convertTo(value, toUnit, fromUnit, dependedParameter, isIntervalValue)
+            ' Delegates to the source unit's type, in this method's parameter order.
+            Return fromUnit.getUnitType.convertTo(value, fromUnit, toUnit, dependedParameter, isIntervalValue)
         End Function
     End Class
 End Namespace

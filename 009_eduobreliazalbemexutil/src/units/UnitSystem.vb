@@ -241,6 +241,7 @@ Public Class UnitSystem
 
     Private Shared Sub Save()
         Dim serializer As XmlSerializer = New XmlSerializer(GetType(UnitSystemData))
+        Directory.CreateDirectory(Path.GetDirectoryName(mSettingsFilePath))
         Dim writer As TextWriter = New StreamWriter(mSettingsFilePath)
         Dim singleUnitSystems = New List(Of SingleUnitSystemData)
         For Each currentSystem In UnitSystems
@@ -319,7 +320,7 @@ Public Class UnitSystem
         UnitSystemItems.Add("Pressure", New UnitSystemItem With {.SelectedUnit = Unit.BAR, .AvalibleUnits = Unit.pressure_units.ToList, .Name = "Pressure", .DisplayName = "Pressure"})
         UnitSystemItems.Add("ShearStress", New UnitSystemItem With {.SelectedUnit = Unit.PA, .AvalibleUnits = Unit.stress_units.ToList, .Name = "ShearStress", .DisplayName = "Shear Stress"})
         UnitSystemItems.Add("GasComposition", New UnitSystemItem With {.SelectedUnit = Unit.MOL_PERCENTAGE, .AvalibleUnits = Unit.mole_frac_units.ToList, .Name = "GasComposition", .DisplayName = "Gas Composition", .visibleInPanel = True})
-        UnitSystemItems.Add("ImpurityConcentration", New UnitSystemItem With {.SelectedUnit = Unit.PPM_MOL, .AvalibleUnits = Unit.length_units.ToList, .Name = "ImpurityConcentration", .DisplayName = "Impurity Concentration", .visibleInPanel = False})
+        UnitSystemItems.Add("ImpurityConcentration", New UnitSystemItem With {.SelectedUnit = Unit.PPM_MOL, .AvalibleUnits = Unit.impurity_units.ToList, .Name = "ImpurityConcentration", .DisplayName = "Impurity Concentration", .visibleInPanel = False})
         UnitSystemItems.Add("AqueousComposition", New UnitSystemItem With {.SelectedUnit = Unit.MOL_PER_LITER, .AvalibleUnits = Unit.water_spec_concentration.ToList, .Name = "AqueousComposition", .DisplayName = "Aqueous Composition", .visibleInPanel = False})
         UnitSystemItems.Add("PressureGradient", New UnitSystemItem With {.SelectedUnit = Unit.PASCAL_PER_METER, .AvalibleUnits = Unit.pressure_grad_units.ToList, .Name = "PressureGradient", .DisplayName = "Pressure Gradient"})
         UnitSystemItems.Add("StandardGasFlowRate", New UnitSystemItem With {.SelectedUnit = Unit.STANDARD_METER_3_PER_DAY, .AvalibleUnits = Unit.gas_flow_rate_units.ToList, .Name = "StandardGasFlowRate", .DisplayName = "Std. Gas Flow Rate", .visibleInPanel = True})
