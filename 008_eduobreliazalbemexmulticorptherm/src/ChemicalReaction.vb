@@ -194,7 +194,7 @@ Public Class ChemicalReaction
 
         ' Tokens must be separated by exactly one space. An empty token from a double space fails
         ' at t(0).
-        Dim toks As String() = rxnStr.Split(" "c, StringSplitOptions.None)
+        Dim toks As String() = rxnStr.Split({" "c}, StringSplitOptions.None)
         Dim stoichiometry As New Dictionary(Of Chemical, Double)
         Dim separators As String() = {"+", "<->", "<=>", "->"}
         Dim currentLocation As String = "Reactants"

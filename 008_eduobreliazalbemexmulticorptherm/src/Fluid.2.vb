@@ -167,7 +167,7 @@ Partial Public Class Fluid
     ''' Stops at the first rejected phase, and the phases added before it stay in the fluid.
     ''' </summary>
     Public Sub addPhases(ByRef phaseList As IEnumerable(Of AbstractPhase))
-        For Each phase In phaseList
+        For Each phase As AbstractPhase In phaseList
             Me.addPhase(phase)
         Next
     End Sub
@@ -223,7 +223,7 @@ Partial Public Class Fluid
         End Get
         Set(ByVal value As List(Of AbstractPhase.PhaseTypes))
             'first set all to false (unpresent)
-            For Each phase In Me.Phases
+            For Each phase As AbstractPhase In Me.Phases
                 phase.IsPresent = False
             Next
             'then set those items in value to true (present)

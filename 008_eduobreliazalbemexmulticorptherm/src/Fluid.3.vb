@@ -360,7 +360,7 @@ Partial Public Class Fluid
                         Dim vs = chems.VolatileSpecies.getVolatileSpecByName(spec)
                         Dim aq = chems.AqueousSpecies.getAqSpecByName(spec)
                         ' add both species (the volatile is added too due to corresponding species
-                        newFluid.AqPhase.addSpecies(aq)
+                        newFluid.AqPhase.addSpecies(CType(aq, Chemical))
                         ' ensure corresponding species is saved.
                         newFluid.AqPhase.CorrespondingSpecies.Add(aq, vs)
                     Else
@@ -383,7 +383,7 @@ Partial Public Class Fluid
                         Dim vs = chems.VolatileSpecies.getVolatileSpecByName(spec)
                         Dim aq = chems.AqueousSpecies.getAqSpecByName(spec)
                         ' add both species (the volatile is added too due to corresponding species
-                        newFluid.AqPhase.addSpecies(aq)
+                        newFluid.AqPhase.addSpecies(CType(aq, Chemical))
                         ' ensure corresponding species is saved.
                         newFluid.AqPhase.CorrespondingSpecies.Add(aq, vs)
                     Else

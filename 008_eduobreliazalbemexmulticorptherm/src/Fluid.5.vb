@@ -143,7 +143,7 @@ Partial Public Class Fluid
 
             For Each vecL In reportItems.Item2
                 Dim j As Integer = 0
-                For Each val In vecL
+                For Each val As String In vecL
                     cC(val)
                     j += 1
                 Next
@@ -190,7 +190,7 @@ Partial Public Class Fluid
             report &= divider2 & vbNewLine
             Dim i As Integer = 0
             For Each vecL In repItems.Item2
-                For Each val In vecL
+                For Each val As String In vecL
                     report &= ff(val)
                 Next
                 report &= vbNewLine

@@ -4,13 +4,6 @@ Imports MathNet.Numerics.LinearAlgebra
 
 Partial Public Class Fluid
 
-    Enum EquilibriumCalculationMethod
-        OpenSystem
-        LMAClosedSystem
-        LMAOpenSystem
-        GibbsMinimization
-    End Enum
-
     ' Convert this Fluid to a corresponding DTO including complete isolation of data from Fluid
     Public Function getFluidData() As FluidData
         Dim f As New FluidData With {.T = Me.Temperature, .P = Me.Pressure}
@@ -238,7 +231,7 @@ Partial Public Class Fluid
             End If
         Next
 
-        For Each phase In fdat2.SolidPhases
+        For Each phase As String In fdat2.SolidPhases
             If Not fdat1.SolidPhases.Contains(phase) Then
                 fdat1.SolidPhases.Add(phase)
             End If
@@ -309,7 +302,7 @@ Partial Public Class Fluid
             End If
         Next
 
-        For Each phase In fdat2.SolidPhases
+        For Each phase As String In fdat2.SolidPhases
             If Not fdat1.SolidPhases.Contains(phase) Then
                 fdat1.SolidPhases.Add(phase)
             End If

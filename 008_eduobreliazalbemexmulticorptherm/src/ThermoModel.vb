@@ -55,6 +55,7 @@ Public Class ThermoModel
     Public Enum Modes
         Full
         Limited
+        full_volatile
     End Enum
 
     ''' <summary>
@@ -90,7 +91,7 @@ Public Class ThermoModel
     ''' <summary>
     ''' Returns True or throws; it never returns False.
     ''' </summary>
-    Friend Shared Function checkAccess(modes As Modes()) As Boolean
+    Friend Shared Function checkAccess(ParamArray modes As Modes()) As Boolean
         If modes.Contains(_mode) Then
             Return True
         Else

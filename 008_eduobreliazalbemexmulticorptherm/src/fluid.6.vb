@@ -185,7 +185,7 @@ Partial Public Class Fluid
         ' dictionary has at least one species.
         Dim adjustAqComp As Boolean = aqComp.Count > 0
         Dim adjustGasComp As Boolean = gasComp.Count > 0
-        Dim adjustOilComp As Boolean = oilComp.Count > 0
+        Dim adjustOilComp As Boolean = oilComp IsNot Nothing AndAlso oilComp.Count > 0
 
         ' Each call records a catalog reaction in state.SelectedReactions, and those reactions are
         ' added to the fluid after construction.

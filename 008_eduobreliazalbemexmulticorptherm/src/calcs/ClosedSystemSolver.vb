@@ -251,7 +251,7 @@ Namespace calcs
 
             'save copies of  phase specie flows that do not change during closed calculation
             Dim nonVaryingSpecies As New Dictionary(Of AbstractPhase, Double)
-            For Each phase In phases
+            For Each phase As AbstractPhase In phases
                 Dim sum As Double = 0
                 For Each k In phase.SpeciesFlowRates
                     If Not (specs.Contains(k.Key)) Then

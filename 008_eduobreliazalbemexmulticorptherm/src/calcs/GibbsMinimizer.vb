@@ -81,7 +81,7 @@ Public Class GibbsMinimizer
 
         For Each ahs In _phases
             Dim spec = ahs.Species
-            For Each spc In ahs.Species
+            For Each spc As Chemical In ahs.Species
 
 
                 allSpecies.Add(spc)

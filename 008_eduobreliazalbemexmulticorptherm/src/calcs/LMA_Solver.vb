@@ -188,7 +188,7 @@ Namespace calcs
 
             _species = New List(Of Chemical)
             _elems = New List(Of FunctionalGroup)
-            For Each phase In _phases
+            For Each phase As AbstractPhase In _phases
                 For Each spec In phase.Species
                     _species.Add(spec)
 
@@ -323,7 +323,7 @@ Namespace calcs
 
             _phaseSpecies = New Dictionary(Of AbstractPhase, Chemical())
 
-            For Each phase In _phases
+            For Each phase As AbstractPhase In _phases
                 Dim specs As New List(Of Chemical)
                 For Each s In _species
                     If s.Phase Is phase Then
@@ -470,7 +470,7 @@ Namespace calcs
                     End If
                 End If
 
-                For Each phase In {_gasPhase, _oilPhase}
+                For Each phase As VolatilePhase In {_gasPhase, _oilPhase}
 
                     If phase Is Nothing Then
                         Continue For
@@ -497,7 +497,7 @@ Namespace calcs
         Private Sub calcSpectatorMoles()
             _spectatorMoles = New Dictionary(Of AbstractPhase, Double)
 
-            For Each phase In _phases
+            For Each phase As AbstractPhase In _phases
                 ' Whatever part of the phase total is not an active species is kept as a fixed
                 ' amount.
                 Dim moles = phase.MolarFlowRate
@@ -512,7 +512,7 @@ Namespace calcs
 
         Private Sub calcConstantThermoProps()
             If _solverMode = EquilibriumSolverMode.OpenSystem Then
-                For Each phase In {_gasPhase, _oilPhase}
+                For Each phase As VolatilePhase In {_gasPhase, _oilPhase}
                     If phase Is Nothing Then
                         Continue For
                     End If
@@ -532,7 +532,7 @@ Namespace calcs
             End If
 
             'Handle the solids
-            For Each phase In _solids
+            For Each phase As SolidPhase In _solids
                 ' Only the first species of each solid phase is given unit activity.
                 Dim solidSpec = phase.Species(0)
 
@@ -567,7 +567,7 @@ Namespace calcs
 
             Next
 
-            For Each phase In _phases
+            For Each phase As AbstractPhase In _phases
                 For Each spec In phase.Species
                     If _species.Contains(spec) Then
                         phase.setSpeciesFlowRate(spec, _moles(_species.IndexOf(spec)))
@@ -1315,7 +1315,7 @@ Namespace calcs
 
                     Dim eArr = dz.ToArray()
                     Dim temp = (dz2 - numJacF).PointwiseDivide(numJacF)
-                    Dim pp = temp.ToMatrixString(Nothing, Nothing)
+                    Dim pp = temp.ToMatrixString()
 
                     'check for NaN values in the function values
                     For i = 0 To _nUnknowns - 1

@@ -36,7 +36,7 @@ Public Class SinglePhaseMineral
     Public Shared Function getAvailableMineralNames() As List(Of String)
         Dim thisAssembly As Reflection.Assembly = Reflection.Assembly.GetExecutingAssembly()
         'Reading database from xml file about chemical species data
-        Dim strm As IO.Stream = thisAssembly.GetManifestResourceStream(ThermoNameList.AQSPEC_PROP_FILE)
+        Dim strm As Global.System.IO.Stream = thisAssembly.GetManifestResourceStream(ThermoNameList.AQSPEC_PROP_FILE)
         Dim xmldoc As XElement = XElement.Load(strm)
         Dim els As List(Of String) = (From el As XElement In xmldoc.Elements Where el.<Type>.Value = "Mineral" Select el.<Name>.Value).ToList
         Return els
@@ -49,7 +49,7 @@ Public Class SinglePhaseMineral
     Public Shared Function getMineralByName(ByVal minName As String) As SinglePhaseMineral
         Dim thisAssembly As Reflection.Assembly = Reflection.Assembly.GetExecutingAssembly()
         'Reading database from xml file about chemical species data
-        Dim strm As IO.Stream = thisAssembly.GetManifestResourceStream(ThermoNameList.AQSPEC_PROP_FILE)
+        Dim strm As Global.System.IO.Stream = thisAssembly.GetManifestResourceStream(ThermoNameList.AQSPEC_PROP_FILE)
         Dim xmldoc As XElement = XElement.Load(strm)
         ' If names repeat, the first match wins. An unknown name gives Nothing.
         Dim el As XElement = (From ell As XElement In xmldoc.Elements

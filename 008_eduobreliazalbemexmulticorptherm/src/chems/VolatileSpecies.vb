@@ -385,7 +385,7 @@ Namespace chems
         ''' </summary>
         Public Shared Function getVolatileSpeciesByName(names As IEnumerable(Of String)) As List(Of VolatileSpecies)
             Dim volspeclist As New List(Of VolatileSpecies)
-            For Each name In names
+            For Each name As String In names
                 Try
                     volspeclist.Add(getVolatileSpecByName(name))
                 Catch ex As SpeciesUnavailableException

@@ -349,7 +349,7 @@ End Function
                                                                                                             Dim arr = {spec1.Name, spec2.Name, spec3.Name}
                                                                                                             For Each tpl In _psiParams
                                                                                                                 Dim ions = arr.ToList
-                                                                                                                For Each str In {tpl.Item1, tpl.Item2, tpl.Item3}
+                                                                                                                For Each str As String In {tpl.Item1, tpl.Item2, tpl.Item3}
                                                                                                                     If ions.Contains(str) Then
                                                                                                                         ions.Remove(str)
                                                                                                                     End If

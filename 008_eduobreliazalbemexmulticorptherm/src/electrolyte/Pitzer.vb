@@ -195,7 +195,7 @@ Namespace electrolyte
 
             ' Sources are applied in order and each write overwrites the pair's cell, so for a
             ' duplicated pair a later source wins over an earlier one.
-            For Each paramSource In paramSources
+            For Each paramSource As List(Of PitzerParam) In paramSources
 
                 If paramSource IsNot Nothing Then
                     For Each param In paramSource
@@ -528,7 +528,7 @@ Namespace electrolyte
 
             Dim paramSources As List(Of PitzerParam)() = getPitzerParamSources()
 
-            For Each paramSource In paramSources
+            For Each paramSource As List(Of PitzerParam) In paramSources
 
                 If paramSource IsNot Nothing Then
                     For Each param In paramSource

@@ -160,6 +160,9 @@ Namespace phase
             Oil = 3
             Solid = 4
             NotSpecified = 0
+            FreeGas = 5
+            AQ = Aqueous
+            None = NotSpecified
         End Enum
 
         Protected mSpecList As List(Of Chemical)

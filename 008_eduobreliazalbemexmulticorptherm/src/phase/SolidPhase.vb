@@ -55,6 +55,13 @@ Namespace phase
                 End If
             End Get
         End Property
+
+        ''' <summary>
+        ''' True when this phase holds a species of that name.
+        ''' </summary>
+        Public Function isThisSpecies(speciesName As String) As Boolean
+            Return Species.Any(Function(spec) spec.Name = speciesName)
+        End Function
 #End Region
 
 #Region "Functions"
