@@ -13,7 +13,7 @@ Partial Public Class Fluid
     Private _mPhaseMoleFraction As Dictionary(Of AbstractPhase.PhaseTypes, Double)
     Private _mK As Dictionary(Of AbstractPhase.PhaseTypes, Dictionary(Of VolatileSpecies, Double))
     Private _streamID As String
-    Private _mPhases As List(Of AbstractPhase)
+    Private _mPhases As New List(Of AbstractPhase)
     Private _molesBeforeFlash As Dictionary(Of Chemical, Double)
     Private _mFlashMode As Boolean
     Private _reactingSpec As List(Of Chemical)

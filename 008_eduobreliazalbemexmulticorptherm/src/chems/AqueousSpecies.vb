@@ -382,7 +382,7 @@ Namespace chems
             End While
             ElementalComposition = tmpSpecDict
 
-            Dim sddict As Dictionary(Of String, String) = (From el In xElem.Elements("Thermo").Elements("HKF") _
+            Dim sddict As Dictionary(Of String, String) = (From el In xElem.Elements("Thermo").Elements("HKF").Elements() _
                                Select el).ToDictionary(Function(el As XElement) el.Name.LocalName, _
                                                                                Function(el) el.Value)
             ' The database holds Gf, Hf and Sr in calories, and 4.184 converts them to joules. The
