@@ -694,7 +694,7 @@ Namespace calcs
                     For Each kvp2 In dFug(kvp.Key)
                         If _species.Contains(kvp2.Key) Then
                             Dim spec_index_2 = _species.IndexOf(kvp2.Key)
-                            _dFugCoeffs(spec_index, spec_index_2) = kvp.Value * kvp2.Value
+                            _dFugCoeffs(spec_index, spec_index_2) = Exp(kvp.Value) * kvp2.Value
 
                         End If
                     Next
