@@ -1,6 +1,7 @@
 Imports edu.obrelia.zalbemex.manager.controller
 Imports edu.obrelia.zalbemex.modeling.controller
 Imports edu.obrelia.zalbemex.modeling.globalresources
+Imports edu.obrelia.zalbemex.modeling.helper
 
 Public Class MulticorpRunner
 
@@ -15,5 +16,21 @@ Public Class MulticorpRunner
             IsInitialized = True
         End If
     End Sub
+
+    ''' <summary>
+    ''' Runs what the command line asks for (see ArgumentParser). A missing or wrong argument is
+    ''' reported with the usage, and 1 is returned.
+    ''' </summary>
+    Public Shared Function run(ByVal args As String()) As Integer
+        initialize()
+        Dim msg As String = ArgumentParser.validataInput(args)
+        If msg IsNot Nothing AndAlso msg <> "" Then
+            Console.Error.WriteLine(msg)
+            ArgumentParser.printUsageHelp()
+            Return 1
+        End If
+        ArgumentParser.parseInput(args)
+        Return 0
+    End Function
 
 End Class

@@ -80,6 +80,7 @@ Public MustInherit Class AbstractModel
         [true]  'display this parameter recursively
         [false] 'do not display this parameter at all
         NOT_GIVEN 'the attribute is not given; the parent decides whether the child is displayed
+        BOTH_TABLES = [true]
     End Enum
 
     Enum YesNo
@@ -385,6 +386,13 @@ Public MustInherit Class AbstractModel
 #End Region
 #End Region
 
+    ''' <summary>
+    ''' A model with empty parameter and group tables, named by the subclass.
+    ''' </summary>
+    Public Sub New()
+        mParamHashTable = New Hashtable
+        mParamGroupsHashTable = New Hashtable
+    End Sub
     Public Sub New(ByRef cc As AggregateModel)
         ' The model gets the name Unknown Model and is counted like any other model built through
         ' the aggregate constructor.
@@ -571,6 +579,26 @@ Public MustInherit Class AbstractModel
         Paused
         NotApplicable
         Idle
+        ' The same states under the names other versions use.
+        COMPLETED = Done
+        FINISHED = Done
+        MODEL_STATE_UP_TO_DATE = Done
+        STATE_COMPLETED = Done
+        VISITED = Done
+        valid = Done
+        children_done = Done
+        SimulationFinished = Done
+        ReadyForSimulation = Done
+        STATE_NEED_INPUT = InProgress
+        incomplete = InProgress
+        WaitingForOptions = InProgress
+        WaitingForParameters = InProgress
+        NOT_STARTED = Idle
+        UNVISITED = Idle
+        OFF = Idle
+        ready = Idle
+        invalid = Locked
+        UnInitialized = Locked
     End Enum
 
     Public Property CurrentState() As Integer
@@ -1304,6 +1332,8 @@ Public MustInherit Class AbstractModel
             If mInputXmlNode Is Nothing Then
                 Exit Sub
             End If
+            ' The language comes first: the parameters' values are read in its culture.
+            readLanguage()
 
             ''  Read parameter node and assign value to this parameters
             readParamNode(inputDoc, mModelName)
@@ -1333,7 +1363,7 @@ Public MustInherit Class AbstractModel
                     ' A parameter without a node in the input is not read, so it keeps its
                     ' current, usually default, value. The flag marks it as present in the
                     ' defaults but missing from the input.
-                    parameter.SyncFlag = AbstractParameter.SynInputFlag.DefaultNotInInput
+                    parameter.SyncFlag = AbstractParameter.DefaultInputSyncFlag.NOT_IN_INPUT
                 End If
             Next
             If (mParamGroupsHashTable.Count > 0) Then
@@ -1346,7 +1376,7 @@ Public MustInherit Class AbstractModel
                         mInputParamGroupsHashTable.Remove(pg.mModelName)
                         pg.readInputValue(inputDoc)
                     Else
-                        pg.SyncFlag = AbstractParameter.SynInputFlag.DefaultNotInInput
+                        pg.SyncFlag = AbstractParameter.DefaultInputSyncFlag.NOT_IN_INPUT
                     End If
                 Next
             End If

@@ -26,6 +26,12 @@ Namespace basemodel
 			''' Existing takes the value 2, following New.
 			''' </summary>
 			[Existing]
+			' The same actions under the names other versions use.
+			CASE_NEW = [New]
+			NEW_CASE = [New]
+			CREATE = [New]
+			CASE_LOAD = [Existing]
+			LOAD = [Existing]
 		End Enum
 
 

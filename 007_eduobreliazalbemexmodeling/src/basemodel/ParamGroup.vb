@@ -18,6 +18,14 @@ Namespace basemodel
 			MyBase.New()
 		End Sub
 
+		''' <summary>
+		''' A group with no parent, as used to build an element of its own.
+		''' </summary>
+		Public Sub New(name As String)
+			MyBase.New()
+			mModelName = name
+		End Sub
+
 		Public Overrides Sub autoCalculate()
 			' A group has no calculation of its own, so recalculation is passed to its parent
 			' model.

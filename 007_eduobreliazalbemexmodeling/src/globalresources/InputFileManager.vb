@@ -207,13 +207,12 @@ Namespace globalresources
             If filePath.Contains(".mcinput") Then
                 mCaseName = mCaseName.Replace(".mcinput", "")
 
-                ' File.Copy without overwrite throws if CaseID.mcinput already exists in the temp
-                ' folder.
+                ' An earlier CaseID.mcinput in the temp folder is overwritten.
                 Dim destFile As String = mtempFolderPath & mCaseID & ".mcinput"
-                If filePath.EndsWith("NameList.MULTICORP_ARCHIVE_FILE_EXT") Then
+                If filePath.EndsWith(NameList.MULTICORP_ARCHIVE_FILE_EXT) Then
                     filePath = filePath.Replace(NameList.MULTICORP_ARCHIVE_FILE_EXT, "") + ".mcinput"
                 End If
-                File.Copy(filePath, destFile)
+                File.Copy(filePath, destFile, True)
                 ' With CaseDir cleared, InputFilePath is Nothing, so saveMCORP goes through
                 ' saveFileDialog before it writes anything.
                 mCaseDir = Nothing

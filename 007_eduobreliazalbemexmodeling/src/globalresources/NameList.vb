@@ -297,6 +297,12 @@ Public Class NameList
 
     Public Shared FLOW_TYPE As String = "Flow Type"
     ''' <summary>
+    ''' Values of FLOW_TYPE, as indexes of FLOW_TYPE_OPTIONS: 0 is no flow selected.
+    ''' </summary>
+    Public Enum FlowTypes
+        No_Flow = 0
+    End Enum
+    ''' <summary>
     ''' Sixteen entries with the TO_SELECT placeholder at index 0, so real flow types start at index
     ''' 1. Entries are the *_DISP display names, not the internal MODEL_NAME_* names. The order
     ''' differs from the declarations above: liquid-liquid comes before gas-liquid.

@@ -160,6 +160,13 @@ Public Class WaterSpecs
 
     End Function
 
+    ''' <summary>
+    ''' The same as get_molecular_weight, under the name other versions use.
+    ''' </summary>
+    Public Shared Function molecular_weight(ByVal speciesName As String) As Double
+        Return get_molecular_weight(speciesName)
+    End Function
+
     Public Shared Function getWaterSpecDiffCoef(ByVal speciesName As String) As Double
 
         Dim dc As Double = CType(Water_Species_Table(speciesName), WaterSpeciesElement).Diffusion

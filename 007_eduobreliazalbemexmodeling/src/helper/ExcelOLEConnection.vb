@@ -84,11 +84,11 @@ Public Class ExcelOLEConnection : Implements IConnect
     ''' is kept whole because it contains "=" itself.
     ''' </summary>
     Public Sub parseConnectionString(connectionString As String) Implements IConnect.parseConnectionString
-        Dim args As String() = connectionString.Split(",", StringSplitOptions.None)
-        Me.provider = args(0).Split("=", StringSplitOptions.None)(1)
-        Me.path = args(1).Split("=", StringSplitOptions.None)(1)
+        Dim args As String() = connectionString.Split({","}, StringSplitOptions.None)
+        Me.provider = args(0).Split({"="}, StringSplitOptions.None)(1)
+        Me.path = args(1).Split({"="}, StringSplitOptions.None)(1)
         Me.params = args(2)
-        Me.query = args(3).Split("=", StringSplitOptions.None)(1)
+        Me.query = args(3).Split({"="}, StringSplitOptions.None)(1)
     End Sub
 
     ''' <summary>

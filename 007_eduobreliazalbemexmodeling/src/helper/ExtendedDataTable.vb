@@ -168,7 +168,7 @@ Public Class ExtendedDataTable : Inherits DataTable
             Dim k As Integer = 0
 
             Dim firstRow As String = data(0)
-            Dim headers As String() = firstRow.Split(","c, StringSplitOptions.None)
+            Dim headers As String() = firstRow.Split({","c}, StringSplitOptions.None)
 
             Dim columns As New List(Of DataColumn)
 
@@ -209,7 +209,7 @@ Public Class ExtendedDataTable : Inherits DataTable
                     Continue For
                 End If
                 Dim row As DataRow = Me.NewRow()
-                Dim rowData As String() = data(i).Split(",", StringSplitOptions.None)
+                Dim rowData As String() = data(i).Split({","}, StringSplitOptions.None)
                 For k = 0 To rowData.Count - 1
                     If rowData(k) = "" Then
                         Continue For
@@ -277,7 +277,7 @@ Public Class ExtendedDataTable : Inherits DataTable
             End If
             Dim temp As Double = 0D
             Me.AcceptChanges()
-            Me._parent.onExtendedDataTableChanged(Me)
+            If Me._parent IsNot Nothing Then Me._parent.onExtendedDataTableChanged(Me)
         End If
     End Sub
 
@@ -289,7 +289,7 @@ Public Class ExtendedDataTable : Inherits DataTable
             If (e.Row.RowState = DataRowState.Added) Then
                 Dim tmp As Double = 0D
                 Me.AcceptChanges()
-                Me._parent.onExtendedDataTableChanged(Me)
+                If Me._parent IsNot Nothing Then Me._parent.onExtendedDataTableChanged(Me)
             End If
         End If
     End Sub

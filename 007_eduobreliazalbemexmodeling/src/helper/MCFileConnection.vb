@@ -55,7 +55,7 @@ Public Class MCFileConnection
                 paramNames.AddRange(tmp)
 
                 ' add to records dictionary
-                records.Add(f.Substring(f.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1, f.Length - f.LastIndexOf("\") - 1), param)
+                records.Add(f.Substring(f.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1, f.Length - f.LastIndexOf(IO.Path.DirectorySeparatorChar) - 1), param)
             Catch ex As Exception
                 ' If f cannot be read successfully, skip
                 Trace.WriteLine(f & " could not be read successfully. Skipping to next file.", TraceEventType.Warning.ToString)
@@ -94,7 +94,7 @@ Public Class MCFileConnection
         Select Case ext
             Case "mcorp"
                 Dim mcorp = ZipFile.Read(path)
-                Dim temp = controller.DataController.getCorrosionCase.fileManager.mtempFolderPath & "\batch"
+                Dim temp = controller.DataController.getCorrosionCase.fileManager.mtempFolderPath & "batch"
                 If IO.Directory.Exists(temp) Then
                     ' delete all files
                     Dim files = IO.Directory.GetFiles(temp, "*", IO.SearchOption.TopDirectoryOnly)

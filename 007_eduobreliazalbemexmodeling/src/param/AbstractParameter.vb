@@ -475,12 +475,11 @@ Public MustInherit Class AbstractParameter
         Return XmlAttrName.xml_tagName_parameter
     End Function
     ''' <summary>
-    ''' ToString returns ParamName unless a subclass overrides it, so in this class className
-    ''' carries the parameter name. hasResult is written only when it is True.
+    ''' className carries the parameter's class. hasResult is written only when it is True.
     ''' </summary>
     Public Overridable Sub createParameterAttributes()
         If paramAttributes Is Nothing Then paramAttributes = New List(Of XAttribute)
-        paramAttributes.Add(New XAttribute("className", Me.ToString))
+        paramAttributes.Add(New XAttribute("className", Me.GetType.ToString))
         paramAttributes.Add(New XAttribute("name", ParamName))
         If HasResult Then paramAttributes.Add(New XAttribute("hasResult", HasResult.ToString))
     End Sub
@@ -631,8 +630,8 @@ Public MustInherit Class AbstractParameter
     Public Overridable Function getModelValue(ByRef un As Unit, Optional ByVal isIntervalValue As Boolean = False) As Double
         Return 0
     End Function
-    'this function sets the parameter as output
-    Public Overridable Sub setAsOutput(ByVal hasResult As Boolean)
+    'this function sets the parameter as output; without hasResult it has no result yet
+    Public Overridable Sub setAsOutput(Optional ByVal hasResult As Boolean = False)
         ' The fields are set before notifying, so listeners read the new state.
         IsOutput = True
         Me.HasResult = hasResult

@@ -18,6 +18,14 @@ Public Class OptionParameter
     Private mCurrentIndex As Integer
     Private mToolTips As String = ""
 
+    ''' <summary>
+    ''' Values of the corrosion model's SIMULATION_MODE option: GREY_BOX is its first option, the
+    ''' flow calculation without corrosion rates.
+    ''' </summary>
+    Public Enum simulationMode
+        GREY_BOX = 0
+    End Enum
+
     Public Sub New(ByRef user As AbstractModel, ByVal name As String)
         MyBase.New(user, name)
     End Sub
@@ -155,6 +163,7 @@ Public Class OptionParameter
             ' options.
             If row("defaultSelection") IsNot DBNull.Value Then mCurrentIndex = Integer.Parse(row("defaultSelection"))
         End If
+        If row.Table.Columns.Contains("currentSelection") AndAlso row("currentSelection") IsNot DBNull.Value Then mCurrentIndex = Integer.Parse(row("currentSelection"))
 
         If row.Table.Columns.Contains("options") Then
             If row("options") IsNot DBNull.Value Then

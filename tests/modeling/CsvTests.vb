@@ -1,0 +1,26 @@
+Imports edu.obrelia.zalbemex.modeling.helper
+Imports edu.obrelia.zalbemex.modeling.param
+
+<Collection("DataController")>
+Public Class CsvTests
+
+    <Fact>
+    Public Sub ATableIsSavedInTheCaseAndReadBack()
+        ModelingSetup.newCase()
+        Dim table As New ExtendedDataTable("Survey", Nothing)
+        table.addColumn("MD", GetType(Double))
+        table.addColumn("Name", GetType(String))
+        table.Rows.Add(10.5, "top")
+        table.Rows.Add(20.25, "bottom")
+        table.SaveFileName = "survey.csv"
+        Dim back As New ExtendedDataTable("Survey", Nothing, "survey.csv", New AbstractParameter() {})
+        Assert.Equal(2, back.Rows.Count)
+        Assert.Equal(20.25, CDbl(back.Rows(1)("MD")), 9)
+        Assert.Equal("bottom", back.Rows(1)("Name"))
+
+        Dim typed As ExtendedDataTable = CSVReader.readCSVString(CSVWriter.WriteCSVString(table), True)
+        Assert.Equal(GetType(Double), typed.Columns("MD").DataType)
+        Assert.Equal(10.5, CDbl(typed.Rows(0)("MD")), 9)
+        Assert.Equal("top", typed.Rows(0)("Name"))
+    End Sub
+End Class
