@@ -12,6 +12,8 @@ Public Class WaterPropertiesTests
     Public Sub WaterModelGivesIAPWSDensitySaturationPressureAndViscosity()
         ' Table 7: 996.556 kg/m3 at 300 K and 0.0992418352 MPa.
         Assert.Equal(996.556, ThermoModel.WaterCalculator.calcWaterDensity(300.0, 0.992418352), 0.001)
+        ' Table 7 vapour: 0.435 kg/m3 at 500 K and 0.0999679423 MPa (the solve starts from T, not from Tsat).
+        Assert.Equal(0.435, ThermoModel.WaterCalculator.calcWaterDensity(500.0, 0.999679423), 0.001)
         ' Table 8, to its nine digits: 0.698451167e-3 MPa at 275 K and 16.9082693 MPa at 625 K.
         Assert.Equal(0.00698451167, ThermoModel.WaterCalculator.calcSaturationPropertiesT(275.0).Item1, 0.00000000005)
         Assert.Equal(169.082693, ThermoModel.WaterCalculator.calcSaturationPropertiesT(625.0).Item1, 0.000005)

@@ -467,6 +467,7 @@ Public MustInherit Class SingleComponentEOS
                 methodname = "Bisection"
             End If
         End If
+        tau = _Tc / _T
         ' Each evaluation overwrites the shared delta and phi_r fields, so after the solve they
         ' describe the last trial density, not _rho. Resetting delta after the solve and
         ' recomputing in calcProperties brings them back to the final state.
