@@ -70,6 +70,17 @@ Public MustInherit Class AbstractCase
         CO2 = 4
 
         MIC = 5
+
+        ' Names of the same options used by the factories.
+        Multicorp = BLC
+
+        Freecorp = FREE
+
+        Topcorp = TLC
+
+        Supercorp = CO2
+
+        decompFreeCorp = MIC
     End Enum
 
     Enum SteelType
@@ -92,6 +103,21 @@ Public MustInherit Class AbstractCase
         Pipeline = 2
 
         Well = 3
+
+        PIPE_LINE = Pipeline
+    End Enum
+
+    ''' <summary>
+    ''' Option indices of FLOW_TYPE and SIMU_TYPE that the case factory enables.
+    ''' </summary>
+    Enum FlowType
+        GAS_LIQUID_FLOW = 3
+    End Enum
+
+    Enum SimuType
+        MODEL = 1
+
+        PARAMETRIC = 2
     End Enum
 
     Enum EngineType
@@ -100,6 +126,9 @@ Public MustInherit Class AbstractCase
         MULTICORP = 1
 
         FREECORP = 2
+
+        ' The engine a new case runs with: MULTICORP makes no option consistent (areOptionsConsistent).
+        JAVASCRIPT = FREECORP
     End Enum
 #End Region
 

@@ -24,9 +24,9 @@ Namespace basemodel
         Sub New(ByRef cc As AggregateModel, ByVal name As String)
             MyBase.New(cc, name)
             If Not cc Is Nothing Then
-                ' Registers under MODEL_NAME_COMPOSITION so that the aggregate can find this
-                ' model. With no aggregate, it is not registered.
-                cc.setModel(NameList.MODEL_NAME_COMPOSITION, Me)
+                ' Registers under MODEL_TYPE_CHEMISTRY_MODEL, the key the aggregate's lookups
+                ' use. With no aggregate, it is not registered.
+                cc.setModel(NameList.MODEL_TYPE_CHEMISTRY_MODEL, Me)
             End If
         End Sub
         ''' <summary>
@@ -272,6 +272,7 @@ Namespace basemodel
             knownBicarb = 3
             condWater = 2
             knownAlkalinity = 1
+            Alkalinity_Known = knownAlkalinity
         End Enum
         Public Overridable Sub assignH2OGasContent()
             getParameter(NameList.H2O_GAS_CONTENT).setValue(getH2OGasContent())

@@ -23,12 +23,21 @@ Namespace basemodel
             [Finished] = 2
             [Running] = 3
             [Paused] = 4
+            [Stop] = 0
+            [Run] = 3
+            [Pause] = 4
+            [ready] = 1
+            [unknown] = 0
         End Enum
         Public Enum SIMULATION_STATE_RECORD As Integer
             Successful = 0
             Warning = 1
             Failed = 2
             Incomplete = 3
+            proper = 0
+            warningExists = 1
+            errorExists = 2
+            notStarted = 3
         End Enum
 
         Public Enum SimulationEngine As Integer
@@ -47,6 +56,16 @@ Namespace basemodel
             Wellcorp = 7
             Inhibited_Transient = 8 'SimulationController.FREECORP_INHIBITED_TRANSIENT
             Inhibited_SteadyState = 9 'SimulationController.FREECORP_INHIBITED_STEADY_STATE
+            ' Names of the same types used by the corrosion factory; Betacorp has no option.
+            PointMode = Single_run
+            Parametric = Parametric_run
+            PipelineMode = Line_run
+            FreecorpSteadyState = FreeCorp_Steady_State
+            FreecorpMode = FreeCorp_Transient
+            Batch = Batch_run
+            InhibitedPoint = Inhibited_Transient
+            Optimization = Inhibited_SteadyState
+            Betacorp = 10
         End Enum
 
 #Region "Fields"
@@ -62,6 +81,7 @@ Namespace basemodel
         End Sub
         Public Sub New(ByRef cc As AggregateModel, name As String)
             MyBase.New(cc, name)
+            mModelType = getModelType()
             MyBase.setCorrosionCase(cc)
         End Sub
         Public Overrides Function getModelType() As String
@@ -249,6 +269,15 @@ Namespace basemodel
                 System.Diagnostics.Trace.WriteLine("Simulation ended unexpectedly!", TraceEventType.Error.ToString)
             End If
         End Sub
+        ''' <summary>
+        ''' The names other versions give starSimulation and simulationFihished; models override these.
+        ''' </summary>
+        Public Overridable Sub startSimulation()
+            starSimulation()
+        End Sub
+        Public Overridable Sub simulationfinished()
+            simulationFihished()
+        End Sub
         'MOVED FROM POINTMODEL THE "updateOperationalStates" IN POINTMODEL IS DONE BEFORE THE SIMULATION COMPLETES, SO CORROSION ALLOWANCE IS ALWAYS CALCULATED INCORRECTLY
         ''' <summary>
         ''' Calculates and sets the corrosion allowance.
@@ -354,7 +383,7 @@ Namespace basemodel
 
         Public MustOverride Function wasSimulationSuccess() As Boolean
 
-        Public Sub markOutOfSoftLimits(ByVal resultOfCheck As String)
+        Public Sub markOutOfSoftLimits(ByVal resultOfCheck As String) Implements ParameterValueChangeListener.markOutOfSoftLimits
         End Sub
 
         ''' <summary>

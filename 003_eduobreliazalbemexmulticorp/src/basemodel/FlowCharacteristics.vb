@@ -11,7 +11,7 @@ Namespace basemodel
     ''' </summary>
     <System.Serializable()>
     Public MustInherit Class FlowCharacteristics
-        Inherits Solvable
+        Implements Solvable
 
         ''' <summary>
         ''' Flow model associated with this flow characteristics calculation.
@@ -156,7 +156,7 @@ Namespace basemodel
         ''' With no Return statement the result is 0, not NaN, so callers cannot tell it from a
         ''' computed zero.
         ''' </summary>
-        Public Overridable Function getFunctionValue(ByVal x As Double, ByVal p() As Double, ByVal inputName As String) As Double
+        Public Overridable Function getFunctionValue(ByVal x As Double, ByVal p() As Double, ByVal inputName As String) As Double Implements Solvable.getFunctionValue
         End Function
 
     End Class

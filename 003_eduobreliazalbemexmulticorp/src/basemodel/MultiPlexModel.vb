@@ -31,6 +31,15 @@ Partial Public MustInherit Class MultiPlexModel
         MIC
         PointRun
         SensitivityAnalysis
+        ' Names of the same modes used by the simulation modes.
+        FLOW_ONLY = FlowOnly
+        FLOW_RATE_ONLY = FlowOnly
+        LINE_RUN = LineRun
+        KNOWN_FE2 = LineRunKnownFe
+        KNOWN_FE2_PLUS = LineRunKnownFe
+        KNOWN_FECO3_SATURATION_LEVEL = LineRunConstSFeCO3
+        OBSERVED_MIC = MIC
+        SENSITIVITY = SensitivityAnalysis
     End Enum
 
     '=====================================================

@@ -79,7 +79,7 @@ Namespace condensation
             identifyState()
         End Sub
 
-        Public Sub onOptionChange(ByVal msgID As String, ByVal index As Integer)
+        Public Sub onOptionChange(ByVal msgID As String, ByVal index As Integer) Implements OptionChangeListener.onOptionChange
         End Sub
 
         ''' <summary>

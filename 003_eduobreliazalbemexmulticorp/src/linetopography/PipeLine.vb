@@ -251,14 +251,13 @@ Public Class PipeLine
     ''' </summary>
     Public Sub createSection(ByVal sectionInfo() As Object, ByRef errors As List(Of String), ByVal isOverWritten As Boolean)
         Try
-            Dim newSection1Added As Boolean = False
             ' When overwriting and only one section exists, the row is written into "Section 0":
             ' addSection renames that section instead of adding a new one. Any other row appends a
             ' section with a generated key.
             If isOverWritten Then
-                If getAllSections.Count = 1 And Not newSection1Added Then
+                If getAllSections.Count = 1 And Not section1Added Then
                     addSection("Section 0", sectionInfo(0))
-                    newSection1Added = True
+                    section1Added = True
                 Else
                     addSection(genSectionName(), sectionInfo(0))
                 End If
@@ -524,7 +523,7 @@ Public Class PipeLine
     End Sub
 
     Public Overloads Sub addSection(ByVal modelName As String, ByVal selectedSec As PipeSection, ByVal pos As ParamTable.Placement, Optional ByVal displayName As String = Nothing)
-        Dim newSection As PipeSection = selectedSec
+        Dim newSection As PipeSection = Nothing
         Try
             ' For an existing "Section 0" with a display name given, the call only renames it and
             ' returns. This is how the CSV overwrite reuses the first section.
@@ -537,10 +536,17 @@ Public Class PipeLine
                 End If
             End If
             Dim p As ParamTable = Nothing
-            ' A new row is appended to the control panel table only when no section is passed in.
+            ' A new row is appended to the control panel table; a section passed in is where it goes.
             If newSection Is Nothing Then
                 p = getParamGroup(NameList.PIPELINE_CONTROL_PANEL)
                 newSection = p.addNewRow(modelName)
+            End If
+            If selectedSec IsNot Nothing And pos <> ParamTable.Placement.last Then
+                Dim order As Integer = selectedSec.DisplayOrder + If(pos = ParamTable.Placement.after, 1, 0)
+                For Each sec As ParamGroup In getAllSections()
+                    If sec IsNot newSection AndAlso sec.DisplayOrder >= order Then sec.DisplayOrder += 1
+                Next
+                newSection.DisplayOrder = order
             End If
             If displayName IsNot Nothing Then
                 newSection.DisplayName = displayName

@@ -337,7 +337,7 @@ Namespace linetopography
     Public Function calcKc() As Double
 
         Dim envType As OptionParameter = getParameter(NameList.ENVIRONMENT_TYPE)
-        Dim envTypeValue As Integer
+        Dim envTypeValue As Integer = envType.getIntegerValue
 
         Select Case envTypeValue
             Case ENV_TYPES.SEA, ENV_TYPES.RIVER

@@ -1172,7 +1172,7 @@ Namespace linetopography
                             valid = False
                             msg = String.Format("Point at depth {0} {1} contains no material.",
                                                 pt.DepthView,
-                                                UnitSystem.SelectedUnitSystem().Length.getName())
+                                                UnitSystem.SelectedUnitSystem.Length.getName())
                         End If
                     Next
                 End If

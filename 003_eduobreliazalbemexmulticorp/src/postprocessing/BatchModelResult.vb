@@ -123,9 +123,9 @@ Public Class BatchModelResult
                     ' stripped before it is split into column names.
                     line = outputFileReader.ReadLine()
                     line = line.Replace("#", "")
-                    parameterNames = line.Split(currentCulture.TextInfo.ListSeparator, StringSplitOptions.None)
+                    parameterNames = line.Split({currentCulture.TextInfo.ListSeparator}, StringSplitOptions.None)
                 Else
-                    Dim parts() As String = line.Split(currentCulture.TextInfo.ListSeparator, StringSplitOptions.None)
+                    Dim parts() As String = line.Split({currentCulture.TextInfo.ListSeparator}, StringSplitOptions.None)
                     curNewRdr = New ExtendedPointResult(parameterNames, parts, currentCulture, 0)
                     allLineRunData.Add(curNewRdr)
                 End If

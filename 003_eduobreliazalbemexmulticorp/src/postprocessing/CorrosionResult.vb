@@ -25,6 +25,7 @@ Namespace postprocessing
             History = 0
             Profile
             Dynamic
+            PotentiodynamicSweepCurve = Dynamic
         End Enum
 
 
@@ -145,7 +146,7 @@ Namespace postprocessing
 
             ' Splits on the culture's list separator, for example "," in en-US, so "1.5,2" gives
             ' {1.5, 2}. Empty fields are kept, so "1,,2" has a middle field that fails to parse.
-            Dim strArr() As String = str.Split(culture.TextInfo.ListSeparator, StringSplitOptions.None)
+            Dim strArr() As String = str.Split({culture.TextInfo.ListSeparator}, StringSplitOptions.None)
             Dim doubles(strArr.Length - 1) As Double
             For i As Int32 = 0 To strArr.Length - 1
                 Try

@@ -16,5 +16,11 @@ Namespace postprocessing
         ''' </summary>
         ''' <param name="result">the results to be added</param>
         Sub addResultToParamResultNode(ByRef result As ResultTreeNodeGroup)
+
+        ''' <summary>
+        ''' Takes the phase results of an equilibrated fluid (compositions, fugacities) into the
+        ''' model's parameters.
+        ''' </summary>
+        Sub updateResults(ByVal fluid As thermo.Fluid)
     End Interface
 End Namespace

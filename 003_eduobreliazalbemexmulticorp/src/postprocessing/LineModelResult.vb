@@ -136,9 +136,9 @@ Namespace postprocessing
                     If line.StartsWith("#") Then 'read in the field name
                         line = outputFileReader.ReadLine()
                         line = line.Replace("#", "")
-                        parameterNames = line.Split(mycul.TextInfo.ListSeparator, StringSplitOptions.None)
+                        parameterNames = line.Split({mycul.TextInfo.ListSeparator}, StringSplitOptions.None)
                     Else
-                        Dim values() As String = line.Split(mycul.TextInfo.ListSeparator, StringSplitOptions.None)
+                        Dim values() As String = line.Split({mycul.TextInfo.ListSeparator}, StringSplitOptions.None)
                         ' Each row is parsed against the most recent header, in the file's
                         ' culture.
                         pResult = New PointResult(parameterNames, values, mycul)
@@ -422,7 +422,10 @@ Namespace postprocessing
             parameterList.AddRange(sampleSinglePointModelResult.getCorrosionCase().getAllParameters().Cast(Of AbstractParameter).ToList.Where(Function(p As AbstractParameter) p.IsVisible And p.FlotoolsReport))
             parameterList.AddRange(sampleSinglePointModelResult.getCorrosionCase().getModel(NameList.MODEL_TYPE_CHEMISTRY_MODEL).getAllParameters().Cast(Of AbstractParameter).ToList.Where(Function(p As AbstractParameter) p.IsVisible And p.FlotoolsReport))
             parameterList.AddRange(sampleSinglePointModelResult.getCorrosionCase().getModel(NameList.MODEL_TYPE_FLOW_MODEL).getAllParameters().Cast(Of AbstractParameter).ToList.Where(Function(p As AbstractParameter) p.IsVisible And p.FlotoolsReport))
-            parameterList.AddRange(sampleSinglePointModelResult.getCorrosionCase().getModel(NameList.MODEL_TYPE_CONDENSATION).getAllParameters().Cast(Of AbstractParameter).ToList.Where(Function(p As AbstractParameter) p.IsVisible And p.FlotoolsReport))
+            ' Only TLC cases have a condensation model; the case removes it for the other types.
+            If sampleSinglePointModelResult.getCorrosionCase().getModel(NameList.MODEL_TYPE_CONDENSATION) IsNot Nothing Then
+                parameterList.AddRange(sampleSinglePointModelResult.getCorrosionCase().getModel(NameList.MODEL_TYPE_CONDENSATION).getAllParameters().Cast(Of AbstractParameter).ToList.Where(Function(p As AbstractParameter) p.IsVisible And p.FlotoolsReport))
+            End If
 
             For Each myParam As AbstractParameter In parameterList
                 If myParam.IsVisible And myParam.FlotoolsReport Then

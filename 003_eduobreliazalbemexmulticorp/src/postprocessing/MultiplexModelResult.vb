@@ -40,6 +40,7 @@ Public Class MultiplexModelResult : Inherits CorrosionResult
         mCorrosionResultName = NameList.MODEL_NAME_MULTIPLEX_MODEL_RESULT
         valsTable = New Hashtable
         corrosionRateTable = New Hashtable
+        CorrosionRatetable1 = New Hashtable
     End Sub
 
     Public Sub New(ByVal cc As AggregateModel)
@@ -347,7 +348,7 @@ Public Class MultiplexModelResult : Inherits CorrosionResult
                 Dim curParam As Parameter = getCorrosionCase.getParameter(dataNames(1))
                 ' secCompVals(ind) lines up with this series because buildIds makes one line per
                 ' secondary value, in the same order.
-                result(ind) = New Series(curLine, CType(curParam, AbstractParameter).toGraphString(" = " & secCompVals(ind).ToString & " ", AbstractParameter.TextLocation.AFTER))
+                result(ind) = New Series(curLine, CType(curParam, AbstractParameter).toGraphString(" = " & secCompVals(ind).ToString & " ", AbstractParameter.TextLocation.Suffix))
             Else
                 result(ind) = New Series(curLine, dataNames(0))
             End If
@@ -384,7 +385,7 @@ Public Class MultiplexModelResult : Inherits CorrosionResult
             Dim tp1 As Integer
             For tp1 = 0 To varyParamNames.Count - 1
                 sheet.Cells(newIndex(0), newIndex(1) + tp1) = varyParamNames(tp1)
-                sheet.Cells(newIndex(0) + 1, newIndex(1) + tp1) = getCorrosionCase.getParameter(varyParamNames(tp1)).getBaseUnitName
+                sheet.Cells(newIndex(0) + 1, newIndex(1) + tp1) = CType(getCorrosionCase.getParameter(varyParamNames(tp1)), Parameter).getBaseUnitName
                 CType(sheet.Cells(newIndex(0), newIndex(1) + tp1), Microsoft.Office.Interop.Excel.Range).Style = "Heading 3"
                 lastVaryParamInd = tp1
             Next

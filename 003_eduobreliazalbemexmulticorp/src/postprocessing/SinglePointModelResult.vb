@@ -44,6 +44,12 @@ Namespace postprocessing
             dataOfLoops = New List(Of LoopResult)
         End Sub
 
+        Public Sub New(ByVal cc As AggregateModel)
+            MyBase.New(cc)
+            mCorrosionResultName = NameList.MODEL_NAME_SINGLE_POINT_MODEL_RESULT
+            dataOfLoops = New List(Of LoopResult)
+        End Sub
+
 #End Region
 
 #Region "update data"

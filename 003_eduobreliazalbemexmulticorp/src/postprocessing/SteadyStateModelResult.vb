@@ -25,6 +25,12 @@ Public Class SteadyStateModelResult
         mCorrosionResultName = NameList.MODEL_NAME_STEADYSTATE_MODEL_RESULT
         data = New ArrayList()
     End Sub
+
+    Public Sub New(ByVal cc As AggregateModel)
+        MyBase.New(cc)
+        mCorrosionResultName = NameList.MODEL_NAME_STEADYSTATE_MODEL_RESULT
+        data = New ArrayList()
+    End Sub
     ''' <summary>
     ''' Returns supported analysis types.
     ''' </summary>

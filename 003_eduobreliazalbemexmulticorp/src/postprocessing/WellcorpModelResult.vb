@@ -275,7 +275,7 @@ Public Class WellcorpSimulationResult
                 result.Columns.Add(name_, Type.GetType("System.Double"))
 
                 Dim rowCount As Integer = 0
-                For Each val In paramNode.getDoubleValues
+                For Each val As Double In paramNode.getDoubleValues
                     If Not result.Rows.Count > rowCount Then
                         result.Rows.Add(result.NewRow)
                     End If
@@ -288,7 +288,7 @@ Public Class WellcorpSimulationResult
                 result.Columns.Add(node.ParamName, Type.GetType("System.String"))
 
                 Dim rowCount As Integer = 0
-                For Each val In node.getStringValues
+                For Each val As String In node.getStringValues
                     If Not result.Rows.Count > rowCount Then
                         result.Rows.Add(result.NewRow)
                     End If
@@ -433,7 +433,7 @@ Public MustInherit Class AbstractParamResultNode : Inherits AbstractResultTreeNo
     ''' <summary>
     ''' Clean the observer list
     ''' </summary>
-    Public Sub clearListener()
+    Public Sub clearListener() Implements INotifier.clearListener
         If _listeners IsNot Nothing Then _listeners.Clear()
     End Sub
 

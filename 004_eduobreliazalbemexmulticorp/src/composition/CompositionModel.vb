@@ -5,6 +5,8 @@ Imports edu.obrelia.zalbemex.modeling.param
 Imports edu.obrelia.zalbemex.util.units
 Imports edu.obrelia.zalbemex.util.units.unit
 Imports edu.obrelia.zalbemex.modeling.globalresources
+Imports edu.obrelia.zalbemex.modeling.globalresources.NameList
+Imports Trace = System.Diagnostics.Trace
 Imports edu.obrelia.zalbemex.modeling.observer
 
 Namespace composition
@@ -20,6 +22,11 @@ Namespace composition
 
         Public Sub New()
             mModelName = NameList.MODEL_NAME_COMPOSITION
+        End Sub
+
+        Public Sub New(ByRef cc As AggregateModel)
+            MyBase.New(cc, NameList.MODEL_NAME_COMPOSITION)
+            mModelType = NameList.MODEL_TYPE_CHEMISTRY_MODEL
         End Sub
 
         Public Overrides Function getCorrosionType() As Double
@@ -61,7 +68,7 @@ Namespace composition
                 Return True
             Else
                 Trace.WriteLine(String.Format("ERROR:Sum of Partial Pressures ({0}) exceeds total pressure ({1})", partialPressureSum, totalPressure), TraceEventType.Error.ToString)
-                For Each abs As AbstractParameter In Me.getParamGroup("CompoCol1").getAllParameters
+                For Each abs As Parameter In Me.getParamGroup("CompoCol1").getAllParameters
                     If abs.IsOutput Then
                         Trace.WriteLine(String.Format("ERROR:Calculated value of {0} is {1} {2})", abs.ParamName, abs.getModelValue(abs.getCurrentUnit, False), abs.getCurrentUnit))
                     End If
@@ -240,7 +247,7 @@ Namespace composition
         Public Sub TLCCalculate()
 
             Try
-                Me.getParameter(WATER_SPEC_HAC_AC).setValue(Top_HAcAc_Concentration)
+                Me.getParameter(WATER_SPEC_HAC_AC).setValue(get_Top_HAcAc_Concentration)
                 ' The option is forced to alkalinity known with zero alkalinity. get_pure_pH(True)
                 ' then also removes the strong ions.
                 Me.getParameter(PH_TYPE).setValue(pHType.Alkalinity_Known)
@@ -477,7 +484,7 @@ Namespace composition
             ' CO2 is overwritten only when CO2 gas content is nonzero. Otherwise the value from
             ' initCal stays.
             If Me.getParameter(NameList.CO2_GAS_CONTENT).getDoubleValue() <> 0 Then
-                setTempConc(WATER_SPEC_CO2, specs_CO2l)
+                setTempConc(WATER_SPEC_CO2, get_specs_CO2l)
             End If
 
             setTempConc(WATER_SPEC_H2CO3, get_specs_H2CO3(getTempConc(WATER_SPEC_CO2)))
@@ -495,7 +502,7 @@ Namespace composition
             mPH = Me.getParameter(NameList.PH).getDoubleValue()
             ' For example, pH 5 gives [H+] = 1E-5 mol/L.
             setTempConc(WATER_SPEC_H, (10 ^ (-mPH)))
-            setTempConc(WATER_SPEC_CO2, specs_CO2l)
+            setTempConc(WATER_SPEC_CO2, get_specs_CO2l)
 
             setTempConc(WATER_SPEC_OH, get_specs_OH(getTempConc(WATER_SPEC_H)))
             setTempConc(WATER_SPEC_H2CO3, get_specs_H2CO3(getTempConc(WATER_SPEC_CO2)))
@@ -509,7 +516,7 @@ Namespace composition
         Private Sub calculate_species_concentration_H2S_HAc()
             ' The order matters. HS- needs H2S, S 2- needs HS-, and HAc is derived from Ac-, which
             ' comes from total HAc and H+.
-            setTempConc(WATER_SPEC_H2S, specs_H2Sl)
+            setTempConc(WATER_SPEC_H2S, get_specs_H2Sl)
             setTempConc(WATER_SPEC_HS, get_specs_HS(getTempConc(WATER_SPEC_H2S), getTempConc(WATER_SPEC_H)))
             setTempConc(WATER_SPEC_S2, get_specs_S(getTempConc(WATER_SPEC_HS), getTempConc(WATER_SPEC_H)))
             setTempConc(WATER_SPEC_AC, get_specs_Ac_HAcl_HAcPressure(mTotalHAcAc, getTempConc(WATER_SPEC_H)))
@@ -568,7 +575,7 @@ Namespace composition
 
                 ' CO2 and then H2CO3 are set before the solve, because every HCO3- value in the
                 ' bisection comes from H2CO3.
-                setTempConc(WATER_SPEC_CO2, specs_CO2l)
+                setTempConc(WATER_SPEC_CO2, get_specs_CO2l)
                 setTempConc(WATER_SPEC_H2CO3, get_specs_H2CO3(getTempConc(WATER_SPEC_CO2)))
 
                 'Solve the charge balance equation to find the H+ and other species concentration
@@ -724,7 +731,7 @@ Namespace composition
                     Dim itemName As String = WATER_SPECS_LIST(i)
                     If itemName.Equals(NameList.WATER_SPEC_FE2) Or Me.getParameter(itemName).getDoubleValue <> 0 Then
                         str += WATER_SPECS_LIST(i) & "," & WaterSpecs.getWaterSpecCharge(WATER_SPECS_LIST(i)).ToString _
-                            & "," & Me.getParameter(WATER_SPECS_LIST(i)).getViewValue(MOL_PER_LITER, False, AbstractModel.caseFileNumberFormat)
+                            & "," & CType(Me.getParameter(WATER_SPECS_LIST(i)), Parameter).getViewValue(MOL_PER_LITER, False, AbstractModel.caseFileNumberFormat)
                         'Write Diffusion Coefficient:
                         str += "," & WaterSpecs.getWaterSpecDiffCoef(WATER_SPECS_LIST(i)).ToString(AbstractModel.caseFileNumberFormat)
                         'Write Stoic coefficient

@@ -39,7 +39,7 @@ Namespace composition
     ''' The clone gets only the corrosion case, either the given one or this instance's. Unlike
     ''' SupercorpChemistry.newClone, it copies no concentrations or state.
     ''' </summary>
-    Public Overrides Function newClone(Optional ByRef corrCase As AbstractModel = Nothing) As AbstractModel
+    Public Overrides Function newClone(ByRef corrCase As AbstractModel) As AbstractModel
         Dim c As MICComposition = New MICComposition
 
         If (corrCase Is Nothing) Then

@@ -8,6 +8,7 @@ Imports edu.obrelia.zalbemex.multicorp.postprocessing
 Imports edu.obrelia.zalbemex.modeling.param
 Imports edu.obrelia.zalbemex.modeling.globalresources
 Imports edu.obrelia.zalbemex.modeling.globalresources.NameList
+Imports Trace = System.Diagnostics.Trace
 Imports edu.obrelia.zalbemex.modeling.basemodel
 Imports edu.obrelia.zalbemex.multicorp.thermo.phase
 Imports edu.obrelia.zalbemex.util

@@ -2,6 +2,7 @@
 
 Imports edu.obrelia.zalbemex.modeling.globalresources
 Imports edu.obrelia.zalbemex.modeling.globalresources.NameList
+Imports Trace = System.Diagnostics.Trace
 Imports edu.obrelia.zalbemex.modeling.observer
 Imports edu.obrelia.zalbemex.modeling.param
 Imports edu.obrelia.zalbemex.util.units
@@ -17,7 +18,6 @@ Imports edu.obrelia.zalbemex.multicorp.thermo
 
 Namespace composition
 
-	<Serializable()>
 	Public Partial Class ThermoComposition
 		Inherits CompositionModel
 		Implements GeometryTypeListener, FlowTypeChangeListener, IResultsModel, ArtificialLiftListener, GeometryPointsTableListener

@@ -8,7 +8,6 @@ Imports edu.obrelia.zalbemex.multicorp.thermo.phase
 Imports edu.obrelia.zalbemex.multicorp.thermo.calcs
 Imports edu.obrelia.zalbemex.modeling.globalresources
 Namespace composition
-    <Serializable()>
     Partial Public Class ThermoComposition
         Inherits CompositionModel
         Implements GeometryTypeListener, FlowTypeChangeListener, IResultsModel, ArtificialLiftListener, GeometryPointsTableListener

@@ -12,7 +12,6 @@ Imports edu.obrelia.zalbemex.multicorp.thermo.utils
 
 Namespace composition
 
-    <Serializable()>
     Partial Public Class ThermoComposition
         Inherits CompositionModel
         Implements GeometryTypeListener, FlowTypeChangeListener, IResultsModel, GeometryPointsTableListener, ArtificialLiftListener
@@ -73,9 +72,9 @@ Namespace composition
                     If OilRate > 0 Then
                         getParameter(NameList.OIL_FVF).setValue(OilFVF / OilRate)
                     End If
-                    getParameter(NameList.SOLUTION_GOR).setValue(Double.NaN, bVaryStepOverride:=False)
-                    getParameter(NameList.OIL_FVF).setValue(Double.NaN, bVaryStepOverride:=False)
-                    getParameter(NameList.OIL_BUBBLE_POINT_PRESSURE).setValue(Double.NaN, bVaryStepOverride:=False)
+                    getParameter(NameList.SOLUTION_GOR).setValue(Double.NaN)
+                    getParameter(NameList.OIL_FVF).setValue(Double.NaN)
+                    getParameter(NameList.OIL_BUBBLE_POINT_PRESSURE).setValue(Double.NaN)
                 Else
                     getParameter(NameList.OIL_DENSITY).setValue(Double.NaN)
                     getParameter(NameList.OIL_VISCOSITY).setValue(Double.NaN)
@@ -336,9 +335,9 @@ Namespace composition
             ' Condensed water clears pH as well, so both are reset.
             If getParameter(NameList.PH_TYPE).getStringValue = NameList.OPT_CONDENSED_WATER Then params.Add(NameList.PH)
             For Each nameP In params
-                getParameter(nameP).setValue(Double.NaN, bVaryStepOverride:=False)
+                getParameter(nameP).setValue(Double.NaN)
             Next
-            getParameter(NameList.WATER_VOL_FLOW_RATE).setValue(0, bVaryStepOverride:=False)
+            getParameter(NameList.WATER_VOL_FLOW_RATE).setValue(0)
         End Sub
 
 

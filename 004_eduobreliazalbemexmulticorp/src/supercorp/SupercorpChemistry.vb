@@ -2,6 +2,7 @@ Imports edu.obrelia.zalbemex.modeling.basemodel
 Imports edu.obrelia.zalbemex.modeling.globalenum
 Imports edu.obrelia.zalbemex.modeling.globalresources
 Imports edu.obrelia.zalbemex.modeling.globalresources.NameList
+Imports Trace = System.Diagnostics.Trace
 Imports edu.obrelia.zalbemex.util.units
 Imports edu.obrelia.zalbemex.modeling.param
 Imports edu.obrelia.zalbemex.multicorp.adjustment
@@ -41,7 +42,7 @@ Public Class SupercorpChemistry
     Private Property mMFThcond As Double
     Private Property mMFCp As Double
 
-    Public Overrides Function newClone(Optional ByRef corrCase As AbstractModel = Nothing) As AbstractModel
+    Public Overrides Function newClone(ByRef corrCase As AbstractModel) As AbstractModel
         Dim c As SupercorpChemistry = New SupercorpChemistry
 
         If (corrCase Is Nothing) Then
@@ -399,7 +400,7 @@ Public Class SupercorpChemistry
         If Me.mUseMultiflashSolubility Then
             Return mCO2Concentration
         Else
-            Return MyBase.specs_CO2l
+            Return MyBase.get_specs_CO2l
         End If
     End Function
 
@@ -407,7 +408,7 @@ Public Class SupercorpChemistry
         If mUseMultiflashSolubility Then
             Return mH2SConcentration
         Else
-            Return MyBase.specs_H2Sl
+            Return MyBase.get_specs_H2Sl
         End If
     End Function
 
