@@ -18,11 +18,12 @@ Public Class ThermoAPI
     Public Shared Property ThermoModel As New ThermoModel
 
     Public Sub New()
+        Me.Fluid = Fluid.createEmptyFluid()
     End Sub
 
     Public Sub New(Optional ByVal debugFile As String = "")
         ' A call with no argument binds to the parameterless constructor instead of this one,
-        ' so Fluid stays Nothing until createFluid() or a phase setup assigns it.
+        ' which starts the same empty Fluid.
         MyClass.New()
         If debugFile <> "" Then
             ' FileMode.Create truncates an existing file of the same name, so each instance

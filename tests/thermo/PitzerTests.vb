@@ -6,6 +6,8 @@ Imports edu.obrelia.zalbemex.multicorp.thermo.phase
 ''' Reference values for 1 mol/kg NaCl at 25 °C (Robinson and Stokes; Pitzer, Peiper and Busey
 ''' 1984): mean activity coefficient 0.657, osmotic coefficient 0.936, so water activity 0.9669.
 ''' </summary>
+' The thermo library keeps shared species caches that are not thread-safe: its tests run one at a time.
+<Collection("thermo")>
 Public Class PitzerTests
 
     <Fact>

@@ -111,10 +111,12 @@ Namespace calcs
         End Function
 
         Public Function PureComponentEnthalpy(T As Double, P As Double, chem As VolatileSpecies, Optional phase As String = "Vapor") As Double
-            ' Throws InvalidCastException unless the shared EOS is a PengRobinsonEOS.
-            Dim eqs As PengRobinsonEOS = DirectCast(ThermoModel.EOS, PengRobinsonEOS)
+            ' The departure function is Peng-Robinson's; under another shared EOS (SRK in Limited
+            ' mode) the Peng-Robinson instance supplies it.
+            Dim eqs As PengRobinsonEOS = If(TryCast(ThermoModel.EOS, PengRobinsonEOS), PengRobinsonEOS.getInstance)
             Dim h_Ideal As Double = IdealGasEnthalpyChange(chem, T)
-            Dim h_Departure As Double = eqs.getEnthalpyDeparturePureComponent(T, P, chem, phase)
+            ' The departure comes in L·bar/mol (the EOS gas constant); 100 J per L·bar.
+            Dim h_Departure As Double = eqs.getEnthalpyDeparturePureComponent(T, P, chem, phase) * 100.0
             Dim H As Double = chem.EnthalpyFormation + h_Ideal + h_Departure
 
             Return H

@@ -886,7 +886,8 @@ Namespace calcs
                 Next
             End If
 
-            If _gasPhase IsNot Nothing AndAlso _gasPhase.IsPresent Then
+            ' In open mode the gas and oil activities are the fixed fugacities already in _constActs.
+            If _gasPhase IsNot Nothing AndAlso _gasPhase.IsPresent AndAlso _solverMode = EquilibriumSolverMode.ClosedSystem Then
                 'calculate the gas phase mole fractions and derivatives
                 Dim t2 = calcMoleFracs(ln_n, _gasPhase)
                 Dim moleFracs As Vector(Of Double) = t2.moleFracs
@@ -909,7 +910,7 @@ Namespace calcs
                 Next
             End If
 
-            If _oilPhase IsNot Nothing AndAlso _oilPhase.IsPresent Then
+            If _oilPhase IsNot Nothing AndAlso _oilPhase.IsPresent AndAlso _solverMode = EquilibriumSolverMode.ClosedSystem Then
                 Dim t2 = calcMoleFracs(ln_n, _oilPhase)
                 Dim moleFracs As Vector(Of Double) = t2.moleFracs
                 Dim dMoleFracs As Matrix(Of Double) = t2.dMoleFracs

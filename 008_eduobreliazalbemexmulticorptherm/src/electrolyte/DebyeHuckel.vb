@@ -150,11 +150,12 @@ Public Class DebyeHuckel
     ''' Reads sqrt_I, dsqrt_IdI and dIdm, so it must run after the ionic-strength loop.
     ''' </summary>
     Private Sub calc_f_gamma()
-        f_gamma = -1 * A_phi * (sqrt_I / (1 + 1.2 * sqrt_I))
+        ' The Debye-Huckel slope of ln gamma is 3·A_phi (A_phi is the osmotic slope).
+        f_gamma = -3 * A_phi * (sqrt_I / (1 + 1.2 * sqrt_I))
 
         ' d/d(sqrt I) of -A*s/(1+1.2s) is -A/(1+1.2s)^2; the bracket equals 1/(1+1.2s). The chain
         ' rule then gives df/dm = dI/dm * d(sqrt I)/dI * this factor.
-        Dim ratio_der As Double = -A_phi / (1 + 1.2 * sqrt_I) * (1 - (1.2 * sqrt_I) / (1 + 1.2 * sqrt_I))
+        Dim ratio_der As Double = -3 * A_phi / (1 + 1.2 * sqrt_I) * (1 - (1.2 * sqrt_I) / (1 + 1.2 * sqrt_I))
         df_gamma_dm = dIdm * dsqrt_IdI * ratio_der
     End Sub
     Public Overrides Function calcLnActivityAndDerivative(Temp_K As Double, P_bar As Double, phase As thermo.phase.AbstractPhase, spec As IEnumerable(Of Chemical)) As Tuple(Of Generic.Dictionary(Of Chemical, Double), Generic.Dictionary(Of Chemical, Generic.Dictionary(Of Chemical, Double)))

@@ -193,7 +193,9 @@ Namespace electrolyte
             'The following variables are needed by various functions in this object,
             'every mole fraction in the entire phase, constant values such as bond distances 
             'short range and middle range interaction parameters at current temperature and pressure
-            nSpec = species.Count
+            ' Arrays are indexed by the slots of specIndexDict, which keeps the fixed species' slots
+            ' even when the phase lacks them.
+            nSpec = specIndexDict.Count
             moleFracs = New Dictionary(Of Chemical, Double)
             ' ReDim leaves zeros, so a species with no mole fraction entry takes part with x = 0
             ' and charge 0.

@@ -205,7 +205,7 @@ End Function
         'calc moles of salts in system
         Dim salts = utils.ThermoUtilities.calcSaltMoles(aqPhase, keys)
         'normalize
-        For Each key In salts.Keys
+        For Each key In salts.Keys.ToList
             ' Dividing by the solvent mass in kg turns salt moles into salt molalities, the same
             ' basis as aqPhase.Molality.
             salts(key) /= solvent_mass

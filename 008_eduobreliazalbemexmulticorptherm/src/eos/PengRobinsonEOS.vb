@@ -696,7 +696,7 @@ Public Class PengRobinsonEOS
 
         ' This literal equals _pra times the constant in get_ab_params (0.45724 × 0.0069130 ≈
         ' 0.0031609), so a change to either constant has to be carried to the other.
-        Return -0.003160913317257199 * chem.Tc ^ 2 / chem.Pc * alpha_
+        Return 0.003160913317257199 * chem.Tc ^ 2 / chem.Pc * alpha_
     End Function
 
 

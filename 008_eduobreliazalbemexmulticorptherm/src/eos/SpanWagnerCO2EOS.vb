@@ -202,7 +202,8 @@ Public Class SpanWagnerCO2EOS
         Dim etabarbar = etabarstarstar *
                         (0.360603235428487 * bigtheta_tilde * rhobar_tilde ^ 3 +
                          (rhobar_tilde ^ 2 + rhobar_tilde ^ 8.06282737481277) / (bigtheta_tilde - 0.121550806591497))
-        Dim eta = bigtheta + Me._rho * etabar0 + etabarbar
+        ' etabarbar comes out in Pa s (mass densities), the other terms in mPa s.
+        Dim eta = bigtheta + Me._rho * etabar0 + etabarbar * 1000.0
         Return eta * 0.001
 
     End Function

@@ -79,9 +79,9 @@ Public Module ThermoUtilities
     End Function
 
     ''' <summary>
-    ''' Moles of each readable salt in the aqueous phase, pairing the ions by equivalent fractions:
-    ''' salt (c, a) gets Ec·Ea/E equivalents, Ei = |zi|·ni over the ions of the listed salts and E
-    ''' the mean of the cation and anion equivalent sums.
+    ''' Moles of each readable salt whose ions the aqueous phase holds, pairing the ions by
+    ''' equivalent fractions: salt (c, a) gets Ec·Ea/E equivalents, Ei = |zi|·ni over the ions of the
+    ''' listed salts and E the mean of the cation and anion equivalent sums.
     ''' </summary>
     Public Function calcSaltMoles(aqPhase As AqueousPhase, saltNames As IEnumerable(Of String)) As Dictionary(Of String, Double)
         Dim stoich = getSaltStoichPossibleSalts(saltNames)
@@ -106,7 +106,7 @@ Public Module ThermoUtilities
             Dim cat = kv.Value.First(Function(p) ionCharge(p.Key) > 0)
             Dim an = kv.Value.First(Function(p) ionCharge(p.Key) < 0)
             Dim saltEq = If(eTot > 0, eq(cat.Key) * eq(an.Key) / eTot, 0.0)
-            res.Add(kv.Key, saltEq / (cat.Value * ionCharge(cat.Key)))
+            If saltEq > 0 Then res.Add(kv.Key, saltEq / (cat.Value * ionCharge(cat.Key)))
         Next
         Return res
     End Function
