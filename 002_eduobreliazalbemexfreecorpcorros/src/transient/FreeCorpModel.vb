@@ -207,16 +207,16 @@ Namespace transient
             If Not getCorrosionCase() Is Nothing Then
                 ' The values are copied with calculation and notification suppressed, so no
                 ' listeners or recalculations fire while the run is being set up.
-                getParameter(NameList.TEMPERATURE).setValue(getCorrosionCase().getParameter(NameList.TEMPERATURE).getDoubleValue(), suppressCalc:=True, suppressNotify:=True)
-                getParameter(NameList.TOTAL_PRESSURE).setValue(getCorrosionCase().getParameter(NameList.TOTAL_PRESSURE).getDoubleValue(), suppressCalc:=True, suppressNotify:=True)
-                getParameter(NameList.CO2_GAS_CONTENT).setValue(getCorrosionCase().getModel(NameList.MODEL_TYPE_CHEMISTRY_MODEL).getParameter(NameList.CO2_GAS_CONTENT).getDoubleValue(), suppressCalc:=True, suppressNotify:=True)
-                getParameter(NameList.H2S_GAS_CONTENT).setValue(getCorrosionCase().getModel(NameList.MODEL_TYPE_CHEMISTRY_MODEL).getParameter(NameList.H2S_GAS_CONTENT).getDoubleValue(), suppressCalc:=True, suppressNotify:=True)
-                getParameter(NameList.WATER_SPEC_HAC).setValue(getCorrosionCase().getModel(NameList.MODEL_TYPE_CHEMISTRY_MODEL).getParameter(NameList.WATER_SPEC_HAC).getDoubleValue(), suppressCalc:=True, suppressNotify:=True)
-                getParameter(NameList.PH).setValue(getCorrosionCase().getModel(NameList.MODEL_TYPE_CHEMISTRY_MODEL).getParameter(NameList.PH).getDoubleValue(), suppressCalc:=True, suppressNotify:=True)
-                getParameter(NameList.WATER_SPEC_FE2).setValue(getCorrosionCase().getModel(NameList.MODEL_TYPE_CHEMISTRY_MODEL).getParameter(NameList.WATER_SPEC_FE2).getDoubleValue(), suppressCalc:=True, suppressNotify:=True)
-                getParameter(NameList.WATER_SPEC_NACL).setValue(getCorrosionCase().getModel(NameList.MODEL_TYPE_CHEMISTRY_MODEL).getParameter(NameList.WATER_SPEC_NACL).getDoubleValue(), suppressCalc:=True, suppressNotify:=True)
-                getParameter(NameList.SECTION_DIAMETER).setValue(getCorrosionCase().getModel(NameList.MODEL_TYPE_FLOW_MODEL).getParameter(NameList.SECTION_DIAMETER).getDoubleValue(), suppressCalc:=True, suppressNotify:=True)
-                getParameter(NameList.SUPERFICIAL_WATER_VELOCITY).setValue(getCorrosionCase().getModel(NameList.MODEL_TYPE_FLOW_MODEL).getParameter(NameList.SUPERFICIAL_WATER_VELOCITY).getDoubleValue(), suppressCalc:=True, suppressNotify:=True)
+                getParameter(NameList.TEMPERATURE).setValue(getCorrosionCase().getParameter(NameList.TEMPERATURE).getDoubleValue(), calculate:=False)
+                getParameter(NameList.TOTAL_PRESSURE).setValue(getCorrosionCase().getParameter(NameList.TOTAL_PRESSURE).getDoubleValue(), calculate:=False)
+                getParameter(NameList.CO2_GAS_CONTENT).setValue(getCorrosionCase().getModel(NameList.MODEL_TYPE_CHEMISTRY_MODEL).getParameter(NameList.CO2_GAS_CONTENT).getDoubleValue(), calculate:=False)
+                getParameter(NameList.H2S_GAS_CONTENT).setValue(getCorrosionCase().getModel(NameList.MODEL_TYPE_CHEMISTRY_MODEL).getParameter(NameList.H2S_GAS_CONTENT).getDoubleValue(), calculate:=False)
+                getParameter(NameList.WATER_SPEC_HAC).setValue(getCorrosionCase().getModel(NameList.MODEL_TYPE_CHEMISTRY_MODEL).getParameter(NameList.WATER_SPEC_HAC).getDoubleValue(), calculate:=False)
+                getParameter(NameList.PH).setValue(getCorrosionCase().getModel(NameList.MODEL_TYPE_CHEMISTRY_MODEL).getParameter(NameList.PH).getDoubleValue(), calculate:=False)
+                getParameter(NameList.WATER_SPEC_FE2).setValue(getCorrosionCase().getModel(NameList.MODEL_TYPE_CHEMISTRY_MODEL).getParameter(NameList.WATER_SPEC_FE2).getDoubleValue(), calculate:=False)
+                getParameter(NameList.WATER_SPEC_NACL).setValue(getCorrosionCase().getModel(NameList.MODEL_TYPE_CHEMISTRY_MODEL).getParameter(NameList.WATER_SPEC_NACL).getDoubleValue(), calculate:=False)
+                getParameter(NameList.SECTION_DIAMETER).setValue(getCorrosionCase().getModel(NameList.MODEL_TYPE_FLOW_MODEL).getParameter(NameList.SECTION_DIAMETER).getDoubleValue(), calculate:=False)
+                getParameter(NameList.SUPERFICIAL_WATER_VELOCITY).setValue(getCorrosionCase().getModel(NameList.MODEL_TYPE_FLOW_MODEL).getParameter(NameList.SUPERFICIAL_WATER_VELOCITY).getDoubleValue(), calculate:=False)
             End If
             Dim NaClconc As Double = getParameter(NameList.WATER_SPEC_NACL).getModelValue(Unit.PERCENT_W)
             ' These are the charge numbers by species row. Ionic strength uses them, so they must
@@ -400,7 +400,7 @@ Namespace transient
                         ' Holds one value per column of concSpecies for this species row.
                         Dim sel As Double() = New Double(concSpecies.GetLength(1) - 1) {}
                         For i As Integer = 0 To sel.Length - 1
-                            sel(i) = concSpecies(indexAll, i)
+                            sel(i) = concSpecies(If(indexAll < GlobalData.species.NX, indexAll, indexAll + 1), i)
                         Next i
                         speciesConc(indexSel) = sel
                         indexSel = indexSel + 1
@@ -421,9 +421,9 @@ Namespace transient
                     Lasty = imdiate.Corrosion_Rate
                     Dim p As New Point2D(Lastx / 60 / timeUnitFactor, Lasty)
                     Me.mCorrosionRateDiscretePoints.Add(p)
-                    getParameter(NameList.CORROSION_RATE).setValue(Lasty, suppressCalc:=True, suppressNotify:=True)
+                    getParameter(NameList.CORROSION_RATE).setValue(Lasty, calculate:=False)
                     ' Shown in hours, which matches SIMU_DURATION for the progress ratio below.
-                    getParameter(NameList.SIMU_TIME).setValue(Lastx / 3600, suppressCalc:=True, suppressNotify:=True)
+                    getParameter(NameList.SIMU_TIME).setValue(Lastx / 3600, calculate:=False)
                     count = count + 1
                     If count Mod mCurveUpdateInterval = 0 Then
                         notifySimuDataListenerToUpdate()

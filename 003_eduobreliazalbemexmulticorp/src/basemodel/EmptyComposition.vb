@@ -50,7 +50,7 @@ Partial Public Class EmptyGasLiquidFlow
 
 
     Public Overrides Function newClone(ByRef parent As AbstractModel) As AbstractModel
-        Return New EmptyGasLiquidFlow(CType(Me.getCorrosionCase(), AbstractCase))
+        Return New EmptyGasLiquidFlow(CType(If(parent, Me.getCorrosionCase()), AbstractCase))
     End Function
 End Class
 End Namespace

@@ -244,7 +244,7 @@ Namespace multiplex
             line &= "#Each line of data contains following data:" & vbCrLf
             Dim s As String = "#"
             For Each vp As VaryingParameter In mVaryingParams
-                s &= vp.BaseParam.ParamName
+                s &= vp.BaseParam.ParamName & "{" & String.Join("/", vp.getValues().Select(Function(d) d.ToString("0.##"))) & "}"
                 s &= listSeparator
             Next
 
@@ -318,7 +318,7 @@ Namespace multiplex
         Protected Overrides Function hasNextSimulation() As Boolean
             ' The loop ends after the last combination or as soon as the state is set to stop.
             ' Combinations not yet run are then left out of the output file.
-            Return combinIndex < totalCombins And mState <> SimuState.STATE_STOP
+            Return combinIndex < totalCombins And mSimuState <> SimuState.STATE_STOP
         End Function
 
         Public Overrides Sub autoCalculate()
@@ -332,6 +332,7 @@ Namespace multiplex
         Public Overrides Sub simulate()
             Trace.WriteLine(DisplayName & " is starting ...", TraceEventType.Information.ToString)
             MyBase.simulate()
+            changeSimulationState(CorrosionModel.SIMULATION_STATE.Running)
             Try
                 ' Each pass updates progress, builds and runs the point model, then saves its
                 ' line. combinIndex is increased last because the save step reads
@@ -538,7 +539,7 @@ Namespace multiplex
                     If Not cx Is Nothing Then
                         line = line & cx.getStringValue
                     Else
-                        line = CDbl(line) + CDbl(0)
+                        line = line & CDbl(0)
                     End If
                     line = line & listSeparator
 

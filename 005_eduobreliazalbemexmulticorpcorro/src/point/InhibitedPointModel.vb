@@ -198,9 +198,9 @@ Namespace point
     ' calcTHPProperties reads it.
     Dim iniPCO2 As Double = mCorrosionCase.getParameter(NameList.CO2_GAS_CONTENT).getModelValue(Unit.MOL_PERCENTAGE)
     If iniPCO2 < 0.001 Then
-     getParameter(NameList.ENVIRONMENTEPRC_TYPE).setValue(EnvironmentEPRC.RC)
+     getParameter(NameList.ENVIRONMENTEPRC_TYPE).setValue(EnvironmentEPRC.RC, False)
     Else
-     getParameter(NameList.ENVIRONMENTEPRC_TYPE).setValue(EnvironmentEPRC.EP)
+     getParameter(NameList.ENVIRONMENTEPRC_TYPE).setValue(EnvironmentEPRC.EP, False)
     End If
 
 
@@ -213,8 +213,8 @@ Namespace point
       use_flowPattern = NameList.FLOW_PATTERN_OIL_IN_WATER_SEMI_DISPERSED Or
       use_flowPattern = NameList.FLOW_PATTERN_WATER_IN_OIL_CHURN Or
       use_flowPattern = NameList.FLOW_PATTERN_WATER_IN_OIL_SEMI_DISPERSED Then
-     getParameter(NameList.OILWATERINTERMITTENT_TYPE).setValue(OilWaterIntermittentWetting.OIL)
-    Else : getParameter(NameList.OILWATERINTERMITTENT_TYPE).setValue(OilWaterIntermittentWetting.WATER)
+     getParameter(NameList.OILWATERINTERMITTENT_TYPE).setValue(OilWaterIntermittentWetting.OIL, False)
+    Else : getParameter(NameList.OILWATERINTERMITTENT_TYPE).setValue(OilWaterIntermittentWetting.WATER, False)
     End If
 
    Catch ex As Exception
@@ -227,7 +227,7 @@ Namespace point
   ''' </summary>
   Public Overrides Sub setupParamsDependency()
    For Each propVariableName As String In _inhibitorPropParamNames
-    getParameter(propVariableName).setDependingParam(NameList.TEMPERATURE)
+    CType(getParameter(propVariableName), Parameter).setDependingParam(NameList.TEMPERATURE)
    Next
   End Sub
 
@@ -569,7 +569,7 @@ Namespace point
                                  NameList.INHIBITOR_SSC, NameList.INHIBITOR_MWCC, NameList.ENVIRONMENTEPRC_EP,
                                  NameList.OILWATERINTERMITTENT_WATER, NameList.STEELFE_TYPE, NameList.INHIBITOR_KAD,
                                  NameList.INHIBITOR_DELTA, NameList.INHIBITOR_ANODIC_GIBBS_ENERGY,
-                                 NameList.INHIBITOR_CATHODIC_GIBBS_ENERGY, NameList.STEELFE_TYPE,
+                                 NameList.INHIBITOR_CATHODIC_GIBBS_ENERGY,
                                  NameList.ISOTHERM_TYPE
                                 }
    writeParamsToCaseFile(caseFileStream, paramNames)

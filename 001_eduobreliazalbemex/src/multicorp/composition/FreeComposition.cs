@@ -1,5 +1,6 @@
 using edu.obrelia.zalbemex.modeling.basemodel;
 using edu.obrelia.zalbemex.modeling.globalresources;
+using edu.obrelia.zalbemex.modeling.observer;
 using edu.obrelia.zalbemex.modeling.param;
 using Microsoft.VisualBasic.CompilerServices;
 using System;
@@ -7,7 +8,7 @@ using System;
 namespace edu.obrelia.zalbemex.multicorp.composition {
 
 	 [Serializable]
-    public class FreeComposition : CompositionModel {
+    public class FreeComposition : CompositionModel, ParameterValueChangeListener {
 
     public FreeComposition() : base() {
         this.mModelName = NameList.MODEL_NAME_FREE_COMPOSITION;

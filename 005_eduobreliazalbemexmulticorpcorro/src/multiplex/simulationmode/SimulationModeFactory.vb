@@ -11,20 +11,20 @@ Namespace multiplex.simulationmode
 		''' <summary>
 		''' Returns Object, so callers must cast to the mode type they need.
 		''' </summary>
-		Friend Shared Function getSimulationMode(ByVal mode As SimulationMode, ByVal parent As WellcorpCorrosionModel) As Object
+		Friend Shared Function getSimulationMode(ByVal mode As basemodel.MultiPlexModel.SimulationMode, ByVal parent As WellcorpCorrosionModel) As Object
 
 			Select Case mode
-				Case SimulationMode.FLOW_ONLY
+				Case basemodel.MultiPlexModel.SimulationMode.FLOW_ONLY
 					Return New FlowOnlySimulationMode(parent)
-				Case SimulationMode.LINE_RUN
+				Case basemodel.MultiPlexModel.SimulationMode.LINE_RUN
 					Return New LineRunSimulationMode(parent)
-				Case SimulationMode.KNOWN_FE2_PLUS
+				Case basemodel.MultiPlexModel.SimulationMode.KNOWN_FE2_PLUS
 					Return New KnownFe2plusLineRunSimulationMode(parent)
-				Case SimulationMode.KNOWN_FECO3_SATURATION_LEVEL
+				Case basemodel.MultiPlexModel.SimulationMode.KNOWN_FECO3_SATURATION_LEVEL
 					Return New KnownSFeCO3LineRunSimulationMode(parent)
-				Case SimulationMode.OBSERVED_MIC
+				Case basemodel.MultiPlexModel.SimulationMode.OBSERVED_MIC
 					Return New MICSimulationMode(parent)
-				Case SimulationMode.SENSITIVITY
+				Case basemodel.MultiPlexModel.SimulationMode.SENSITIVITY
 					Return New SensitivityAnalysisSimulationMode(parent)
 			End Select
 

@@ -54,7 +54,7 @@ Namespace multiplex.simulationmode
         Protected _cts As CancellationTokenSource
 
         'corrosion case
-        Protected _ccase As CorrosionCase
+        Protected _ccase As AbstractCase
 
         'row related data
         Protected _row As DataRow
@@ -132,7 +132,7 @@ Namespace multiplex.simulationmode
         ''' <param name="nextRow">The next row data for calculations that requires both current and next data pieces</param>
         ''' <remarks></remarks>
         Friend Overridable Sub simulateRow(ByRef row As DataRow, ByRef simResult As WellcorpSimulationResult, _
-                               ByRef ccase As CorrosionCase, ByRef pModel As PointModel, _
+                               ByRef ccase As AbstractCase, ByRef pModel As PointModel, _
                                ByRef cts As CancellationTokenSource, ByRef outputWriter As StreamWriter, _
                                Optional ByRef nextRow As DataRow = Nothing)
 

@@ -1,0 +1,81 @@
+Imports edu.obrelia.zalbemex.freecorp.corrosion.steadystate
+Imports edu.obrelia.zalbemex.freecorp.corrosion.transient
+Imports edu.obrelia.zalbemex.modeling.basemodel
+Imports edu.obrelia.zalbemex.modeling.globalresources
+Imports edu.obrelia.zalbemex.multicorp.basemodel
+Imports edu.obrelia.zalbemex.multicorp.composition
+Imports edu.obrelia.zalbemex.multicorp.postprocessing
+
+Namespace corrosion
+    <Collection("DataController")>
+    Public Class FreecorpTests
+
+        ''' <summary>25 °C, 1 bar CO2, pH 4, 1 m/s water in a 0.1 m pipe.</summary>
+        Private Function freecorpCase() As CorrosionTestCase
+            Dim tc As CorrosionTestCase = CorrosionSetup.newCase(AbstractCase.CorrosionType.Freecorp, New FreeComposition())
+            setValue(tc, NameList.TEMPERATURE, 25.0)
+            setValue(tc, NameList.TOTAL_PRESSURE, 1.0)
+            Dim chem As AbstractModel = tc.getModel(NameList.MODEL_TYPE_CHEMISTRY_MODEL)
+            setValue(chem, NameList.CO2_GAS_CONTENT, 1.0)
+            setValue(chem, NameList.PH, 4.0)
+            setValue(tc.getModel(NameList.MODEL_TYPE_FLOW_MODEL), NameList.SUPERFICIAL_WATER_VELOCITY, 1.0)
+            Return tc
+        End Function
+
+        Private Sub waitFor(ByVal model As CorrosionModel)
+            Dim until As Date = Now.AddMinutes(2)
+            While model.SimulationState <> CorrosionModel.SIMULATION_STATE.Finished AndAlso Now < until
+                Threading.Thread.Sleep(50)
+            End While
+            Assert.Equal(CorrosionModel.SIMULATION_STATE.Finished, model.SimulationState)
+        End Sub
+
+        <Fact>
+        Public Sub TransientRunGivesRateOverTime()
+            Dim tc As CorrosionTestCase = freecorpCase()
+            Dim result As New FreePostProcessingResult(tc)
+            Dim model As FreeCorpModel = attach(tc, New FreeCorpModel())
+            setValue(model, NameList.SIMU_DURATION, 24.0)
+            model.makeOutputOptionList()
+            model.startSimulation()
+            waitFor(model)
+
+            Dim loops As LoopResult() = result.LoopData
+            Assert.True(loops.Length > 10)
+            Dim final As Double = loops(loops.Length - 1).Corrosion_Rate
+            ' Bare steel at these conditions settles near 2.4 mm/y after the first fast steps
+            Assert.InRange(final, 2.0, 3.0)
+            Assert.NotEqual(loops(0).Corrosion_Rate, final)
+        End Sub
+
+        <Fact>
+        Public Sub SteadyStateRunGivesPotentialRateAndSweep()
+            Dim tc As CorrosionTestCase = freecorpCase()
+            setValue(tc, NameList.SIMU_TYPE, CorrosionModel.SimulationModelType.FreeCorp_Steady_State)
+            CorrosionResultManager.clearInstance()
+            Dim model As SteadyStateModel = attach(tc, New SteadyStateModel())
+            model.startSimulation()
+            waitFor(model)
+
+            ' The potential where anodic and cathodic currents balance, and 1.155 mm/y per A/m2 of it
+            Assert.InRange(model.CorrosionPotential, -0.6, -0.4)
+            Assert.InRange(model.CorrosionLimitC, 1.0, 3.0)
+            Assert.Equal(1.155 * model.CorrosionLimitC, model.getParameter(NameList.CORROSION_RATE).getDoubleValue(), 9)
+            Dim result As SteadyStateModelResult = CType(CorrosionResultManager.getInstance(), SteadyStateModelResult)
+            Dim sweep As edu.obrelia.zalbemex.util.plot.Series = result.getDataset(NameList.STEADYSTATE_OPTION_NODE_SWEEP_CURVE, 0, CorrosionResult.ANALYSIS_TYPE.PotentiodynamicSweepCurve)
+            Assert.Equal(600, sweep.getNofPoints())
+        End Sub
+
+        <Fact>
+        Public Sub FreeCompositionClearsO2WhenH2SIsGiven()
+            Dim tc As CorrosionTestCase = freecorpCase()
+            Dim chem As AbstractModel = tc.getModel(NameList.MODEL_TYPE_CHEMISTRY_MODEL)
+            setValue(chem, NameList.WATER_SPEC_O2, 5.0)
+            ' The model listens to its own gas content, as a view of the parameter would have it
+            chem.getParameter(NameList.H2S_GAS_CONTENT).registerListener(chem)
+            chem.getParameter(NameList.H2S_GAS_CONTENT).setValue(0.1, False, False)
+            Assert.Equal(0.0, chem.getParameter(NameList.WATER_SPEC_O2).getDoubleValue())
+        End Sub
+
+    End Class
+End Namespace

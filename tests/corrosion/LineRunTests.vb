@@ -1,0 +1,99 @@
+Imports edu.obrelia.zalbemex.modeling.basemodel
+Imports edu.obrelia.zalbemex.modeling.globalresources
+Imports edu.obrelia.zalbemex.multicorp.basemodel
+Imports edu.obrelia.zalbemex.multicorp.composition
+Imports edu.obrelia.zalbemex.multicorp.corrosion
+Imports edu.obrelia.zalbemex.multicorp.linetopography
+Imports edu.obrelia.zalbemex.multicorp.postprocessing
+
+Namespace corrosion
+    <Collection("DataController")>
+    Public Class LineRunTests
+
+        ''' <summary>
+        ''' A MULTICORP case on a pipeline of two sections (100 m in 2 steps at 0.1 m, then 100 m in 2
+        ''' steps at 0.2 m), with the line model as its corrosion model.
+        ''' </summary>
+        Private Function pipelineCase(ByVal mode As MultiPlexModel.SimulationMode, Optional ByVal chem As ChemistryModel = Nothing) As WellcorpCorrosionModel
+            Dim tc As CorrosionTestCase = CorrosionSetup.newCase(AbstractCase.CorrosionType.Multicorp, If(chem, New ThermoComposition()))
+            Dim line As PipeLine = attach(tc, New PipeLine())
+            For Each diameter As Double In {0.1, 0.2}
+                line.addSection()
+                Dim sec As PipeSection = line.getSection(line.getAllSections().Length - 1)
+                setValue(sec, NameList.SECTION_LENGTH, 100.0)
+                setValue(sec, NameList.PIPESECTION_NUMBER_STEP, 2.0)
+                setValue(sec, NameList.SECTION_DIAMETER, diameter)
+            Next
+            Dim result As New LineModelResult(tc)
+            Dim model As WellcorpCorrosionModel = attach(tc, New WellcorpCorrosionModel())
+            setValue(model, NameList.SIMULATION_MODE, CInt(mode))
+            setValue(model, NameList.SIMU_DURATION, 1.0)
+            Return model
+        End Function
+
+        Private Sub run(ByVal model As WellcorpCorrosionModel)
+            model.starSimulation()
+            Dim until As Date = Now.AddMinutes(3)
+            While model.SimulationState <> CorrosionModel.SIMULATION_STATE.Finished AndAlso Now < until
+                Threading.Thread.Sleep(50)
+            End While
+            Assert.Equal(CorrosionModel.SIMULATION_STATE.Finished, model.SimulationState)
+        End Sub
+
+        Private Function points(ByVal model As WellcorpCorrosionModel) As DataRow()
+            Dim rows As DataRow() = model.PointsTable.Rows.Cast(Of DataRow).ToArray()
+            Assert.Equal(5, rows.Length)
+            For Each row As DataRow In rows
+                Assert.Equal(CInt(WellcorpCorrosionModel.PointStatus.Calculated), CInt(row(NameList.SIMULATION_POINT_STATUS)))
+            Next
+            Return rows
+        End Function
+
+        <Fact>
+        Public Sub KnownFe2RunKeepsFe2AndRatesFollowTheSections()
+            Dim model As WellcorpCorrosionModel = pipelineCase(MultiPlexModel.SimulationMode.KNOWN_FE2, New CompositionModel())
+            run(model)
+            Dim rows As DataRow() = points(model)
+            ' The wider second section has the lower wall shear stress and corrosion rate
+            Assert.True(CDbl(rows(4)(NameList.SINGLE_WALL_SHEAR)) < CDbl(rows(0)(NameList.SINGLE_WALL_SHEAR)))
+            Assert.True(CDbl(rows(4)(NameList.CORROSION_RATE)) < CDbl(rows(0)(NameList.CORROSION_RATE)))
+            Assert.True(CDbl(rows(4)(NameList.CORROSION_RATE)) > 0)
+            Assert.Equal(CDbl(rows(0)(NameList.WATER_SPEC_FE2)), CDbl(rows(4)(NameList.WATER_SPEC_FE2)))
+        End Sub
+
+        <Fact>
+        Public Sub KnownFeCO3SaturationIsReachedAtEveryPoint()
+            Dim model As WellcorpCorrosionModel = pipelineCase(MultiPlexModel.SimulationMode.KNOWN_FECO3_SATURATION_LEVEL, New CompositionModel())
+            setValue(model, NameList.KNOWN_FECO3_SATURATION, 2.0)
+            run(model)
+            For Each row As DataRow In points(model)
+                Assert.Equal(2.0, CDbl(row(NameList.FECO3_SATURATION_LEVEL)), 6)
+                ' The Fe2+ the search found is far above the 1 ppm given
+                Assert.True(CDbl(row(NameList.WATER_SPEC_FE2)) > 1.0)
+            Next
+        End Sub
+
+        <Fact>
+        Public Sub MICRunShowsWallShearAndGivesRates()
+            Dim model As WellcorpCorrosionModel = pipelineCase(MultiPlexModel.SimulationMode.OBSERVED_MIC, New CompositionModel())
+            run(model)
+            For Each row As DataRow In points(model)
+                Assert.True(CDbl(row(NameList.CORROSION_RATE)) > 0)
+            Next
+            Dim table As DataTable = model.PointsTable
+            Assert.True(CType(table.Columns(NameList.SINGLE_WALL_SHEAR), edu.obrelia.zalbemex.modeling.helper.AbstractParameterDataColumn).IsVisible)
+            Assert.False(CType(table.Columns(NameList.WATER_SPEC_FE2), edu.obrelia.zalbemex.modeling.helper.AbstractParameterDataColumn).IsVisible)
+        End Sub
+
+        <Fact>
+        Public Sub FlowOnlyRunLeavesTheCorrosionRateOut()
+            Dim model As WellcorpCorrosionModel = pipelineCase(MultiPlexModel.SimulationMode.FLOW_ONLY, New CompositionModel())
+            run(model)
+            For Each row As DataRow In points(model)
+                Assert.True(IsDBNull(row(NameList.CORROSION_RATE)))
+                Assert.True(CDbl(row(NameList.SINGLE_WALL_SHEAR)) > 0)
+            Next
+        End Sub
+
+    End Class
+End Namespace
