@@ -95,6 +95,53 @@ Namespace corrosion
         End Sub
 
         <Fact>
+        Public Sub BatchRunOverOdbcMapsColumnsToTheCase()
+            Dim folder As String = Path.Combine(ModelingSetup.Folder, "odbc-batch")
+            Directory.CreateDirectory(folder)
+            ' A user DSN on unixODBC's SQLite driver, as the machine's administrator would set it up.
+            File.WriteAllText(Path.Combine(folder, "odbc.ini"), "[McBatch]" & vbLf & "Driver=SQLite3" & vbLf & "Database=" & Path.Combine(folder, "records.db") & vbLf)
+            Environment.SetEnvironmentVariable("ODBCINI", Path.Combine(folder, "odbc.ini"))
+            Using db As New System.Data.Odbc.OdbcConnection("Dsn=McBatch")
+                db.Open()
+                Dim cmd = db.CreateCommand()
+                cmd.CommandText = "CREATE TABLE IF NOT EXISTS records (T REAL)"
+                cmd.ExecuteNonQuery()
+                cmd.CommandText = "DELETE FROM records"
+                cmd.ExecuteNonQuery()
+                cmd.CommandText = "INSERT INTO records VALUES (?)"
+                Dim p = cmd.Parameters.Add("t", System.Data.Odbc.OdbcType.Double)
+                For Each t As Double In {30.0, 70.0}
+                    p.Value = t
+                    cmd.ExecuteNonQuery()
+                Next
+            End Using
+            Dim tc As CorrosionTestCase = multicorpCase()
+            Dim model As BatchModel = attach(tc, New BatchModel())
+            setValue(model, NameList.SIMU_DURATION, 2.0)
+            model.listenToPrerequisiteModels()
+            model.getParameter(NameList.CONNECTION_TYPE).setValue("ODBC-General", False)
+            model.getParameter("Corrosion").setValue(1)
+            model.getParameter(NameList.CONNECTION_STRING).setValue("Dsn=McBatch;query=SELECT T FROM records ORDER BY T")
+            Dim until As Date = Now.AddMinutes(1)
+            While Not model.getDataSet().Tables(0).Columns.Contains("T") AndAlso Now < until
+                Threading.Thread.Sleep(50)
+            End While
+            ' Column T holds the case's temperature in °C
+            Dim map As VaryingParameter = model.getVaryingParameters().Find(Function(vp) vp.ParamName = NameList.TEMPERATURE)
+            map.setValue(New Object() {"T", edu.obrelia.zalbemex.util.units.Unit.CELSIUS.getName(), "", False}, True, True, False)
+            model.selectOutputOption(NameList.CORROSION_RATE)
+            Dim result As New BatchModelResult(tc)
+            result.listenToPrerequisiteModels()
+            run(model)
+
+            Dim data As String() = File.ReadAllLines(outputFile(tc)).Where(Function(l) Not l.StartsWith("#") AndAlso l <> "en-US").ToArray()
+            Assert.Equal(2, data.Length)
+            Dim rates As Double() = data.Select(Function(l) Double.Parse(l.Split(","c).Last(), Globalization.CultureInfo.InvariantCulture)).ToArray()
+            Assert.True(rates(0) > 0)
+            Assert.True(rates(1) > rates(0))
+        End Sub
+
+        <Fact>
         Public Sub ParametricLineKeepsAFieldForAnOutputTheCaseLacks()
             Dim tc As CorrosionTestCase = multicorpCase()
             Dim model As ParametricModel = attach(tc, New ParametricModel())
