@@ -306,6 +306,8 @@ Public Class ExtendedDataTable : Inherits DataTable
                 Dim dColumn As AbstractParameterDataColumn = TryCast(col, AbstractParameterDataColumn)
                 If Not dColumn Is Nothing Then
                     Dim newColumn As AbstractParameterDataColumn = dColumn.Clone()
+                    ' The column may be named apart from its parameter; the rows are copied by name.
+                    newColumn.ColumnName = dColumn.ColumnName
                     dTable.Columns.Add(newColumn)
                 Else
                     Dim newColumn As New DataColumn
