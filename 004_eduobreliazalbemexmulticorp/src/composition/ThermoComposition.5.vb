@@ -220,6 +220,9 @@ Namespace composition
                     failed = True
                     Trace.WriteLine("Equilibrium calculation failed: " & ex.Message, TraceEventType.Error.ToString)
                 End Try
+                ' The equilibrated water is present: the density, and so the molarities, of a
+                ' phase that is not are NaN.
+                _fluid.AqPhase.IsPresent = True
                 handleAqueousPhaseCalculationResults(failed)
 
                 If getParameter(NameList.PVT_MODEL).getIntegerValue() = Array.IndexOf(NameList.PVT_MODEL_OPTIONS, NameList.COMPOSITIONAL_MODEL) Then

@@ -8,6 +8,8 @@ Public Class Messages
     Public Const TRACE_MODEL_CALCULATION_DONE As String = "Calculation of {0} done."
     Public Const ERR_MODEL_INVALID As String = "Error: the inputs of {0} are not valid."
     Public Const ERR_FAILED_TO_COLLECT_DATA As String = "Error: failed to collect the simulation data. "
+    Public Const ERR_FAILED_TO_CREATE_CORROSIONCASE As String = "Error: failed to create the corrosion case."
+    Public Const ERR_CHANGE_FLOW_TYPE As String = " Failed to change the flow type to {0}."
     Public Const ERR_INVALID_CALCULATION_INTERVAL As String = "Error: the calculation interval of section {0} ({1}) is not valid."
     Public Const ERR_WATER_CHEMISTRY_CAL As String = "Error in the water chemistry calculation."
     Public Const ERR_TLC_WATER_CHEMISTRY_CAL As String = "Error in the top-of-line water chemistry calculation. "

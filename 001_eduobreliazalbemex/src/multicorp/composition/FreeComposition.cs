@@ -16,7 +16,7 @@ namespace edu.obrelia.zalbemex.multicorp.composition {
 
     public void onParamValueChanged(ref AbstractParameter sender) {
 
-      Parameter obj = (Parameter)sender;
+      AbstractParameter obj = sender;
       string paramName = obj.ParamName;
 
       if (Operators.CompareString(paramName, NameList.H2S_GAS_CONTENT, false) == 0)

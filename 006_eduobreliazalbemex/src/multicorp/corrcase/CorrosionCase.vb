@@ -280,7 +280,7 @@ Public Class CorrosionCase
                     ' shows them as "Point Geometry". The well model then drives the flow model as
                     ' a listener.
                     If flowModel.ModelName = MODEL_NAME_THERMO_FLOW And
-                    GEOM_TYPE_OPTIONS(getParameter(NameList.GEOMETRY_TYPE).getIntegerValue) = WELL Then
+                    GEOM_TYPE_OPTIONS(getParameter(NameList.GEOMETRY_TYPE).getIntegerValue) = NameList.WELL Then
                         getModel(MODEL_TYPE_FLOW_MODEL).getParamGroup(GEOMETRY_COLUMN).importParamGroups(getModel(MODEL_TYPE_PIPELINE), "Pipe Properties")
                         getModel(MODEL_TYPE_FLOW_MODEL).getParamGroup("Pipe Properties").DisplayOrder = 1
                         getModel(MODEL_TYPE_FLOW_MODEL).getParamGroup("Pipe Properties").DisplayName = "Point Geometry"
@@ -818,6 +818,9 @@ Public Class CorrosionCase
 
     Shared Function getModules() As List(Of String)
         Dim list As List(Of String) = New List(Of String)
+        For Each m As KeyValuePair(Of String, String) In ProtoManager.getProtoManager().getModules()
+            list.Add(m.Key & " " & m.Value)
+        Next
         Return list
     End Function
 
@@ -914,20 +917,23 @@ Public Class CorrosionCase
             End If
 
             '   Flow-Model
-            Dim flowFactory As FlowFactory = AbstractModelFactory.getFactory(AbstractModelFactory.AbstractModels.FLOW)
-            flowFactory.createModel(Me, getParameter(NameList.FLOW_TYPE).getIntegerValue)
-            getModel(MODEL_TYPE_FLOW_MODEL).importParamGroups(getModel(MODEL_TYPE_PIPELINE), "Pipe Properties")
-            getModel(MODEL_TYPE_FLOW_MODEL).getParamGroup("Pipe Properties").DisplayOrder = 0
-            getModel(MODEL_TYPE_FLOW_MODEL).getParamGroup("Pipe Properties").DisplayOrder = 1
+            ' No flow type selected --> no flow model, as in onFlowTypeChanged.
+            If getParameter(NameList.FLOW_TYPE).getIntegerValue <> 0 Then
+                Dim flowFactory As FlowFactory = AbstractModelFactory.getFactory(AbstractModelFactory.AbstractModels.FLOW)
+                flowFactory.createModel(Me, getParameter(NameList.FLOW_TYPE).getIntegerValue)
+                getModel(MODEL_TYPE_FLOW_MODEL).importParamGroups(getModel(MODEL_TYPE_PIPELINE), "Pipe Properties")
+                getModel(MODEL_TYPE_FLOW_MODEL).getParamGroup("Pipe Properties").DisplayOrder = 0
+                getModel(MODEL_TYPE_FLOW_MODEL).getParamGroup("Pipe Properties").DisplayOrder = 1
 
-            getParameter(NameList.TEMPERATURE).registerListener(getModel(MODEL_TYPE_FLOW_MODEL))
-            getParameter(NameList.TOTAL_PRESSURE).registerListener(getModel(MODEL_TYPE_FLOW_MODEL))
+                getParameter(NameList.TEMPERATURE).registerListener(getModel(MODEL_TYPE_FLOW_MODEL))
+                getParameter(NameList.TOTAL_PRESSURE).registerListener(getModel(MODEL_TYPE_FLOW_MODEL))
 
-            getModel(MODEL_TYPE_CHEMISTRY_MODEL).getParameter(NameList.SHOW_LESS).registerListener(getModel(MODEL_TYPE_CHEMISTRY_MODEL))
+                getModel(MODEL_TYPE_CHEMISTRY_MODEL).getParameter(NameList.SHOW_LESS).registerListener(getModel(MODEL_TYPE_CHEMISTRY_MODEL))
 
-            getModel(MODEL_TYPE_FLOW_MODEL).getParameter(NameList.SUPERFICIAL_WATER_VELOCITY).registerListener(getModel(MODEL_TYPE_FLOW_MODEL))
-            getModel(MODEL_TYPE_FLOW_MODEL).getParameter(NameList.SECTION_DIAMETER).registerListener(getModel(MODEL_TYPE_FLOW_MODEL))
-            getModel(MODEL_TYPE_FLOW_MODEL).getParameter(NameList.SHOW_LESS).registerListener(getModel(MODEL_TYPE_FLOW_MODEL))
+                getModel(MODEL_TYPE_FLOW_MODEL).getParameter(NameList.SUPERFICIAL_WATER_VELOCITY).registerListener(getModel(MODEL_TYPE_FLOW_MODEL))
+                getModel(MODEL_TYPE_FLOW_MODEL).getParameter(NameList.SECTION_DIAMETER).registerListener(getModel(MODEL_TYPE_FLOW_MODEL))
+                getModel(MODEL_TYPE_FLOW_MODEL).getParameter(NameList.SHOW_LESS).registerListener(getModel(MODEL_TYPE_FLOW_MODEL))
+            End If
             If getModel(MODEL_TYPE_FLOW_MODEL) IsNot Nothing Then
                 getModel(MODEL_TYPE_FLOW_MODEL).readInputValue(inputDoc)
             End If

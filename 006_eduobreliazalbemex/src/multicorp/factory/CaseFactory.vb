@@ -89,6 +89,17 @@ Public Class CaseFactory
             End If
         Next
 
+        ' The other types the factories build are offered after the defaults above: point
+        ' geometry, water flow (the edition allows no other flow), FREECORP corrosion, and the
+        ' steady-state, transient, batch and inhibited simulations.
+        geomParam.setOptionEnabled(AbstractCase.GeometryType.Point, True)
+        flowTypeParam.setOptionEnabled(FlowModel.FlowType.Water_Flow, True)
+        corrosionTypeParam.setOptionEnabled(AbstractCase.CorrosionType.Freecorp, True)
+        For Each t As CorrosionModel.SimulationModelType In {CorrosionModel.SimulationModelType.FreecorpSteadyState, CorrosionModel.SimulationModelType.FreecorpMode,
+                                                            CorrosionModel.SimulationModelType.Batch, CorrosionModel.SimulationModelType.InhibitedPoint}
+            simuTpeParam.setOptionEnabled(t, True)
+        Next
+
         Call DataController.setCorrosionCase(CType(m, AggregateModel))
 
         m.performPostInitializationTasks()
@@ -259,7 +270,7 @@ Public Class CaseFactory
                     </ParamGroup>)
             End If
 
-            Dim pipeProps As XElement = col1Group.Descendants(XName.Get("ParamGroup", "")).Where(Function(pp) pp.@name = "Pipe Properties").FirstOrDefault()
+            Dim pipeProps As XElement = If(col1Group Is Nothing, Nothing, col1Group.Descendants(XName.Get("ParamGroup", "")).Where(Function(pp) pp.@name = "Pipe Properties").FirstOrDefault())
             If pipeProps IsNot Nothing Then
                 ' These two parameters were already copied into "Length and Inclination" above,
                 ' and removing them here keeps them from appearing twice. Removing them before
@@ -370,7 +381,9 @@ Public Class CaseFactory
                 If oldPHParam IsNot Nothing Then
                     Dim newPHParam = newXML.Descendants(XName.Get("Parameter", "")).Where(Function(p) p.@name = "Alkalinity").FirstOrDefault()
                     ' This shared molecular weight is set for HCO3- before the conversion and
-                    ' stays set after this method returns.
+                    ' stays set after this method returns. The species table is built first: no
+                    ' water species may have been made yet.
+                    WaterSpecs.setupFactorsTable()
                     MolPerLiter.molecular_weight = WaterSpecs.molecular_weight(oldPHParam.@name)
                     ' Alkalinity keeps its own value when it is larger than the converted HCO3-
                     ' concentration.

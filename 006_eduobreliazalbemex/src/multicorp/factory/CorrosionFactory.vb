@@ -33,8 +33,8 @@ Namespace multicorp.factory
             Dim model As CorrosionModel =
                     genSimulationModelByType(corrosionCase, simulationType, corrosionType)
             ' Prerequisite listening is done here for every mode. Callers that use the public make
-            ' methods directly do not get this step.
-            model.listenToPrerequisiteModels()
+            ' methods directly do not get this step. A combination with no model gives Nothing.
+            If model IsNot Nothing Then model.listenToPrerequisiteModels()
 
             Return model
         End Function
@@ -196,7 +196,8 @@ Namespace multicorp.factory
         ''' <param name="model">the main corrosion model, containing these params</param>
         ''' <returns>the modified corrosion model</returns>
         Private Function manageCorrosionAllowance(ByVal model As CorrosionModel) As CorrosionModel
-
+            ' An unsupported corrosion type leaves the make methods with no model.
+            If model Is Nothing Then Return Nothing
             ' Each parameter is checked first because not every model defines all of them. Missing
             ' ones are skipped.
             If (model.getParameter(NameList.INHIBITOR_AVAILABILITY) IsNot Nothing) Then
@@ -259,9 +260,11 @@ Namespace multicorp.factory
                 Case CorrosionModel.SimulationModelType.Parametric
                     cm = ProtoManager.getProtoManager().getModel(NameList.MODEL_NAME_PARAMETRIC_MODEL)
                     cm.setCorrosionCase(cc)
-                    ' The parametric model is registered with its parameters and gets no default
-                    ' outputs and no allowance hiding.
+                    ' The parametric model is registered with its parameters and gets no allowance
+                    ' hiding. Its output list is built here, so that a loaded case's chosen outputs
+                    ' find their items.
                     cm.registerModelToParams()
+                    cm.makeOutputOptionList()
                     Return cm
 
                 Case CorrosionModel.SimulationModelType.PipelineMode

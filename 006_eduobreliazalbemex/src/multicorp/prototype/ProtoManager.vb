@@ -55,9 +55,8 @@ Namespace multicorp.prototype
              Reflection.Assembly.GetExecutingAssembly().GetName().Version.Minor.ToString() + "." + _
              Reflection.Assembly.GetExecutingAssembly().GetName().Version.Revision.ToString())
 
-            ' If the PRELOAD_MODELS setting is missing, preload stays 0 and nothing is preloaded,
-            ' but getModel still loads prototypes on demand. With any value other than 0, getModel
-            ' only returns prototypes that were added through addPrototype.
+            ' If the PRELOAD_MODELS setting is missing, preload stays 0 and nothing is preloaded.
+            ' Whatever the value, getModel loads a missing prototype on demand.
             Dim pre As OptionParameter = DataController.getAllSettings().getParameter(NameList.PRELOAD_MODELS)
             If Not pre Is Nothing Then
                 preload = pre.CurrentOption
@@ -123,18 +122,17 @@ Namespace multicorp.prototype
         End Sub
 
         Public Function getModel(ByVal modelName As String) As AbstractModel
-            ' With preload 0, a missing prototype is loaded and cached on first request. A load
-            ' that fails is retried on every call, because nothing is stored.
-            If (Not prototypes.ContainsKey(modelName)) And (preload = 0) Then
+            ' A missing prototype is loaded and cached on first request. A load that fails is
+            ' retried on every call, because nothing is stored.
+            If Not prototypes.ContainsKey(modelName) Then
                 'cach model
                 addPrototype(modelName)
             End If
 
 
             If prototypes.ContainsKey(modelName) Then
-                ' The CorrosionCase prototype itself is handed out and removed from the cache.
-                ' With preload 0 the next request loads a fresh one; with any other setting the
-                ' next request returns Nothing.
+                ' The CorrosionCase prototype itself is handed out and removed from the cache, so
+                ' the next request loads a fresh one.
                 If modelName = "CorrosionCase" Then
                     'singleton need clone prototype to get new prototype.
                     Dim model As CorrosionCase = prototypes(modelName)
@@ -146,7 +144,6 @@ Namespace multicorp.prototype
                 End If
             End If
 
-            'if preload=1, all possible prototypes has been loaded, no nothing.
             Return Nothing
 
         End Function
@@ -183,6 +180,13 @@ Namespace multicorp.prototype
                 Trace.WriteLine("Model " + modelName + "[assembly=" + assemblyName + ", class=" + classPath + "]" + " was failed invoked by reflection, instead invoked by name", TraceEventType.Information.ToString())
             End Try
             Return model
+        End Function
+
+        ''' <summary>
+        ''' The modules whose models were made: assembly name and its version.
+        ''' </summary>
+        Public Shared Function getModules() As Dictionary(Of String, String)
+            Return modules
         End Function
 
         Private Function getModelByName(ByVal modelname As String) As AbstractModel

@@ -1,0 +1,177 @@
+Imports System.Globalization
+Imports System.Xml.Linq
+Imports edu.obrelia.zalbemex.modeling.controller
+Imports edu.obrelia.zalbemex.modeling.globalresources
+Imports edu.obrelia.zalbemex.modeling.param
+Imports edu.obrelia.zalbemex.multicorp.basemodel
+Imports edu.obrelia.zalbemex.multicorp.corrcase
+Imports edu.obrelia.zalbemex.multicorp.factory
+Imports Excel = Microsoft.Office.Interop.Excel
+
+Namespace program
+    ''' <summary>
+    ''' The program's jobs behind its licence check: cases made, loaded and saved through the
+    ''' factories, and the example cases (examples/ at the project's root) run by the runner.
+    ''' </summary>
+    <Collection("DataController")>
+    Public Class ProgramTests
+        Public Sub New()
+            ModelingSetup.init()
+        End Sub
+
+        ''' <summary>The project's root: the folder above the tests that holds examples/.</summary>
+        Private Shared Function root() As String
+            Dim dir As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+            Do Until Directory.Exists(Path.Combine(dir.FullName, "examples"))
+                dir = dir.Parent
+            Loop
+            Return dir.FullName
+        End Function
+
+        Private Shared Function load(ByVal file As String) As CorrosionCase
+            Return CType(CaseFactory.getCaseFactory().createModel(Path.GetFileName(file), Path.GetDirectoryName(file) & Path.DirectorySeparatorChar), CorrosionCase)
+        End Function
+
+        ''' <summary>
+        ''' Runs the runner from the project's root, as the README does, on an example case; the lines
+        ''' of its output file.
+        ''' </summary>
+        Private Shared Function run(ByVal caseFile As String, ByVal mode As String, ParamArray more As String()) As String()
+            Dim output As String = Path.Combine(ModelingSetup.Folder, Guid.NewGuid().ToString() & ".out")
+            Dim cwd As String = Environment.CurrentDirectory
+            Environment.CurrentDirectory = root()
+            Try
+                Assert.Equal(0, MulticorpRunner.run({"-f", "examples/" & caseFile, "-o", output, "-m", mode}.Concat(more).ToArray()))
+            Finally
+                Environment.CurrentDirectory = cwd
+            End Try
+            Return File.ReadAllLines(output)
+        End Function
+
+        ''' <summary>The data lines of a sweep's or line's output: those after its "#" header.</summary>
+        Private Shared Function dataLines(ByVal lines As String()) As String()()
+            Return lines.Skip(Array.FindLastIndex(lines, Function(l) l.StartsWith("#")) + 1).Select(Function(l) l.Split(","c)).ToArray()
+        End Function
+
+        Private Shared Function number(ByVal text As String) As Double
+            Return Double.Parse(text, CultureInfo.InvariantCulture)
+        End Function
+
+        <Fact>
+        Public Sub ANewCaseBuildsItsModelsThroughTheOptionHandlers()
+            Dim cc As AbstractCase = CType(CaseFactory.getCaseFactory().createModel(), AbstractCase)
+            Assert.Same(cc, DataController.getCorrosionCase())
+            Assert.NotNull(cc.getModel(NameList.MODEL_TYPE_PIPELINE))
+            Assert.Null(cc.getModel(NameList.MODEL_TYPE_CHEMISTRY_MODEL))
+            For Each opt In {NameList.FLOW_TYPE, NameList.CORROSION_TYPE, NameList.SIMU_TYPE}.Zip(
+                {CInt(FlowModel.FlowType.Water_Flow), CInt(AbstractCase.CorrosionType.Freecorp), CInt(CorrosionModel.SimulationModelType.FreecorpMode)}, Function(n, v) Tuple.Create(n, v))
+                cc.getParameter(opt.Item1).setValue(opt.Item2)
+                Assert.Equal(opt.Item2, cc.getParameter(opt.Item1).getIntegerValue())
+            Next
+            Assert.Equal(NameList.MODEL_NAME_FREE_COMPOSITION, cc.getModel(NameList.MODEL_TYPE_CHEMISTRY_MODEL).ModelName)
+            Assert.IsAssignableFrom(Of FlowModel)(cc.getModel(NameList.MODEL_TYPE_FLOW_MODEL))
+            Assert.Equal(NameList.MODEL_NAME_FREECORP, cc.getModel(NameList.MODEL_TYPE_CORROSION_MODEL).ModelName)
+        End Sub
+
+        <Fact>
+        Public Sub AnOlderCaseFileIsUpgradedWhenLoaded()
+            Dim cc = load(Path.Combine(root(), "examples", "multicorp_5_1.mcinput"))
+            ' 5.6.0 sets the corrosion type, 5.3.3 renames the flow and corrosion models and turns
+            ' 200 ppm HCO3- into alkalinity.
+            Assert.Equal(NameList.BLC_CORROSION, cc.getParameter(NameList.CORROSION_TYPE).getStringValue())
+            Assert.Equal(2.0, cc.getModel(NameList.MODEL_TYPE_FLOW_MODEL).getParameter(NameList.SUPERFICIAL_WATER_VELOCITY).getDoubleValue(), 9)
+            Assert.Equal(48.0, cc.getModel(NameList.MODEL_TYPE_CORROSION_MODEL).getParameter(NameList.SIMU_DURATION).getDoubleValue(), 9)
+            Assert.Equal(0.2 / 61.0, cc.getModel(NameList.MODEL_TYPE_CHEMISTRY_MODEL).getParameter(NameList.ALKALINITY).getDoubleValue(), 4)
+        End Sub
+
+        <Fact>
+        Public Sub ACaseIsSavedAndLoadedBackFromItsArchive()
+            Dim cc = load(Path.Combine(root(), "examples", "multicorp_point.mcinput"))
+            cc.getParameter(NameList.TEMPERATURE).setValue(45.0)
+            Dim dir As String = Path.Combine(ModelingSetup.Folder, Guid.NewGuid().ToString()) & Path.DirectorySeparatorChar
+            cc.fileManager.setFileStructure("saved", dir)
+            cc.fileManager.createDirectory()
+            cc.save(False, False, False)
+            cc.generateCaseFile(cc.fileManager.getCaseFileFullPath())
+            Assert.Contains(File.ReadAllLines(cc.fileManager.getCaseFileFullPath()), Function(l) l.Contains("45"))
+
+            Dim back = load(dir & "saved" & NameList.MULTICORP_ARCHIVE_FILE_EXT)
+            Assert.Equal(45.0, back.getParameter(NameList.TEMPERATURE).getDoubleValue(), 9)
+            Assert.Equal(NameList.MODEL_NAME_MULTICORP, back.getModel(NameList.MODEL_TYPE_CORROSION_MODEL).ModelName)
+            Assert.StartsWith("eduobreliazalbemex", back.createXElement().Attribute("version").Value)
+        End Sub
+
+        <Fact>
+        Public Sub AFileOfThisVersionIsNotUpgradedWhenLoaded()
+            ' The 5.6.0 step would give a case saved with no corrosion type the first one.
+            Dim cc As AbstractCase = CType(CaseFactory.getCaseFactory().createModel(), AbstractCase)
+            cc.getParameter(NameList.FLOW_TYPE).setValue(CInt(FlowModel.FlowType.Water_Flow))
+            cc.getParameter(NameList.CORROSION_TYPE).setValue(0)
+            Dim file As String = Path.Combine(ModelingSetup.Folder, Guid.NewGuid().ToString() & ".mcinput")
+            CType(cc, CorrosionCase).createContentForXMLFile(cc.generateInputXMLDoc()).Save(file)
+            Assert.Equal(NameList.TO_SELECT, load(file).getParameter(NameList.CORROSION_TYPE).getStringValue())
+        End Sub
+
+        <Fact>
+        Public Sub ACaseWithNoFlowTypeLoadsWithoutAFlowModel()
+            Dim doc As XDocument = XDocument.Load(Path.Combine(root(), "examples", "multicorp_point.mcinput"))
+            doc.Descendants("Parameter").First(Function(p) p.@name = NameList.FLOW_TYPE).@currentSelection = "0"
+            Dim file As String = Path.Combine(ModelingSetup.Folder, Guid.NewGuid().ToString() & ".mcinput")
+            doc.Save(file)
+            Dim cc = load(file)
+            Assert.Null(cc.getModel(NameList.MODEL_TYPE_FLOW_MODEL))
+            Assert.NotNull(cc.getModel(NameList.MODEL_TYPE_CORROSION_MODEL))
+        End Sub
+
+        <Theory>
+        <InlineData("multicorp_point.mcinput")>
+        <InlineData("freecorp_point.mcinput")>
+        <InlineData("steady_state.mcinput")>
+        <InlineData("inhibited_point.mcinput")>
+        Public Sub ASingleRunWritesTheRateOfItsCase(ByVal caseFile As String)
+            Dim lines = run(caseFile, "singlerun")
+            ' The engine's output file (its last loop), or the model's output parameters.
+            Dim lastLoop As Integer = Array.FindLastIndex(lines, Function(l) l.StartsWith("#Loop"))
+            Dim rate As Double = number(If(lastLoop >= 0, lines(lastLoop + 1), lines.First(Function(l) l.StartsWith(NameList.CORROSION_RATE & ","))).Split(","c)(1))
+            Assert.InRange(rate, 0.01, 20.0)
+        End Sub
+
+        <Fact>
+        Public Sub AParametricSweepInTwoBatchesWritesALinePerCombination()
+            Dim lines = run("parametric.mcinput", "parametric", "-b", "2")
+            Assert.EndsWith(NameList.CORROSION_RATE, lines.Last(Function(l) l.StartsWith("#")))
+            Dim rows = dataLines(lines)
+            Assert.Equal({"30,2", "30,4", "50,2", "50,4"}, rows.Select(Function(r) r(0) & "," & r(1)).OrderBy(Function(s) s).ToArray())
+            Assert.All(rows, Sub(r) Assert.InRange(number(r(2)), 0.01, 20.0))
+            ' The rate follows the temperature of the combination.
+            Assert.NotEqual(number(rows.First(Function(r) r(0) = "30")(2)), number(rows.First(Function(r) r(0) = "50")(2)))
+        End Sub
+
+        <Fact>
+        Public Sub ABatchRunWritesALinePerCaseOfTheFolder()
+            Dim rows = dataLines(run("batch/batch.mcinput", "batch"))
+            Assert.Equal({"point_40C.mcinput", "point_70C.mcinput"}, rows.Select(Function(r) r(1)).OrderBy(Function(s) s).ToArray())
+        End Sub
+
+        <Fact>
+        Public Sub ALineRunWritesALinePerPointOfThePipeline()
+            Dim rows = dataLines(run("pipeline.mcinput", "linerun"))
+            Assert.Equal(11, rows.Length)
+            Assert.All(rows, Sub(r) Assert.InRange(number(r(3)), 0.01, 20.0))
+        End Sub
+
+        <Fact>
+        Public Sub TheExcelReportOfACaseListsItsModels()
+            Dim cc = load(Path.Combine(root(), "examples", "multicorp_point.mcinput"))
+            Dim book As Excel.Workbook = New Excel.Application().Workbooks.Add()
+            cc.fileManager.ExcelBook = book
+            cc.writeInExcel(book.Sheets(1), 1, 1)
+            Dim report As String = Path.Combine(ModelingSetup.Folder, Guid.NewGuid().ToString() & ".txt")
+            book.SaveAs(report)
+            Dim text As String = File.ReadAllText(report)
+            Assert.Contains(NameList.Application.Name & " Report", text)
+            Assert.Contains(vbTab & NameList.TEMPERATURE & vbTab, text)
+            Assert.Contains(NameList.MODEL_NAME_THERMOCOMPOSITION, text)
+        End Sub
+    End Class
+End Namespace
