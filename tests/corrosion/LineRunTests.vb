@@ -40,6 +40,60 @@ Namespace corrosion
             Assert.Equal(CorrosionModel.SIMULATION_STATE.Finished, model.SimulationState)
         End Sub
 
+        <Fact>
+        Public Sub LineRunCarriesFe2AlongThePipeline()
+            Dim model As WellcorpCorrosionModel = pipelineCase(MultiPlexModel.SimulationMode.LINE_RUN)
+            ' 100 m3/d of water
+            setValue(model.getCorrosionCase().getModel(NameList.MODEL_TYPE_CHEMISTRY_MODEL), NameList.WATER_PRODUCTION_RATE, 100.0)
+            run(model)
+
+            Dim rows As DataRow() = model.PointsTable.Rows.Cast(Of DataRow).ToArray()
+            Assert.Equal(5, rows.Length)
+            For Each row As DataRow In rows
+                Assert.Equal(CInt(WellcorpCorrosionModel.PointStatus.Calculated), CInt(row(NameList.SIMULATION_POINT_STATUS)))
+                Assert.True(CDbl(row(NameList.CORROSION_RATE)) > 0)
+            Next
+            ' Iron released by corrosion upstream reaches each later point
+            For i As Integer = 1 To rows.Length - 1
+                Assert.True(CDbl(rows(i)(NameList.WATER_SPEC_FE2)) > CDbl(rows(i - 1)(NameList.WATER_SPEC_FE2)))
+            Next
+            ' One output line per point, read back by the case's line result
+            Dim result As LineModelResult = model.getCorrosionCase().getModel(NameList.MODEL_TYPE_CORROSION_RESULT)
+            Assert.True(result.hasData())
+            Assert.Equal(5, result.getNumData())
+        End Sub
+
+        <Fact>
+        Public Sub WellRunGoesUpTheTubingPointByPoint()
+            Dim tc As CorrosionTestCase = CorrosionSetup.newCase(AbstractCase.CorrosionType.Multicorp, New ThermoComposition())
+            attach(tc, New PipeLine()).addSection()
+            Dim well As Well = attach(tc, New Well())
+            well.PauseAutoCalc = True
+            well.createDeviationSurvey({0, 1000}, {0, 0})
+            well.addTubing(0, 1000, 0.0889, 0.076)
+            well.addCasing(0, 1000, 0.1778, 0.1594)
+            well.addPressurePoint(0, 10)
+            well.addPressurePoint(1000, 50)
+            well.addTemperaturePoint(0, 30)
+            well.addTemperaturePoint(1000, 80, "MD")
+            well.addDiscretizationLayer(0, 1000, 5, False)
+            well.PauseAutoCalc = False
+            well.generatePointsTable()
+            Dim model As WellcorpCorrosionModel = attach(tc, New WellcorpCorrosionModel())
+            setValue(model, NameList.SIMULATION_MODE, CInt(MultiPlexModel.SimulationMode.KNOWN_FE2))
+            setValue(model, NameList.SIMU_DURATION, 1.0)
+            run(model)
+
+            Dim rows As DataRow() = points(model)
+            ' Deeper is hotter (30 to 80 °C) and corrodes faster
+            Assert.True(CDbl(rows(4)(NameList.CORROSION_RATE)) > CDbl(rows(0)(NameList.CORROSION_RATE)))
+            ' A producing well is run from the bottom (point 1) up, into a run of the case's Wellcorp result
+            Dim result As WellcorpModelResult = tc.getModel(NameList.MODEL_TYPE_CORROSION_RESULT)
+            Dim rates As Double() = result.SimulationResults.Last().ParamResultsGroup.getParamResultNodeByParamName(NameList.CORROSION_RATE).getDoubleValues()
+            Assert.Equal(CDbl(rows(4)(NameList.CORROSION_RATE)), rates(0))
+            Assert.Equal(CDbl(rows(0)(NameList.CORROSION_RATE)), rates(4))
+        End Sub
+
         Private Function points(ByVal model As WellcorpCorrosionModel) As DataRow()
             Dim rows As DataRow() = model.PointsTable.Rows.Cast(Of DataRow).ToArray()
             Assert.Equal(5, rows.Length)
