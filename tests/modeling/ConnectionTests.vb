@@ -10,11 +10,9 @@ Public Class ConnectionTests
         Dim folder As String = Path.Combine(ModelingSetup.Folder, "batch-" & Guid.NewGuid().ToString())
         Directory.CreateDirectory(folder)
         For Each t As Double In {60.0, 80.0}
-            Dim tc = ModelingSetup.newCase()
-            tc.getParameter(NameList.TEMPERATURE).setValue(t)
-            Dim doc = tc.fileManager.generateInputFile()
-            doc.Root.Add(tc.createXElement())
-            doc.Save(Path.Combine(folder, "case" & t & ".mcinput"))
+            Dim cc = ModelingSetup.newCase()
+            cc.getParameter(NameList.TEMPERATURE).setValue(t)
+            cc.createContentForXMLFile(cc.generateInputXMLDoc()).Save(Path.Combine(folder, "case" & t & ".mcinput"))
         Next
         Dim conn = DataController.getConnection("DIRECTORY-mcorp")
         conn.parseConnectionString({folder, "mcinput"})

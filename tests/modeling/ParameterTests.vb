@@ -1,6 +1,7 @@
 Imports edu.obrelia.zalbemex.modeling.basemodel
 Imports edu.obrelia.zalbemex.modeling.globalresources
 Imports edu.obrelia.zalbemex.modeling.param
+Imports edu.obrelia.zalbemex.multicorp.prototype
 Imports edu.obrelia.zalbemex.util.units
 
 <Collection("DataController")>
@@ -33,13 +34,16 @@ Public Class ParameterTests
 
     <Fact>
     Public Sub AnOptionParameterTakesItsOptionsFromTheNameList()
-        Dim ft As OptionParameter = ModelingSetup.newCase().getParameter(NameList.FLOW_TYPE)
+        ' The case's prototype as default.xml gives it, before the case factory narrows its options;
+        ' of the flow types the case takes water flow (it refuses the others as not in this edition).
+        ModelingSetup.init()
+        Dim ft As OptionParameter = ProtoManager.getProtoManager().getModel(NameList.MODEL_NAME_CORROSION_CASE).getParameter(NameList.FLOW_TYPE)
         Assert.Equal(NameList.FLOW_TYPE_OPTIONS, ft.getAllOptions())
         Assert.Equal(CInt(NameList.FlowTypes.No_Flow), ft.getIntegerValue())
-        ft.setValue(NameList.FLOW_TYPE_OPTIONS(3), False)
-        Assert.Equal(3, ft.getIntegerValue())
+        ft.setValue(NameList.FLOW_TYPE_OPTIONS(1), False)
+        Assert.Equal(1, ft.getIntegerValue())
         ft.setOptionEnabled(2, False)
         Assert.Throws(Of MulticorpException)(Sub() ft.setValue(2, False))
-        Assert.Equal(NameList.FLOW_TYPE_OPTIONS(3), ft.getStringValue())
+        Assert.Equal(NameList.FLOW_TYPE_OPTIONS(1), ft.getStringValue())
     End Sub
 End Class

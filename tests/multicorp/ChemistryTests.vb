@@ -1,6 +1,7 @@
 Imports edu.obrelia.zalbemex.modeling.globalresources
 Imports edu.obrelia.zalbemex.multicorp.basemodel
 Imports edu.obrelia.zalbemex.multicorp.composition
+Imports edu.obrelia.zalbemex.multicorp.prototype
 Imports edu.obrelia.zalbemex.multicorp.supercorp
 
 Namespace multicorp
@@ -9,8 +10,8 @@ Namespace multicorp
 
         <Fact>
         Public Sub CompositionModelSolvesTheWaterAndBuildsTheEngineMatrices()
-            Dim cc As MulticorpCase = MulticorpCase.create()
-            Dim chem As ChemistryModel = CType(cc.getModel(NameList.MODEL_TYPE_CHEMISTRY_MODEL), ChemistryModel)
+            ' CompositionModel, the known-pH chemistry (pH 5), in a BLC case.
+            Dim chem As ChemistryModel = ModelingSetup.newCase(AbstractCase.CorrosionType.BLC, chemistryOf:=AbstractCase.CorrosionType.Topcorp).getModel(NameList.MODEL_TYPE_CHEMISTRY_MODEL)
             chem.doCalculation()
 
             ' 25 °C: Kw about 1e-14 (raised by the 2.5 % brine), and pH 5 with 1 bar CO2 gives
@@ -34,15 +35,17 @@ Namespace multicorp
 
         <Fact>
         Public Sub SupercorpAndMicCompositionsGiveTheirEngineCorrosionTypes()
-            Dim super As New SupercorpChemistry()
-            Dim cc As MulticorpCase = MulticorpCase.create(super)
+            Dim cc As AbstractCase = ModelingSetup.newCase(AbstractCase.CorrosionType.BLC)
+            Dim super As SupercorpChemistry = ModelingSetup.useChemistryOf(cc, AbstractCase.CorrosionType.Supercorp)
             super.doCalculation()
             Assert.Equal(3.0, super.getCorrosionType())
             Assert.InRange(super.getParameter(NameList.PH).getDoubleValue(), 4.9, 5.1)
             Assert.True(super.getWaterSpeciesConcinMpL(NameList.WATER_SPEC_HCO3) > 0)
 
-            Dim mic As New MICComposition()
-            MulticorpCase.create(mic)
+            ' No factory builds it: its prototype, set up for the case as the factory sets up the others.
+            Dim mic As ChemistryModel = ProtoManager.getProtoManager().getModel(NameList.MODEL_NAME_MICCOMPOSITION)
+            mic.setCorrosionCase(cc)
+            mic.setupParamsDependency()
             mic.doCalculation()
             Assert.Equal(4.0, mic.getCorrosionType())
             Assert.True(mic.IsCalculationDone)
@@ -50,7 +53,7 @@ Namespace multicorp
 
         <Fact>
         Public Sub ChemistryModelBuiltForACaseIsTheCaseChemistry()
-            Dim cc As New MulticorpCase()
+            Dim cc As AbstractCase = ModelingSetup.newCase()
             Dim chem As New CompositionModel(cc)
             Assert.Same(chem, cc.getModel(NameList.MODEL_TYPE_CHEMISTRY_MODEL))
         End Sub

@@ -8,9 +8,9 @@ Namespace multicorp
 
         <Fact>
         Public Sub FlowModelGivesVelocitiesShearStressReynoldsNumberAndTheTemperatureAlongASection()
-            Dim cc As MulticorpCase = MulticorpCase.create()
-            Dim line As PipeLine = GeometryTests.createLine(cc)
-            Dim section As PipeSection = line.getSection(0)
+            ' The known-pH chemistry (CompositionModel), whose gas is CO2 with N2 for the rest.
+            Dim cc As AbstractCase = ModelingSetup.newCase(AbstractCase.CorrosionType.BLC, chemistryOf:=AbstractCase.CorrosionType.Topcorp)
+            Dim section As PipeSection = CType(cc.getModel(NameList.MODEL_TYPE_PIPELINE), PipeLine).getSection(0)
             section.getParameter(NameList.SECTION_LENGTH).setValue(1000.0)
             section.getParameter(NameList.OUTSIDE_TEMPERATURE).setValue(5.0)
             cc.setCurrentSection(section)

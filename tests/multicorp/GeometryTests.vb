@@ -7,19 +7,10 @@ Namespace multicorp
     <Collection("DataController")>
     Public Class GeometryTests
 
-        ''' <summary>A pipeline of the case with one section, as the pipeline factory makes it.</summary>
-        Friend Shared Function createLine(ByVal cc As AbstractCase) As PipeLine
-            Dim line As New PipeLine()
-            line.readDefaultValue()
-            line.setCorrosionCase(cc)
-            line.addSection()
-            Return line
-        End Function
-
         <Fact>
         Public Sub PipeLineImportsSectionsFromCsvAndLosesHeat()
-            Dim cc As MulticorpCase = MulticorpCase.create()
-            Dim line As PipeLine = createLine(cc)
+            Dim cc As AbstractCase = ModelingSetup.newCase(AbstractCase.CorrosionType.BLC)
+            Dim line As PipeLine = cc.getModel(NameList.MODEL_TYPE_PIPELINE)
             Dim csv As String = Path.GetTempFileName()
             File.WriteAllLines(csv, {"# name,type,incl,length,steps,x,y,diameter,roughness,thickness,conductivity,environment,outside T,wind,burial,soil,soil k,insulation",
                                      "Riser,Length and Inclination,90,50,5,0,0,0.2,45,0.01,45,Sea,4,0.5,0,1,1.5,Coating,0.005,0.2",
@@ -55,8 +46,8 @@ Namespace multicorp
 
         <Fact>
         Public Sub SectionsAreAddedBeforeOrAfterTheSelectedOne()
-            Dim cc As MulticorpCase = MulticorpCase.create()
-            Dim line As PipeLine = createLine(cc)
+            ' The case's pipeline, with the one section the pipeline factory gives it.
+            Dim line As PipeLine = ModelingSetup.newCase().getModel(NameList.MODEL_TYPE_PIPELINE)
             line.addSection()
             Dim first As PipeSection = line.getSection(0)
             line.setSelectedPipeSection(first.ModelName)

@@ -9,19 +9,27 @@ Namespace multicorp
     <Collection("DataController")>
     Public Class PointRunTests
 
-        <Fact>
-        Public Sub PointModelRunsTheEngineAndLoadsItsOutputFile()
-            Dim cc As MulticorpCase = MulticorpCase.create()
+        ''' <summary>A BLC single-run case; its point model and result are the ones the case's handlers built.</summary>
+        Private Function pointCase() As AbstractCase
+            Return ModelingSetup.newCase(AbstractCase.CorrosionType.BLC, CorrosionModel.SimulationModelType.Single_run)
+        End Function
+
+        ''' <summary>The case's point model run for that many hours, once its chemistry and flow are calculated.</summary>
+        Private Function run(ByVal cc As AbstractCase, ByVal hours As Double) As PointModel
             cc.getModel(NameList.MODEL_TYPE_CHEMISTRY_MODEL).doCalculation()
             cc.getModel(NameList.MODEL_TYPE_FLOW_MODEL).doCalculation()
-            Dim result As New SinglePointModelResult(cc)
-            Dim pm As PointModel = cc.makeNewPointModel()
-            pm.setCorrosionCase(cc)
-            pm.BuildDefaultOutputOptions()
-            pm.getParameter(NameList.SIMU_DURATION).setValue(2.0)
-
+            Dim pm As PointModel = cc.getModel(NameList.MODEL_TYPE_CORROSION_MODEL)
+            pm.getParameter(NameList.SIMU_DURATION).setValue(hours)
             pm.startSimulation()
             Assert.True(pm.SimulationTask.Wait(60000), "wait")
+            Return pm
+        End Function
+
+        <Fact>
+        Public Sub PointModelRunsTheEngineAndLoadsItsOutputFile()
+            Dim cc As AbstractCase = pointCase()
+            Dim pm As PointModel = run(cc, 2.0)
+            Dim result As SinglePointModelResult = cc.getModel(NameList.MODEL_TYPE_CORROSION_RESULT)
 
             Assert.Equal(CorrosionModel.SIMULATION_STATE.Finished, pm.SimulationState)
             Assert.True(result.hasData(), "result data")
@@ -35,21 +43,13 @@ Namespace multicorp
         <Fact>
         Public Sub PointRunUnderACommaDecimalLanguageStillLoads()
             ' German separates lists with ";"; the engine still writes the en-US file the result reads.
-            Dim cc As MulticorpCase = MulticorpCase.create()
+            Dim cc As AbstractCase = pointCase()
             Dim language As AbstractParameter = DataController.getAllSettings().getParameter(NameList.LANGUAGE)
             Dim previous As Object = language.getValue()
             language.setValue(Array.IndexOf(NameList.LANGUAGE_OPTIONS, "de-DE"))
             Try
-                cc.getModel(NameList.MODEL_TYPE_CHEMISTRY_MODEL).doCalculation()
-                cc.getModel(NameList.MODEL_TYPE_FLOW_MODEL).doCalculation()
-                Dim result As New SinglePointModelResult(cc)
-                Dim pm As PointModel = cc.makeNewPointModel()
-                pm.setCorrosionCase(cc)
-                pm.BuildDefaultOutputOptions()
-                pm.getParameter(NameList.SIMU_DURATION).setValue(1.0)
-
-                pm.startSimulation()
-                Assert.True(pm.SimulationTask.Wait(60000), "wait")
+                Dim pm As PointModel = run(cc, 1.0)
+                Dim result As SinglePointModelResult = cc.getModel(NameList.MODEL_TYPE_CORROSION_RESULT)
 
                 Assert.Equal(";", CorrosionModel.listSeparator)
                 Assert.True(result.hasData(), "result data")

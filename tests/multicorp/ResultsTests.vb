@@ -9,55 +9,6 @@ Namespace multicorp
     <Collection("DataController")>
     Public Class ResultsTests
 
-        ''' <summary>
-        ''' Test helper: a batch/line model in the case (the multiplex models of 005 are not in
-        ''' this build), so the results find the varying parameters and no simulation mode.
-        ''' </summary>
-        Private Class RecordedRuns
-            Inherits MultiPlexModel
-
-            Public Sub New(ByVal cc As AbstractCase)
-                MyBase.New()
-                setCorrosionCase(cc)
-            End Sub
-
-            Protected Overrides Function scheduleNextSimulation() As PointModel
-                Return Nothing
-            End Function
-
-            Protected Overrides Function hasNextSimulation() As Boolean
-                Return False
-            End Function
-
-            Protected Overrides Sub saveCurrentSimuResult(ByVal fs As StreamWriter, ByVal rate As Double)
-            End Sub
-
-            Public Overrides Sub makeOutputOptionList()
-            End Sub
-
-            Public Overrides Function useOutputButton() As Boolean
-                Return False
-            End Function
-
-            Public Overrides Function useSelectParamButton() As Boolean
-                Return False
-            End Function
-
-            Public Overrides Function prepareSimulation() As Boolean
-                Return False
-            End Function
-
-            Public Overrides Function newClone(ByRef parent As AbstractModel) As AbstractModel
-                Return Nothing
-            End Function
-
-            Public Overrides Sub addSection()
-            End Sub
-
-            Public Overrides Sub addSection(modelName As String, Optional displayName As String = Nothing)
-            End Sub
-        End Class
-
         ''' <summary>A point output file as the engine writes it: 2 species, 3 layers, 2 loops.</summary>
         Private Shared Function writePointOutput(ByVal rate As Double) As String
             Dim f As String = Path.GetTempFileName()
@@ -68,19 +19,23 @@ Namespace multicorp
             Return f
         End Function
 
+        ''' <summary>A run's output file as the multiplex models write it: the culture, the "#" header of the columns, then the rows.</summary>
+        Private Shared Function writeRunsOutput(ByVal columns As String, ParamArray rows As String()) As String
+            Dim f As String = Path.GetTempFileName()
+            File.WriteAllLines(f, {"#CultureInfo", "en-US", "#Each line of data contains following data:", "#" & columns}.Concat(rows))
+            Return f
+        End Function
+
         <Fact>
         Public Sub BatchResultWritesCsvMarkingVaryingInputs()
-            Dim cc As MulticorpCase = MulticorpCase.create()
-            Dim runs As New RecordedRuns(cc)
+            ' The batch model and its result, built by the case's handlers; temperature is read from column T.
+            Dim cc As AbstractCase = ModelingSetup.newCase(AbstractCase.CorrosionType.BLC, CorrosionModel.SimulationModelType.Batch_run)
+            Dim runs As MultiPlexModel = cc.getModel(NameList.MODEL_TYPE_CORROSION_MODEL)
             Dim map As New DataColumnMapParameter(runs, cc.getParameter(NameList.TEMPERATURE))
             map.setValue(New Object() {"T"})
             runs.addVaryingParameter(map)
-            Dim output As String = Path.GetTempFileName()
-            File.WriteAllLines(output, {"#CultureInfo", "en-US", "#Each line of data contains following data:",
-                                        "#Row,Record,Status," & NameList.TEMPERATURE & "," & NameList.CORROSION_RATE,
-                                        "1,A,0,25,1.5", "2,B,0,60,4.25"})
-            Dim result As New BatchModelResult(cc)
-            result.doLoadData(output)
+            Dim result As BatchModelResult = cc.getModel(NameList.MODEL_TYPE_CORROSION_RESULT)
+            result.doLoadData(writeRunsOutput("Row,Record,Status," & NameList.TEMPERATURE & "," & NameList.CORROSION_RATE, "1,A,0,25,1.5", "2,B,0,60,4.25"))
             Assert.Equal(2, result.getNumData())
 
             Dim csv As String = Path.GetTempFileName()
@@ -95,16 +50,13 @@ Namespace multicorp
 
         <Fact>
         Public Sub LineResultWritesFlotoolsReportWithOneColumnPerPoint()
-            Dim cc As MulticorpCase = MulticorpCase.create()
-            Dim runs As New RecordedRuns(cc)
-            Dim line As PipeLine = GeometryTests.createLine(cc)
+            ' The line model and its result, built by the case's handlers, on the case's pipeline.
+            Dim cc As AbstractCase = ModelingSetup.newCase(AbstractCase.CorrosionType.BLC, CorrosionModel.SimulationModelType.Line_run)
+            Dim line As PipeLine = cc.getModel(NameList.MODEL_TYPE_PIPELINE)
             line.getSection(0).getParameter(NameList.PIPESECTION_NUMBER_STEP).setValue(1)
-            Dim output As String = Path.GetTempFileName()
-            File.WriteAllLines(output, {"#CultureInfo", "en-US", "#Each line of data contains following data:",
-                                        "#Section Name,Section Point,Section Length," & NameList.CORROSION_RATE & "," & NameList.FLOW_PATTERN,
-                                        "Section 0,1,0,4,Water Flow", "Section 0,2,100,3,Water Flow"})
-            Dim result As New LineModelResult(cc)
-            result.doLoadData(output)
+            Dim result As LineModelResult = cc.getModel(NameList.MODEL_TYPE_CORROSION_RESULT)
+            result.doLoadData(writeRunsOutput("Section Name,Section Point,Section Length," & NameList.CORROSION_RATE & "," & NameList.FLOW_PATTERN,
+                                              "Section 0,1,0,4,Water Flow", "Section 0,2,100,3,Water Flow"))
             Assert.Equal(2, result.getNumData())
             result.addPointResult(1, New SinglePointModelResult(cc) With {.OutputPath = writePointOutput(3.5)})
             result.addPointResult(2, New SinglePointModelResult(cc) With {.OutputPath = writePointOutput(2.5)})
@@ -128,10 +80,7 @@ Namespace multicorp
 
         <Fact>
         Public Sub CaseFileHoldsHeaderAndModelBlocks()
-            Dim cc As MulticorpCase = MulticorpCase.create()
-            Dim pm As PointModel = cc.makeNewPointModel()
-            pm.setCorrosionCase(cc)
-            pm.BuildDefaultOutputOptions()
+            Dim cc As AbstractCase = ModelingSetup.newCase(AbstractCase.CorrosionType.BLC, CorrosionModel.SimulationModelType.Single_run)
             cc.getModel(NameList.MODEL_TYPE_CHEMISTRY_MODEL).doCalculation()
             cc.getModel(NameList.MODEL_TYPE_FLOW_MODEL).doCalculation()
 

@@ -1,4 +1,5 @@
 Imports edu.obrelia.zalbemex.modeling.globalresources
+Imports edu.obrelia.zalbemex.multicorp.basemodel
 Imports edu.obrelia.zalbemex.multicorp.composition
 
 Namespace multicorp
@@ -9,8 +10,8 @@ Namespace multicorp
         Public Sub ThermoCompositionEquilibratesTheBrineWithTheGasThroughTheThermoLibrary()
             ' 25 °C, 1 bar CO2 over 10 bar total, 0.43 mol/kg NaCl: CO2-saturated brine at pH 3.9,
             ' about 0.2 mmol/kg (14 ppm) of bicarbonate.
-            Dim thermo As New ThermoComposition()
-            MulticorpCase.create(thermo)
+            ' The chemistry the composition factory builds for a BLC case.
+            Dim thermo As ThermoComposition = ModelingSetup.newCase(AbstractCase.CorrosionType.BLC).getModel(NameList.MODEL_TYPE_CHEMISTRY_MODEL)
             thermo.doCalculation()
 
             Assert.True(thermo.IsCalculationDone)

@@ -1,5 +1,7 @@
 Imports edu.obrelia.zalbemex.modeling.basemodel
 Imports edu.obrelia.zalbemex.modeling.globalresources
+Imports edu.obrelia.zalbemex.multicorp.basemodel
+Imports edu.obrelia.zalbemex.multicorp.factory
 Imports edu.obrelia.zalbemex.multicorp.linetopography
 
 Namespace multicorp
@@ -8,10 +10,7 @@ Namespace multicorp
 
         <Fact>
         Public Sub WellImportsSurveyAndDiscretisesWithTubularsValvesAndProfiles()
-            Dim cc As MulticorpCase = MulticorpCase.create()
-            Dim well As New Well()
-            well.readDefaultValue()
-            well.setCorrosionCase(cc)
+            Dim well As Well = WellFactory.getWellFactory().createModel(ModelingSetup.newCase(AbstractCase.CorrosionType.BLC))
             well.PauseAutoCalc = True
 
             ' A survey in feet and degrees: vertical to 1000 ft, then building to 30°.
