@@ -6,6 +6,7 @@ Imports edu.obrelia.zalbemex.modeling.helper
 Imports edu.obrelia.zalbemex.modeling.observer
 Imports edu.obrelia.zalbemex.modeling.param
 Imports edu.obrelia.zalbemex.multicorp.basemodel
+Imports edu.obrelia.zalbemex.multicorp.corrosion.point
 Imports edu.obrelia.zalbemex.multicorp.factory
 Imports System.Globalization
 Imports System.IO
@@ -59,6 +60,7 @@ Public Class MulticorpRunner
             Else
                 simulate(model)
                 writeOutput(cc, model, outputName <> cc.fileManager.currentOutputFilename, ArgumentParser.OutputFile)
+                simulateLocalized(model, ArgumentParser.OutputFile)
             End If
             Trace.WriteLine(model.DisplayName & " of " & caseFile & " written to " & ArgumentParser.OutputFile, TraceEventType.Information.ToString)
             Return 0
@@ -112,10 +114,36 @@ Public Class MulticorpRunner
                     Throw New MulticorpException(model.DisplayName & " did not finish in " & Timeout.ToString() & ".")
                 End If
             Loop
+            ' The done listeners are told first: the rest of the listeners (the localized model
+            ' among them) are told on the run's task, before the list may change.
+            model.SimulationTask?.Wait()
         Finally
             model.removeListener(done)
         End Try
         If Not model.wasSimulationSuccess() Then Throw New MulticorpException(model.DisplayName & " ended without a result.")
+    End Sub
+
+    ''' <summary>
+    ''' The pitting run after a point run: the localized model the factory set to listen to the
+    ''' point model runs once per LocalizedCorrosionListener, so a recorder is registered on it. Its
+    ''' image and pitting ratios are written beside the output (.pitting.bmp, .pitting.csv).
+    ''' </summary>
+    Private Shared Sub simulateLocalized(ByVal model As CorrosionModel, ByVal outputFile As String)
+        Dim loc As LocalizedCorrosionModel = model.getListeners()?.OfType(Of LocalizedCorrosionModel)().FirstOrDefault()
+        If loc Is Nothing Then Return
+        loc.identifyState()
+        If Not loc.isCorrosionPossible(False) Then Return
+        Dim recorder As New LocalizedCorrosionRecorder(loc)
+        Dim started As DateTime = DateTime.Now
+        loc.startSimulation()
+        Do Until loc.SimulationState = CorrosionModel.SIMULATION_STATE.Finished
+            If DateTime.Now - started > Timeout Then
+                loc.stopSimulation()
+                Throw New MulticorpException(loc.DisplayName & " did not finish in " & Timeout.ToString() & ".")
+            End If
+            Thread.Sleep(100)
+        Loop
+        recorder.write(Path.ChangeExtension(outputFile, ".pitting.bmp"), Path.ChangeExtension(outputFile, ".pitting.csv"))
     End Sub
 
     ''' <summary>

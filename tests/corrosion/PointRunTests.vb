@@ -94,5 +94,29 @@ Namespace corrosion
             End Using
         End Sub
 
+        <Fact>
+        Public Sub ALocalizedRunShorterThanTwoAndAHalfHoursFinishes()
+            ' Under 500 steps a pass takes no rate sample; the end-of-pass test reads the first.
+            Dim tc As CorrosionTestCase = multicorpCase()
+            Dim pm As PointModel = tc.makeNewPointModel()
+            pm.setCorrosionCase(tc)
+            setValue(pm, NameList.SIMU_DURATION, 2.0)
+            Dim loc As LocalizedCorrosionModel = attach(tc, New LocalizedCorrosionModel())
+            Dim recorder As New LocalizedCorrosionRecorder(loc)
+            Dim status As New StatusRecorder()
+            loc.registerListener(status)
+            loc.startSimulation()
+            waitFor(loc)
+            Assert.Equal("Simulation finished", status.Last)
+        End Sub
+
+        Private Class StatusRecorder
+            Implements edu.obrelia.zalbemex.modeling.observer.SimulationStatusListener
+            Public Last As String
+            Public Sub showStatus(ByVal msg As String, Optional ByVal timeout As Integer = 0) Implements edu.obrelia.zalbemex.modeling.observer.SimulationStatusListener.showStatus
+                Last = msg
+            End Sub
+        End Class
+
     End Class
 End Namespace

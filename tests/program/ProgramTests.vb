@@ -32,12 +32,17 @@ Namespace program
             Return CType(CaseFactory.getCaseFactory().createModel(Path.GetFileName(file), Path.GetDirectoryName(file) & Path.DirectorySeparatorChar), CorrosionCase)
         End Function
 
+        ''' <summary>The output file of an example case's run in a mode.</summary>
+        Private Shared Function outputOf(ByVal caseFile As String, ByVal mode As String) As String
+            Return Path.Combine(ModelingSetup.Folder, Path.GetFileNameWithoutExtension(caseFile) & "-" & mode & ".out")
+        End Function
+
         ''' <summary>
         ''' Runs the runner from the project's root, as the README does, on an example case; the lines
         ''' of its output file.
         ''' </summary>
         Private Shared Function run(ByVal caseFile As String, ByVal mode As String, ParamArray more As String()) As String()
-            Dim output As String = Path.Combine(ModelingSetup.Folder, Guid.NewGuid().ToString() & ".out")
+            Dim output As String = outputOf(caseFile, mode)
             Dim cwd As String = Environment.CurrentDirectory
             Environment.CurrentDirectory = root()
             Try
@@ -124,16 +129,30 @@ Namespace program
         End Sub
 
         <Theory>
-        <InlineData("multicorp_point.mcinput")>
-        <InlineData("freecorp_point.mcinput")>
-        <InlineData("steady_state.mcinput")>
-        <InlineData("inhibited_point.mcinput")>
-        Public Sub ASingleRunWritesTheRateOfItsCase(ByVal caseFile As String)
+        <InlineData("multicorp_point.mcinput", True)>
+        <InlineData("freecorp_point.mcinput", False)>
+        <InlineData("steady_state.mcinput", False)>
+        <InlineData("inhibited_point.mcinput", False)>
+        Public Sub ASingleRunWritesTheRateOfItsCase(ByVal caseFile As String, ByVal pitting As Boolean)
             Dim lines = run(caseFile, "singlerun")
             ' The engine's output file (its last loop), or the model's output parameters.
             Dim lastLoop As Integer = Array.FindLastIndex(lines, Function(l) l.StartsWith("#Loop"))
             Dim rate As Double = number(If(lastLoop >= 0, lines(lastLoop + 1), lines.First(Function(l) l.StartsWith(NameList.CORROSION_RATE & ","))).Split(","c)(1))
             Assert.InRange(rate, 0.01, 20.0)
+            ' A MULTICORP point run is followed by its pitting run, which writes its image and its
+            ' pitting ratios over the 24 h beside the output.
+            Dim ratios As String = Path.ChangeExtension(outputOf(caseFile, "singlerun"), ".pitting.csv")
+            Assert.Equal(pitting, File.Exists(ratios))
+            If Not pitting Then Return
+            Dim rows = File.ReadAllLines(ratios)
+            Assert.Equal("Time,Pitting Ratio", rows(0))
+            Assert.All(rows.Skip(1), Sub(r)
+                                         Assert.InRange(number(r.Split(","c)(0)), 0.0, 24.0)
+                                         Assert.True(number(r.Split(","c)(1)) > 0)
+                                     End Sub)
+            Using bmp As New Drawing.Bitmap(Path.ChangeExtension(ratios, ".bmp"))
+                Assert.Equal(600, bmp.Width)
+            End Using
         End Sub
 
         <Fact>
@@ -149,8 +168,15 @@ Namespace program
 
         <Fact>
         Public Sub ABatchRunWritesALinePerCaseOfTheFolder()
-            Dim rows = dataLines(run("batch/batch.mcinput", "batch"))
+            Dim lines = run("batch/batch.mcinput", "batch")
+            Dim rows = dataLines(lines)
             Assert.Equal({"point_40C.mcinput", "point_70C.mcinput"}, rows.Select(Function(r) r(1)).OrderBy(Function(s) s).ToArray())
+            ' Each record ran (its case's options applied) and wrote its rate in the rate column.
+            Dim column As Integer = Array.IndexOf(lines.Last(Function(l) l.StartsWith("#")).Split(","c), NameList.CORROSION_RATE)
+            Assert.All(rows, Sub(r) Assert.NotEqual("errorExists", r(2)))
+            Dim rates = rows.ToDictionary(Function(r) r(1), Function(r) number(r(column)))
+            Assert.InRange(rates("point_40C.mcinput"), 0.01, 20.0)
+            Assert.True(rates("point_70C.mcinput") > rates("point_40C.mcinput"))
         End Sub
 
         <Fact>

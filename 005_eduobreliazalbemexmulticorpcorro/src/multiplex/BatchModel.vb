@@ -144,6 +144,8 @@ Public Class BatchModel
 
     Public Overrides Sub readSubModels(ByVal inputDoc As System.Xml.Linq.XDocument)
         MyBase.readSubModels(inputDoc)
+        ' The check boxes are read now: the output list follows them.
+        makeOutputOptionList()
         'load data entered in excel sheet.
         If getParameter(NameList.CONNECTION_STRING).getStringValue.Length > 0 Then
             loadLegacyData(getParameter(NameList.CONNECTION_STRING).getStringValue, False)
@@ -942,7 +944,8 @@ Public Class BatchModel
                 ' swallowed by the caller without any trace.
                 Dim tempV As Integer = Integer.Parse(row.Item(map.ColumnName).ToString)
                 Try
-                    p.setValue(tempV)
+                    ' The cell counts the enabled options only, as a case file saves the selection.
+                    p.setValue(CType(p, OptionParameter).getOptions()(tempV))
                 Catch ex As Exception
                     Trace.WriteLine("Error in entering value for option parameter " + p.ParamName, TraceEventType.Error.ToString)
                 End Try

@@ -636,12 +636,13 @@ Namespace point
                     Next
                     ' After a full pass i_j1 is one past the pass end, so i_j1 / 1000 - 1 rounds
                     ' to the last sample. For example, 9601 gives 8.601, which is read as CR(9).
+                    ' A pass of under 500 steps (under 2.5 time units) has no sample and reads CR(0).
                     ' Another pass runs only while that rate is at least DefaultAnimationHeight
                     ' and at least two candidates remain.
-                    If i_j1 > 5000 And CR(i_j1 / 1000 - 1) < DefaultAnimationHeight Then Exit Do
+                    If i_j1 > 5000 And CR(Math.Max(i_j1 / 1000 - 1, 0)) < DefaultAnimationHeight Then Exit Do
                     If n < 2 Then Exit Do
                     D_Corr_Grain = D_Corr_Grain + 1
-                Loop While (Not CR(i_j1 / 1000 - 1) < DefaultAnimationHeight)
+                Loop While (Not CR(Math.Max(i_j1 / 1000 - 1, 0)) < DefaultAnimationHeight)
 
                 _SimulationRunning = False
 

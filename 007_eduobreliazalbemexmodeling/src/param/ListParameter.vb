@@ -192,9 +192,9 @@ Public Class ListParameter
         ' The clone keeps a reference back to this parameter as its clone sample.
         newParam.mCloneSample = Me
         newParam.mShowInTable = mShowInTable
-        ' The clone shares the same list object, so adding, removing or selecting items in either
-        ' one shows in both.
-        newParam.Items = Items
+        ' The clone gets its own items: a model made from the same prototype (a batch row's case
+        ' makes one) must not change this one's outputs.
+        newParam.Items = Items.Select(Function(i) New ListParameterItem(i.Name, i.Enabled, i.Selected)).ToList()
         newParam.mParamInputNode = mParamInputNode
         Return newParam
     End Function

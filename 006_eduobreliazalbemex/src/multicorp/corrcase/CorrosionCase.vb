@@ -511,7 +511,7 @@ Public Class CorrosionCase
             '   Corrosion Result variable must be released from memory for the simulation type has been changed.
             CorrosionResultManager.clearInstance()
             clearModel(MODEL_TYPE_CORROSION_RESULT)
-            Dim cResult As CorrosionResult = CorrosionResultManager.getInstance
+            Dim cResult As CorrosionResult = If(CorrosionResultManager.getInstance, genCorrosionResultByType())
 
             createCorrosionResult()
             identifyState()
@@ -999,7 +999,7 @@ Public Class CorrosionCase
             '   Release corrosion result which is instantiated in singleton.
             CorrosionResultManager.clearInstance()
             clearModel(MODEL_TYPE_CORROSION_RESULT)
-            Dim corrResult As CorrosionResult = CorrosionResultManager.getInstance
+            Dim corrResult As CorrosionResult = If(CorrosionResultManager.getInstance, genCorrosionResultByType())
             If corrResult IsNot Nothing Then
                 corrResult.readInputValue(inputDoc)
                 CorrosionResultManager.setCorrosionResult(corrResult)
