@@ -3,42 +3,23 @@ Imports edu.obrelia.zalbemex.freecorp.corrosion.transient
 Imports edu.obrelia.zalbemex.modeling.basemodel
 Imports edu.obrelia.zalbemex.modeling.globalresources
 Imports edu.obrelia.zalbemex.multicorp.basemodel
-Imports edu.obrelia.zalbemex.multicorp.composition
 Imports edu.obrelia.zalbemex.multicorp.postprocessing
 
 Namespace corrosion
     <Collection("DataController")>
     Public Class FreecorpTests
 
-        ''' <summary>25 °C, 1 bar CO2, pH 4, 1 m/s water in a 0.1 m pipe.</summary>
-        Private Function freecorpCase() As CorrosionTestCase
-            Dim tc As CorrosionTestCase = CorrosionSetup.newCase(AbstractCase.CorrosionType.Freecorp, New FreeComposition())
-            setValue(tc, NameList.TEMPERATURE, 25.0)
-            setValue(tc, NameList.TOTAL_PRESSURE, 1.0)
-            Dim chem As AbstractModel = tc.getModel(NameList.MODEL_TYPE_CHEMISTRY_MODEL)
-            setValue(chem, NameList.CO2_GAS_CONTENT, 1.0)
-            setValue(chem, NameList.PH, 4.0)
-            setValue(tc.getModel(NameList.MODEL_TYPE_FLOW_MODEL), NameList.SUPERFICIAL_WATER_VELOCITY, 1.0)
-            Return tc
-        End Function
-
-        Private Sub waitFor(ByVal model As CorrosionModel)
-            Dim until As Date = Now.AddMinutes(2)
-            While model.SimulationState <> CorrosionModel.SIMULATION_STATE.Finished AndAlso Now < until
-                Threading.Thread.Sleep(50)
-            End While
-            Assert.Equal(CorrosionModel.SIMULATION_STATE.Finished, model.SimulationState)
-        End Sub
+        ' The example FREECORP cases: 25 °C, 1 bar CO2, pH 4, 1 m/s water in a 0.1 m pipe.
 
         <Fact>
         Public Sub TransientRunGivesRateOverTime()
-            Dim tc As CorrosionTestCase = freecorpCase()
-            Dim result As New FreePostProcessingResult(tc)
-            Dim model As FreeCorpModel = attach(tc, New FreeCorpModel())
+            Dim cc As AbstractCase = ModelingSetup.openExample("freecorp_point.mcinput")
+            Dim result As FreePostProcessingResult = cc.getModel(NameList.MODEL_TYPE_CORROSION_RESULT)
+            Dim model As FreeCorpModel = cc.getModel(NameList.MODEL_TYPE_CORROSION_MODEL)
             setValue(model, NameList.SIMU_DURATION, 24.0)
             model.makeOutputOptionList()
             model.startSimulation()
-            waitFor(model)
+            waitFor(model, 2)
 
             Dim loops As LoopResult() = result.LoopData
             Assert.True(loops.Length > 10)
@@ -50,12 +31,10 @@ Namespace corrosion
 
         <Fact>
         Public Sub SteadyStateRunGivesPotentialRateAndSweep()
-            Dim tc As CorrosionTestCase = freecorpCase()
-            setValue(tc, NameList.SIMU_TYPE, CorrosionModel.SimulationModelType.FreeCorp_Steady_State)
-            CorrosionResultManager.clearInstance()
-            Dim model As SteadyStateModel = attach(tc, New SteadyStateModel())
+            Dim cc As AbstractCase = ModelingSetup.openExample("steady_state.mcinput")
+            Dim model As SteadyStateModel = cc.getModel(NameList.MODEL_TYPE_CORROSION_MODEL)
             model.startSimulation()
-            waitFor(model)
+            waitFor(model, 2)
 
             ' The potential where anodic and cathodic currents balance, and 1.155 mm/y per A/m2 of it
             Assert.InRange(model.CorrosionPotential, -0.6, -0.4)
@@ -68,8 +47,7 @@ Namespace corrosion
 
         <Fact>
         Public Sub FreeCompositionClearsO2WhenH2SIsGiven()
-            Dim tc As CorrosionTestCase = freecorpCase()
-            Dim chem As AbstractModel = tc.getModel(NameList.MODEL_TYPE_CHEMISTRY_MODEL)
+            Dim chem As AbstractModel = ModelingSetup.openExample("freecorp_point.mcinput").getModel(NameList.MODEL_TYPE_CHEMISTRY_MODEL)
             setValue(chem, NameList.WATER_SPEC_O2, 5.0)
             ' The model listens to its own gas content, as a view of the parameter would have it
             chem.getParameter(NameList.H2S_GAS_CONTENT).registerListener(chem)

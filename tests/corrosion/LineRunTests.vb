@@ -1,8 +1,8 @@
 Imports edu.obrelia.zalbemex.modeling.basemodel
 Imports edu.obrelia.zalbemex.modeling.globalresources
 Imports edu.obrelia.zalbemex.multicorp.basemodel
-Imports edu.obrelia.zalbemex.multicorp.composition
 Imports edu.obrelia.zalbemex.multicorp.corrosion
+Imports edu.obrelia.zalbemex.multicorp.factory
 Imports edu.obrelia.zalbemex.multicorp.linetopography
 Imports edu.obrelia.zalbemex.multicorp.postprocessing
 
@@ -11,34 +11,25 @@ Namespace corrosion
     Public Class LineRunTests
 
         ''' <summary>
-        ''' A MULTICORP case on a pipeline of two sections (100 m in 2 steps at 0.1 m, then 100 m in 2
-        ''' steps at 0.2 m), with the line model as its corrosion model.
+        ''' A MULTICORP case (its own chemistry, or that of another corrosion type) on a pipeline of two
+        ''' sections (100 m in 2 steps at 0.1 m, then 100 m in 2 steps at 0.2 m), with the line model
+        ''' the case builds for a line run as its corrosion model.
         ''' </summary>
-        Private Function pipelineCase(ByVal mode As MultiPlexModel.SimulationMode, Optional ByVal chem As ChemistryModel = Nothing) As WellcorpCorrosionModel
-            Dim tc As CorrosionTestCase = CorrosionSetup.newCase(AbstractCase.CorrosionType.Multicorp, If(chem, New ThermoComposition()))
-            Dim line As PipeLine = attach(tc, New PipeLine())
-            For Each diameter As Double In {0.1, 0.2}
-                line.addSection()
-                Dim sec As PipeSection = line.getSection(line.getAllSections().Length - 1)
+        Private Function pipelineCase(ByVal mode As MultiPlexModel.SimulationMode, Optional ByVal chemistryOf As AbstractCase.CorrosionType = AbstractCase.CorrosionType.None) As WellcorpCorrosionModel
+            Dim cc As AbstractCase = ModelingSetup.newCase(AbstractCase.CorrosionType.BLC, CorrosionModel.SimulationModelType.Line_run, chemistryOf)
+            ' The case's pipeline holds the first section; the second is added.
+            Dim line As PipeLine = cc.getModel(NameList.MODEL_TYPE_PIPELINE)
+            line.addSection()
+            For Each sec As PipeSection In line.getAllSections()
                 setValue(sec, NameList.SECTION_LENGTH, 100.0)
                 setValue(sec, NameList.PIPESECTION_NUMBER_STEP, 2.0)
-                setValue(sec, NameList.SECTION_DIAMETER, diameter)
+                setValue(sec, NameList.SECTION_DIAMETER, If(sec Is line.getSection(0), 0.1, 0.2))
             Next
-            Dim result As New LineModelResult(tc)
-            Dim model As WellcorpCorrosionModel = attach(tc, New WellcorpCorrosionModel())
+            Dim model As WellcorpCorrosionModel = cc.getModel(NameList.MODEL_TYPE_CORROSION_MODEL)
             setValue(model, NameList.SIMULATION_MODE, CInt(mode))
             setValue(model, NameList.SIMU_DURATION, 1.0)
             Return model
         End Function
-
-        Private Sub run(ByVal model As WellcorpCorrosionModel)
-            model.starSimulation()
-            Dim until As Date = Now.AddMinutes(3)
-            While model.SimulationState <> CorrosionModel.SIMULATION_STATE.Finished AndAlso Now < until
-                Threading.Thread.Sleep(50)
-            End While
-            Assert.Equal(CorrosionModel.SIMULATION_STATE.Finished, model.SimulationState)
-        End Sub
 
         <Fact>
         Public Sub LineRunCarriesFe2AlongThePipeline()
@@ -65,21 +56,26 @@ Namespace corrosion
 
         <Fact>
         Public Sub WellRunGoesUpTheTubingPointByPoint()
-            Dim tc As CorrosionTestCase = CorrosionSetup.newCase(AbstractCase.CorrosionType.Multicorp, New ThermoComposition())
-            attach(tc, New PipeLine()).addSection()
-            Dim well As Well = attach(tc, New Well())
+            ' The case's well (WellFactory), then the Wellcorp run the case builds for it.
+            Dim cc As AbstractCase = ModelingSetup.newCase(AbstractCase.CorrosionType.BLC)
+            Dim well As Well = WellFactory.getWellFactory().createModel(cc)
             well.PauseAutoCalc = True
             well.createDeviationSurvey({0, 1000}, {0, 0})
+            well.clearTubings()
+            well.clearCasings()
             well.addTubing(0, 1000, 0.0889, 0.076)
             well.addCasing(0, 1000, 0.1778, 0.1594)
+            well.clearPressurePoints()
             well.addPressurePoint(0, 10)
             well.addPressurePoint(1000, 50)
+            well.clearTemperaturePoints()
             well.addTemperaturePoint(0, 30)
             well.addTemperaturePoint(1000, 80, "MD")
+            well.clearDiscretization()
             well.addDiscretizationLayer(0, 1000, 5, False)
             well.PauseAutoCalc = False
             well.generatePointsTable()
-            Dim model As WellcorpCorrosionModel = attach(tc, New WellcorpCorrosionModel())
+            Dim model As WellcorpCorrosionModel = ModelingSetup.selectSimulation(cc, CorrosionModel.SimulationModelType.Wellcorp)
             setValue(model, NameList.SIMULATION_MODE, CInt(MultiPlexModel.SimulationMode.KNOWN_FE2))
             setValue(model, NameList.SIMU_DURATION, 1.0)
             run(model)
@@ -88,7 +84,7 @@ Namespace corrosion
             ' Deeper is hotter (30 to 80 °C) and corrodes faster
             Assert.True(CDbl(rows(4)(NameList.CORROSION_RATE)) > CDbl(rows(0)(NameList.CORROSION_RATE)))
             ' A producing well is run from the bottom (point 1) up, into a run of the case's Wellcorp result
-            Dim result As WellcorpModelResult = tc.getModel(NameList.MODEL_TYPE_CORROSION_RESULT)
+            Dim result As WellcorpModelResult = cc.getModel(NameList.MODEL_TYPE_CORROSION_RESULT)
             Dim rates As Double() = result.SimulationResults.Last().ParamResultsGroup.getParamResultNodeByParamName(NameList.CORROSION_RATE).getDoubleValues()
             Assert.Equal(CDbl(rows(4)(NameList.CORROSION_RATE)), rates(0))
             Assert.Equal(CDbl(rows(0)(NameList.CORROSION_RATE)), rates(4))
@@ -105,7 +101,7 @@ Namespace corrosion
 
         <Fact>
         Public Sub KnownFe2RunKeepsFe2AndRatesFollowTheSections()
-            Dim model As WellcorpCorrosionModel = pipelineCase(MultiPlexModel.SimulationMode.KNOWN_FE2, New CompositionModel())
+            Dim model As WellcorpCorrosionModel = pipelineCase(MultiPlexModel.SimulationMode.KNOWN_FE2, AbstractCase.CorrosionType.Topcorp)
             run(model)
             Dim rows As DataRow() = points(model)
             ' The wider second section has the lower wall shear stress and corrosion rate
@@ -117,7 +113,7 @@ Namespace corrosion
 
         <Fact>
         Public Sub KnownFeCO3SaturationIsReachedAtEveryPoint()
-            Dim model As WellcorpCorrosionModel = pipelineCase(MultiPlexModel.SimulationMode.KNOWN_FECO3_SATURATION_LEVEL, New CompositionModel())
+            Dim model As WellcorpCorrosionModel = pipelineCase(MultiPlexModel.SimulationMode.KNOWN_FECO3_SATURATION_LEVEL, AbstractCase.CorrosionType.Topcorp)
             setValue(model, NameList.KNOWN_FECO3_SATURATION, 2.0)
             run(model)
             For Each row As DataRow In points(model)
@@ -129,7 +125,7 @@ Namespace corrosion
 
         <Fact>
         Public Sub MICRunShowsWallShearAndGivesRates()
-            Dim model As WellcorpCorrosionModel = pipelineCase(MultiPlexModel.SimulationMode.OBSERVED_MIC, New CompositionModel())
+            Dim model As WellcorpCorrosionModel = pipelineCase(MultiPlexModel.SimulationMode.OBSERVED_MIC, AbstractCase.CorrosionType.Topcorp)
             run(model)
             For Each row As DataRow In points(model)
                 Assert.True(CDbl(row(NameList.CORROSION_RATE)) > 0)
@@ -141,7 +137,7 @@ Namespace corrosion
 
         <Fact>
         Public Sub FlowOnlyRunLeavesTheCorrosionRateOut()
-            Dim model As WellcorpCorrosionModel = pipelineCase(MultiPlexModel.SimulationMode.FLOW_ONLY, New CompositionModel())
+            Dim model As WellcorpCorrosionModel = pipelineCase(MultiPlexModel.SimulationMode.FLOW_ONLY, AbstractCase.CorrosionType.Topcorp)
             run(model)
             For Each row As DataRow In points(model)
                 Assert.True(IsDBNull(row(NameList.CORROSION_RATE)))

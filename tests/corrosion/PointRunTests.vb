@@ -1,7 +1,6 @@
 Imports edu.obrelia.zalbemex.modeling.basemodel
 Imports edu.obrelia.zalbemex.modeling.globalresources
 Imports edu.obrelia.zalbemex.multicorp.basemodel
-Imports edu.obrelia.zalbemex.multicorp.composition
 Imports edu.obrelia.zalbemex.multicorp.corrosion.point
 Imports edu.obrelia.zalbemex.multicorp.postprocessing
 
@@ -9,8 +8,9 @@ Namespace corrosion
     <Collection("DataController")>
     Public Class PointRunTests
 
-        Private Function multicorpCase() As CorrosionTestCase
-            Return CorrosionSetup.newCase(AbstractCase.CorrosionType.Multicorp, New CompositionModel())
+        ''' <summary>A BLC case of the known-pH chemistry (CompositionModel) with the simulation of that type the case builds.</summary>
+        Private Function pointCase(ByVal simuType As CorrosionModel.SimulationModelType) As AbstractCase
+            Return ModelingSetup.newCase(AbstractCase.CorrosionType.BLC, simuType, AbstractCase.CorrosionType.Topcorp)
         End Function
 
         Private Function runPoint(ByVal pm As PointModel) As Double
@@ -21,14 +21,13 @@ Namespace corrosion
 
         <Fact>
         Public Sub InhibitorLowersTheRateOfThePointRun()
-            Dim tc As CorrosionTestCase = multicorpCase()
-            Dim plain As PointModel = tc.makeNewPointModel()
-            plain.setCorrosionCase(tc)
+            Dim cc As AbstractCase = pointCase(CorrosionModel.SimulationModelType.Single_run)
+            Dim plain As PointModel = cc.getModel(NameList.MODEL_TYPE_CORROSION_MODEL)
             setValue(plain, NameList.SIMU_DURATION, 2.0)
             Dim bare As Double = runPoint(plain)
 
-            tc.clearModel(NameList.MODEL_TYPE_CORROSION_MODEL)
-            Dim pm As InhibitedPointModel = attach(tc, New InhibitedPointModel())
+            ' The inhibited simulation in its place, as the case builds it for that type
+            Dim pm As InhibitedPointModel = ModelingSetup.selectSimulation(cc, CorrosionModel.SimulationModelType.InhibitedPoint)
             setValue(pm, NameList.SIMU_DURATION, 2.0)
             setValue(pm, NameList.INHIBITOR_TYPE, InhibitedPointModel.Inhibitors.PE)
             setValue(pm, NameList.ISOTHERM_TYPE, InhibitedPointModel.Isotherm.Langmuir)
@@ -44,8 +43,7 @@ Namespace corrosion
 
         <Fact>
         Public Sub TemkinAndDharFloryHugginsTakeTheirOwnFits()
-            Dim tc As CorrosionTestCase = multicorpCase()
-            Dim pm As InhibitedPointModel = attach(tc, New InhibitedPointModel())
+            Dim pm As InhibitedPointModel = pointCase(CorrosionModel.SimulationModelType.InhibitedPoint).getModel(NameList.MODEL_TYPE_CORROSION_MODEL)
             setValue(pm, NameList.INHIBITOR_TYPE, InhibitedPointModel.Inhibitors.PE)
             setValue(pm, NameList.ISOTHERM_TYPE, InhibitedPointModel.Isotherm.Temkin)
             pm.autoCalculate()
@@ -55,23 +53,14 @@ Namespace corrosion
             Assert.Equal(-0.0129 * 298.15 + 4.7965, pm.getParameter(NameList.INHIBITOR_DELTA).getDoubleValue(), 9)
         End Sub
 
-        Private Sub waitFor(ByVal model As CorrosionModel)
-            Dim until As Date = Now.AddMinutes(3)
-            While model.SimulationState <> CorrosionModel.SIMULATION_STATE.Finished AndAlso Now < until
-                Threading.Thread.Sleep(50)
-            End While
-            Assert.Equal(CorrosionModel.SIMULATION_STATE.Finished, model.SimulationState)
-        End Sub
-
         <Fact>
         Public Sub LocalizedCorrosionRunsThroughItsListenerAfterThePointRun()
-            Dim tc As CorrosionTestCase = multicorpCase()
-            Dim result As New SinglePointModelResult(tc)
-            Dim pm As PointModel = tc.makeNewPointModel()
-            pm.setCorrosionCase(tc)
+            Dim cc As AbstractCase = pointCase(CorrosionModel.SimulationModelType.Single_run)
+            Dim result As SinglePointModelResult = cc.getModel(NameList.MODEL_TYPE_CORROSION_RESULT)
+            Dim pm As PointModel = cc.getModel(NameList.MODEL_TYPE_CORROSION_MODEL)
             setValue(pm, NameList.SIMU_DURATION, 24.0)
-            Dim loc As LocalizedCorrosionModel = attach(tc, New LocalizedCorrosionModel())
-            pm.registerListener(loc)
+            ' The localized model the corrosion factory set to listen to the point model
+            Dim loc As LocalizedCorrosionModel = pm.getListeners().OfType(Of LocalizedCorrosionModel)().Single()
             pm.startSimulation()
             waitFor(pm)
 
@@ -86,7 +75,7 @@ Namespace corrosion
             Assert.NotEmpty(recorder.PittingRatios)
             Assert.Equal(loc.MaxPittingRatio, recorder.PittingRatios.Max(Function(tr) tr(1)))
             Assert.NotEqual("", loc.getParameter(NameList.PITTING_CONDITION).getStringValue())
-            Dim folder As String = tc.fileManager.mtempFolderPath
+            Dim folder As String = cc.fileManager.mtempFolderPath
             recorder.write(Path.Combine(folder, "pits.bmp"), Path.Combine(folder, "pits.csv"))
             Assert.Equal(recorder.PittingRatios.Count + 1, File.ReadAllLines(Path.Combine(folder, "pits.csv")).Length)
             Using bmp As New Drawing.Bitmap(Path.Combine(folder, "pits.bmp"))
@@ -97,11 +86,9 @@ Namespace corrosion
         <Fact>
         Public Sub ALocalizedRunShorterThanTwoAndAHalfHoursFinishes()
             ' Under 500 steps a pass takes no rate sample; the end-of-pass test reads the first.
-            Dim tc As CorrosionTestCase = multicorpCase()
-            Dim pm As PointModel = tc.makeNewPointModel()
-            pm.setCorrosionCase(tc)
+            Dim pm As PointModel = pointCase(CorrosionModel.SimulationModelType.Single_run).getModel(NameList.MODEL_TYPE_CORROSION_MODEL)
             setValue(pm, NameList.SIMU_DURATION, 2.0)
-            Dim loc As LocalizedCorrosionModel = attach(tc, New LocalizedCorrosionModel())
+            Dim loc As LocalizedCorrosionModel = pm.getListeners().OfType(Of LocalizedCorrosionModel)().Single()
             Dim recorder As New LocalizedCorrosionRecorder(loc)
             Dim status As New StatusRecorder()
             loc.registerListener(status)

@@ -1,4 +1,3 @@
-Imports System.Data.Odbc
 Imports edu.obrelia.zalbemex.modeling.controller
 Imports edu.obrelia.zalbemex.modeling.globalresources
 
@@ -7,13 +6,7 @@ Public Class ConnectionTests
 
     <Fact>
     Public Sub AFolderOfCaseFilesGivesOneRecordPerFile()
-        Dim folder As String = Path.Combine(ModelingSetup.Folder, "batch-" & Guid.NewGuid().ToString())
-        Directory.CreateDirectory(folder)
-        For Each t As Double In {60.0, 80.0}
-            Dim cc = ModelingSetup.newCase()
-            cc.getParameter(NameList.TEMPERATURE).setValue(t)
-            cc.createContentForXMLFile(cc.generateInputXMLDoc()).Save(Path.Combine(folder, "case" & t & ".mcinput"))
-        Next
+        Dim folder As String = ModelingSetup.caseFolder(60.0, 80.0)
         Dim conn = DataController.getConnection("DIRECTORY-mcorp")
         conn.parseConnectionString({folder, "mcinput"})
         Dim table = conn.loadData().Tables(0)
@@ -25,23 +18,7 @@ Public Class ConnectionTests
 
     <Fact>
     Public Sub AnOdbcDataSourceIsQueried()
-        Dim folder As String = Path.Combine(ModelingSetup.Folder, "odbc")
-        Directory.CreateDirectory(folder)
-        ' A user DSN on unixODBC's SQLite driver, as the machine's administrator would set it up.
-        File.WriteAllText(Path.Combine(folder, "odbc.ini"), "[McTest]" & vbLf & "Driver=SQLite3" & vbLf & "Database=" & Path.Combine(folder, "cases.db") & vbLf)
-        Environment.SetEnvironmentVariable("ODBCINI", Path.Combine(folder, "odbc.ini"))
-        Using db As New OdbcConnection("Dsn=McTest")
-            db.Open()
-            Dim cmd = db.CreateCommand()
-            cmd.CommandText = "CREATE TABLE IF NOT EXISTS cases (Temperature REAL, Pressure REAL)"
-            cmd.ExecuteNonQuery()
-            cmd.CommandText = "DELETE FROM cases"
-            cmd.ExecuteNonQuery()
-            cmd.CommandText = "INSERT INTO cases VALUES (?, ?)"
-            cmd.Parameters.AddWithValue("t", 60.0)
-            cmd.Parameters.AddWithValue("p", 10.0)
-            cmd.ExecuteNonQuery()
-        End Using
+        ModelingSetup.odbcTable("McTest", "cases", {"Temperature", "Pressure"}, {60.0, 10.0})
         Dim conn = DataController.getConnection("ODBC-General")
         conn.parseConnectionString("Dsn=McTest;query=SELECT Temperature, Pressure FROM cases")
         Dim table = conn.loadData().Tables(0)

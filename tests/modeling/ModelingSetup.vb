@@ -1,5 +1,7 @@
+Imports edu.obrelia.zalbemex.modeling.basemodel
 Imports edu.obrelia.zalbemex.modeling.controller
 Imports edu.obrelia.zalbemex.modeling.globalresources
+Imports edu.obrelia.zalbemex.modeling.observer
 Imports edu.obrelia.zalbemex.modeling.param
 Imports edu.obrelia.zalbemex.multicorp.basemodel
 Imports edu.obrelia.zalbemex.multicorp.corrcase
@@ -32,6 +34,20 @@ Public Module ModelingSetup
     Public Function openCase(ByVal file As String) As CorrosionCase
         init()
         Return CType(CaseFactory.getCaseFactory().createModel(Path.GetFileName(file), Path.GetDirectoryName(file) & Path.DirectorySeparatorChar), CorrosionCase)
+    End Function
+
+    ''' <summary>The project's root: the folder above the tests that holds examples/.</summary>
+    Public Function root() As String
+        Dim dir As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        Do Until Directory.Exists(Path.Combine(dir.FullName, "examples"))
+            dir = dir.Parent
+        Loop
+        Return dir.FullName
+    End Function
+
+    ''' <summary>An example case of examples/ opened as the program opens one.</summary>
+    Public Function openExample(ByVal name As String) As CorrosionCase
+        Return openCase(Path.Combine(root(), "examples", name))
     End Function
 
     ''' <summary>
@@ -70,6 +86,91 @@ Public Module ModelingSetup
         cc.getParameter(NameList.SIMU_TYPE).setValue(CInt(simuType))
         Return cc.getModel(NameList.MODEL_TYPE_CORROSION_MODEL)
     End Function
+
+    ''' <summary>
+    ''' A new folder of case files, one a temperature (case60.mcinput for 60 °C), each a new water BLC
+    ''' case saved as the program saves its input.
+    ''' </summary>
+    Public Function caseFolder(ParamArray temperatures As Double()) As String
+        Dim dir As String = Path.Combine(Folder, "cases-" & Guid.NewGuid().ToString())
+        Directory.CreateDirectory(dir)
+        For Each t As Double In temperatures
+            Dim cc As CorrosionCase = newCase(AbstractCase.CorrosionType.BLC)
+            cc.getParameter(NameList.TEMPERATURE).setValue(t)
+            cc.createContentForXMLFile(cc.generateInputXMLDoc()).Save(Path.Combine(dir, "case" & t & ".mcinput"))
+        Next
+        Return dir
+    End Function
+
+    ''' <summary>
+    ''' A user DSN on unixODBC's SQLite driver, as the machine's administrator would set it up, with a
+    ''' table of those REAL columns holding the rows given.
+    ''' </summary>
+    Public Sub odbcTable(ByVal dsn As String, ByVal table As String, ByVal columns As String(), ParamArray rows As Double()())
+        Dim dir As String = Path.Combine(Folder, "odbc-" & dsn)
+        Directory.CreateDirectory(dir)
+        File.WriteAllText(Path.Combine(dir, "odbc.ini"), "[" & dsn & "]" & vbLf & "Driver=SQLite3" & vbLf & "Database=" & Path.Combine(dir, table & ".db") & vbLf)
+        Environment.SetEnvironmentVariable("ODBCINI", Path.Combine(dir, "odbc.ini"))
+        Using db As New Odbc.OdbcConnection("Dsn=" & dsn)
+            db.Open()
+            Dim cmd As Odbc.OdbcCommand = db.CreateCommand()
+            cmd.CommandText = "CREATE TABLE " & table & " (" & String.Join(", ", columns.Select(Function(c) c & " REAL")) & ")"
+            cmd.ExecuteNonQuery()
+            cmd.CommandText = "INSERT INTO " & table & " VALUES (" & String.Join(", ", columns.Select(Function(c) "?")) & ")"
+            For Each row As Double() In rows
+                cmd.Parameters.Clear()
+                For Each value As Double In row
+                    cmd.Parameters.Add("", Odbc.OdbcType.Double).Value = value
+                Next
+                cmd.ExecuteNonQuery()
+            Next
+        End Using
+    End Sub
+
+    ''' <summary>A parameter of the model set with no calculation and no hard-limit check.</summary>
+    Public Sub setValue(ByVal model As AbstractModel, ByVal name As String, ByVal value As Object)
+        model.getParameter(name).setValue(value, False, False)
+    End Sub
+
+    ''' <summary>
+    ''' The model started as the program starts it (starSimulation) and waited for as the runner waits:
+    ''' until it says it has finished, then, when it runs in a task, for the task. It must have
+    ''' finished when it says so (a sweep's model then goes back to idle as its ranges reset).
+    ''' </summary>
+    Public Sub run(ByVal model As CorrosionModel)
+        Dim done As New DoneRecorder(model)
+        model.registerListener(done)
+        model.starSimulation()
+        Assert.True(done.Told.Wait(TimeSpan.FromMinutes(3)), "told")
+        model.removeListener(done)
+        model.SimulationTask?.Wait()
+        Assert.Equal(CorrosionModel.SIMULATION_STATE.Finished, done.State)
+    End Sub
+
+    Private Class DoneRecorder
+        Implements SimulationDoneListener
+        Private ReadOnly mModel As CorrosionModel
+        Public ReadOnly Told As New Threading.ManualResetEventSlim()
+        Public State As CorrosionModel.SIMULATION_STATE
+
+        Public Sub New(ByVal model As CorrosionModel)
+            mModel = model
+        End Sub
+
+        Public Sub onSimulationFinished() Implements SimulationDoneListener.onSimulationFinished
+            State = mModel.SimulationState
+            Told.Set()
+        End Sub
+    End Class
+
+    ''' <summary>Waits for the started model to finish, for some minutes at most.</summary>
+    Public Sub waitFor(ByVal model As CorrosionModel, Optional ByVal minutes As Integer = 3)
+        Dim until As Date = Now.AddMinutes(minutes)
+        While model.SimulationState <> CorrosionModel.SIMULATION_STATE.Finished AndAlso Now < until
+            Threading.Thread.Sleep(50)
+        End While
+        Assert.Equal(CorrosionModel.SIMULATION_STATE.Finished, model.SimulationState)
+    End Sub
 End Module
 
 <CollectionDefinition("DataController")>

@@ -19,19 +19,6 @@ Namespace program
             ModelingSetup.init()
         End Sub
 
-        ''' <summary>The project's root: the folder above the tests that holds examples/.</summary>
-        Private Shared Function root() As String
-            Dim dir As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-            Do Until Directory.Exists(Path.Combine(dir.FullName, "examples"))
-                dir = dir.Parent
-            Loop
-            Return dir.FullName
-        End Function
-
-        Private Shared Function load(ByVal file As String) As CorrosionCase
-            Return CType(CaseFactory.getCaseFactory().createModel(Path.GetFileName(file), Path.GetDirectoryName(file) & Path.DirectorySeparatorChar), CorrosionCase)
-        End Function
-
         ''' <summary>The output file of an example case's run in a mode.</summary>
         Private Shared Function outputOf(ByVal caseFile As String, ByVal mode As String) As String
             Return Path.Combine(ModelingSetup.Folder, Path.GetFileNameWithoutExtension(caseFile) & "-" & mode & ".out")
@@ -44,7 +31,7 @@ Namespace program
         Private Shared Function run(ByVal caseFile As String, ByVal mode As String, ParamArray more As String()) As String()
             Dim output As String = outputOf(caseFile, mode)
             Dim cwd As String = Environment.CurrentDirectory
-            Environment.CurrentDirectory = root()
+            Environment.CurrentDirectory = ModelingSetup.root()
             Try
                 Assert.Equal(0, MulticorpRunner.run({"-f", "examples/" & caseFile, "-o", output, "-m", mode}.Concat(more).ToArray()))
             Finally
@@ -80,7 +67,7 @@ Namespace program
 
         <Fact>
         Public Sub AnOlderCaseFileIsUpgradedWhenLoaded()
-            Dim cc = load(Path.Combine(root(), "examples", "multicorp_5_1.mcinput"))
+            Dim cc = ModelingSetup.openExample("multicorp_5_1.mcinput")
             ' 5.6.0 sets the corrosion type, 5.3.3 renames the flow and corrosion models and turns
             ' 200 ppm HCO3- into alkalinity.
             Assert.Equal(NameList.BLC_CORROSION, cc.getParameter(NameList.CORROSION_TYPE).getStringValue())
@@ -91,7 +78,7 @@ Namespace program
 
         <Fact>
         Public Sub ACaseIsSavedAndLoadedBackFromItsArchive()
-            Dim cc = load(Path.Combine(root(), "examples", "multicorp_point.mcinput"))
+            Dim cc = ModelingSetup.openExample("multicorp_point.mcinput")
             cc.getParameter(NameList.TEMPERATURE).setValue(45.0)
             Dim dir As String = Path.Combine(ModelingSetup.Folder, Guid.NewGuid().ToString()) & Path.DirectorySeparatorChar
             cc.fileManager.setFileStructure("saved", dir)
@@ -100,7 +87,7 @@ Namespace program
             cc.generateCaseFile(cc.fileManager.getCaseFileFullPath())
             Assert.Contains(File.ReadAllLines(cc.fileManager.getCaseFileFullPath()), Function(l) l.Contains("45"))
 
-            Dim back = load(dir & "saved" & NameList.MULTICORP_ARCHIVE_FILE_EXT)
+            Dim back = ModelingSetup.openCase(dir & "saved" & NameList.MULTICORP_ARCHIVE_FILE_EXT)
             Assert.Equal(45.0, back.getParameter(NameList.TEMPERATURE).getDoubleValue(), 9)
             Assert.Equal(NameList.MODEL_NAME_MULTICORP, back.getModel(NameList.MODEL_TYPE_CORROSION_MODEL).ModelName)
             Assert.StartsWith("eduobreliazalbemex", back.createXElement().Attribute("version").Value)
@@ -114,16 +101,16 @@ Namespace program
             cc.getParameter(NameList.CORROSION_TYPE).setValue(0)
             Dim file As String = Path.Combine(ModelingSetup.Folder, Guid.NewGuid().ToString() & ".mcinput")
             CType(cc, CorrosionCase).createContentForXMLFile(cc.generateInputXMLDoc()).Save(file)
-            Assert.Equal(NameList.TO_SELECT, load(file).getParameter(NameList.CORROSION_TYPE).getStringValue())
+            Assert.Equal(NameList.TO_SELECT, ModelingSetup.openCase(file).getParameter(NameList.CORROSION_TYPE).getStringValue())
         End Sub
 
         <Fact>
         Public Sub ACaseWithNoFlowTypeLoadsWithoutAFlowModel()
-            Dim doc As XDocument = XDocument.Load(Path.Combine(root(), "examples", "multicorp_point.mcinput"))
+            Dim doc As XDocument = XDocument.Load(Path.Combine(ModelingSetup.root(), "examples", "multicorp_point.mcinput"))
             doc.Descendants("Parameter").First(Function(p) p.@name = NameList.FLOW_TYPE).@currentSelection = "0"
             Dim file As String = Path.Combine(ModelingSetup.Folder, Guid.NewGuid().ToString() & ".mcinput")
             doc.Save(file)
-            Dim cc = load(file)
+            Dim cc = ModelingSetup.openCase(file)
             Assert.Null(cc.getModel(NameList.MODEL_TYPE_FLOW_MODEL))
             Assert.NotNull(cc.getModel(NameList.MODEL_TYPE_CORROSION_MODEL))
         End Sub
@@ -188,7 +175,7 @@ Namespace program
 
         <Fact>
         Public Sub TheExcelReportOfACaseListsItsModels()
-            Dim cc = load(Path.Combine(root(), "examples", "multicorp_point.mcinput"))
+            Dim cc = ModelingSetup.openExample("multicorp_point.mcinput")
             Dim book As Excel.Workbook = New Excel.Application().Workbooks.Add()
             cc.fileManager.ExcelBook = book
             cc.writeInExcel(book.Sheets(1), 1, 1)
