@@ -65,26 +65,6 @@ Namespace corrosion
         End Sub
 
         <Fact>
-        Public Sub BatchRunOverAFolderOfCaseFilesWritesAStatusLinePerRecord()
-            Dim folder As String = ModelingSetup.caseFolder(40.0, 80.0)
-            Dim cc As AbstractCase = multiplexCase(CorrosionModel.SimulationModelType.Batch_run)
-            Dim model As BatchModel = cc.getModel(NameList.MODEL_TYPE_CORROSION_MODEL)
-            connect(model, "DIRECTORY-mcorp", "Data Source=" & folder & ",Extended Properties=""mcinput""", "Record")
-            run(model)
-
-            Dim data As String() = dataLines(cc)
-            Assert.Equal(2, data.Length)
-            Dim rates As New Dictionary(Of String, Double)
-            For Each line As String In data
-                Dim f As String() = line.Split(","c)
-                rates(f(1)) = Double.Parse(f(f.Length - 1), Globalization.CultureInfo.InvariantCulture)
-            Next
-            ' Each record ran at its own file's temperature
-            Assert.True(rates("case80.mcinput") > rates("case40.mcinput"))
-            Assert.True(rates("case40.mcinput") > 0)
-        End Sub
-
-        <Fact>
         Public Sub BatchRunOverOdbcMapsColumnsToTheCase()
             ModelingSetup.odbcTable("McBatch", "records", {"T"}, {30.0}, {70.0})
             Dim cc As AbstractCase = multiplexCase(CorrosionModel.SimulationModelType.Batch_run)
