@@ -195,7 +195,6 @@ Namespace composition
 
                 Dim newFluid As Fluid = buildFluid(T, P)
                 Dim phOption As String = NameList.PH_TYPE_OPTIONS(getParameter(NameList.PH_TYPE).getIntegerValue())
-                If _actCoeffModel = ActCoeffModels.MSE Then newFluid.AqPhase.ActCoeffModel = New MixedSolventElectrolyte()
                 If phOption = NameList.OPT_ALKALINITY_KNOWN Then newFluid.AqPhase.setAlkalinity(getParameter(NameList.ALKALINITY).getDoubleValue())
                 _fluid = newFluid
                 aqSpecParams = Nothing
@@ -209,7 +208,6 @@ Namespace composition
                         If Double.IsNaN(_fluid.AqPhase.pH) Then
                             Trace.WriteLine("The known pH cannot be imposed on the equilibrium; the charge balance sets its pH.", TraceEventType.Warning.ToString)
                             _fluid = buildFluid(T, P)
-                            If _actCoeffModel = ActCoeffModels.MSE Then _fluid.AqPhase.ActCoeffModel = New MixedSolventElectrolyte()
                             _fluid.Equilibrate(thermo.Fluid.EquilibriumCalculationMethod.OpenSystem)
                         End If
                     Else
@@ -242,7 +240,8 @@ Namespace composition
         ''' The fluid of the case's water and gas: 1 kg of water with the brine ions (ppm) and the
         ''' acetic acid, and 100 mol of gas at the case's partial pressures, nitrogen making up the
         ''' total, saturated with water vapour. Species the thermo library does not hold are left out
-        ''' (traced), and only the reactions among the species present are set.
+        ''' (traced), and only the reactions among the species present are set. The water takes
+        ''' the activity model of _actCoeffModel.
         ''' </summary>
         Private Function buildFluid(ByVal T As Double, ByVal P As Double) As Fluid
             Dim gasComp As New Dictionary(Of String, Double)
@@ -311,6 +310,7 @@ Namespace composition
             For Each name As String In reactions
                 result.addReaction(name, ReactionEquations(name))
             Next
+            If _actCoeffModel = ActCoeffModels.MSE Then result.AqPhase.ActCoeffModel = New MixedSolventElectrolyte()
             Return result
         End Function
 
