@@ -85,17 +85,10 @@ Public Module ThermoUtilities
     ''' </summary>
     Public Function calcSaltMoles(aqPhase As AqueousPhase, saltNames As IEnumerable(Of String)) As Dictionary(Of String, Double)
         Dim stoich = getSaltStoichPossibleSalts(saltNames)
-        Dim flows = aqPhase.SpeciesFlowRates
-        Dim molesOf = Function(ion As String) As Double
-                          For Each kv In flows
-                              If kv.Key.Name = ion Then Return kv.Value
-                          Next
-                          Return 0.0
-                      End Function
         Dim eq As New Dictionary(Of String, Double)
         For Each s In stoich.Values
             For Each ion In s.Keys
-                If Not eq.ContainsKey(ion) Then eq.Add(ion, Math.Abs(ionCharge(ion)) * molesOf(ion))
+                If Not eq.ContainsKey(ion) Then eq.Add(ion, Math.Abs(ionCharge(ion)) * aqPhase.getSpeciesMolesByName(ion))
             Next
         Next
         Dim eCat = eq.Where(Function(kv) ionCharge(kv.Key) > 0).Sum(Function(kv) kv.Value)
