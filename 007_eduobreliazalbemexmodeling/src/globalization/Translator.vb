@@ -7,7 +7,7 @@ Namespace globalization
 Public Class Translator
 
     ''' <summary>Culture of numbers in files the program reads and writes itself.</summary>
-    Public Shared ReadOnly DefaultCulture As CultureInfo = New CultureInfo(globalresources.NameList.CULTURE_NAME_EN_US)
+    Public Shared ReadOnly DefaultCulture As CultureInfo = controller.DataController.DEFAULT_CULTURE
 
     ''' <summary>Texts by description ID; an ID with no text stands for itself.</summary>
     Public Shared ReadOnly Texts As New Dictionary(Of String, String)
