@@ -37,11 +37,12 @@ Namespace composition
         Private _resultsNode As ResultTreeNodeGroup
 
         ''' <summary>
-        ''' Gas species of the case's partial pressures, with the parameter holding each.
+        ''' Gas species of the case's partial pressures, with the parameter holding each; nitrogen
+        ''' makes up the total (buildFluid).
         ''' </summary>
         Private Shared ReadOnly GasContents As New Dictionary(Of String, String) From {
             {ThermoNameList.CHEM_CO2, NameList.CO2_GAS_CONTENT}, {ThermoNameList.CHEM_H2S, NameList.H2S_GAS_CONTENT},
-            {ThermoNameList.CHEM_METHANE, NameList.CH4_GAS_CONTENT}, {ThermoNameList.CHEM_N2, NameList.N2_GAS_CONTENT}}
+            {ThermoNameList.CHEM_METHANE, NameList.CH4_GAS_CONTENT}}
 
         ''' <summary>
         ''' Brine species taken as given (ppm): the ions that no equilibrium here produces.
@@ -248,7 +249,7 @@ Namespace composition
             Dim partialSum As Double = 0
             For Each kvp As KeyValuePair(Of String, String) In GasContents
                 Dim content As AbstractParameter = getParameter(kvp.Value)
-                If content Is Nothing OrElse kvp.Key = ThermoNameList.CHEM_N2 Then Continue For
+                If content Is Nothing Then Continue For
                 Dim pp As Double = content.getModelValue(Unit.BAR)
                 If pp > 0 Then
                     gasComp(kvp.Key) = 100 * pp / P
