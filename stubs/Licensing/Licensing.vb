@@ -14,11 +14,9 @@ Namespace edu.obrelia.zalbemex.license.licensing
     Public Class EVOLEAPLicenseManager
         Implements ILicenseManager
 
-        Private ReadOnly mKeyPath As String
         Private ReadOnly mProductName As String
 
         Public Sub New(ByVal keyPath As String, ByVal registrationStatePath As String, ByVal ui As ILicensingUI, ByVal productName As String)
-            mKeyPath = keyPath
             mProductName = productName
         End Sub
 
