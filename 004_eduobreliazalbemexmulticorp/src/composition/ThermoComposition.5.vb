@@ -124,17 +124,19 @@ Namespace composition
         ''' solvent), or from the thermo database.
         ''' </summary>
         Private Function getAqVolSpecByName(ByVal name As String) As VolatileSpecies
-            If _fluid IsNot Nothing AndAlso _fluid.AqPhase IsNot Nothing Then
-                For Each spec As VolatileSpecies In _fluid.AqPhase.VolSpecies
-                    If spec.Name = name Then Return spec
-                Next
-            End If
-            Return VolatileSpecies.getVolatileSpecByName(name)
+            Return getVolSpecByName(If(_fluid Is Nothing, Nothing, _fluid.AqPhase), name)
         End Function
 
         Private Function getGasVolSpecByName(ByVal name As String) As VolatileSpecies
-            If _fluid IsNot Nothing AndAlso _fluid.GasPhase IsNot Nothing Then
-                For Each spec As VolatileSpecies In _fluid.GasPhase.VolSpecies
+            Return getVolSpecByName(If(_fluid Is Nothing, Nothing, _fluid.GasPhase), name)
+        End Function
+
+        ''' <summary>
+        ''' The volatile species of that name in the phase, or from the thermo database.
+        ''' </summary>
+        Private Shared Function getVolSpecByName(ByVal phase As AbstractPhase, ByVal name As String) As VolatileSpecies
+            If phase IsNot Nothing Then
+                For Each spec As VolatileSpecies In phase.VolSpecies
                     If spec.Name = name Then Return spec
                 Next
             End If
