@@ -288,7 +288,7 @@ Namespace basemodel
                 Dim wss As Double = flowValue(flow, NameList.WSS_IN_WATER_LAYER, Double.NaN)
                 Dim re As Double = diameter * velocity * waterDensity / waterViscosity
                 If Double.IsNaN(wss) OrElse wss <= 0 Then
-                    ' Fanning friction of a smooth pipe at the water velocity.
+                    ' Fanning friction of the pipe (its roughness) at the water velocity.
                     wss = If(re > 0, flow.calcFrictionFactor(re), 0) * waterDensity * velocity ^ 2 / 2
                 End If
                 Dim flowType As Integer = flow.getFlowType()
