@@ -30,6 +30,10 @@ Public Class ParameterTests
         Assert.Equal("", t.getValidityAgainstSoftLimits(60.0, Unit.CELSIUS, True))
         t.setValue(400.0, False, False)
         Assert.Equal(400.0, t.getDoubleValue(), 9)
+        ' A value given in another unit is checked once converted: 500 °F is 260 °C, 20 °F is below 0 °C.
+        t.setValue(500.0, Unit.FAHRENHEIT, False)
+        Assert.Equal(260.0, t.getDoubleValue(), 9)
+        Assert.Throws(Of OutOfHardLimitsException)(Sub() t.setValue(20.0, Unit.FAHRENHEIT, False))
     End Sub
 
     <Fact>

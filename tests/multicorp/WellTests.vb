@@ -19,6 +19,10 @@ Namespace multicorp
             well.importDeviationSurvey(csv, "EOPTD", "ft", "EOPINC", "deg")
             Assert.Equal(4, well.DeviationSurvey.Rows.Count)
             Assert.Equal(10000 * 0.3048, CDbl(well.DeviationSurvey.Rows(3)(NameList.MEASURED_DEPTH)), 6)
+            ' The imported survey gives the trajectory its depths and inclinations.
+            Assert.False(IsDBNull(well.DeviationSurvey.Rows(3)(NameList.TRUE_VERTICAL_DEPTH)))
+            Dim importedTvd As Double = well.ModelWellTrajectory(NameList.TRUE_VERTICAL_DEPTH).Last()
+            Assert.Equal(30.0, well.ModelWellTrajectory(NameList.INCLINATION).Last(), 6)
 
             ' The same survey given as arrays computes the trajectory.
             Dim md As Double() = {0, 304.8, 1524, 3048}
@@ -26,6 +30,7 @@ Namespace multicorp
             Assert.True(well.checkDevSurveyValidity().Item1, well.checkDevSurveyValidity().Item2)
             Dim tvd As Double() = well.ModelWellTrajectory(NameList.TRUE_VERTICAL_DEPTH)
             Assert.True(tvd.Last() < 3048 AndAlso tvd.Last() > 2600, "TVD " & tvd.Last())
+            Assert.Equal(tvd.Last(), importedTvd, 6)
 
             well.clearTubings()
             well.clearCasings()

@@ -16,6 +16,8 @@ Public Class UnitsTests
         Assert.Equal(18.0, Unit.FAHRENHEIT.convertFrom(10.0, Unit.CELSIUS, True), 9)
         Assert.Equal(12.0, Unit.INCH.convertFrom(1.0, Unit.FOOT), 9)
         Assert.Equal(1.0, Unit.MM_PER_YEAR.convertFrom(39.3700787401575, Unit.MIL_PER_YEAR), 9)
+        Assert.Equal(1.01325, Unit.BAR.convertFrom(1.0, Unit.ATM), 9)
+        Assert.Equal(2.0, Unit.ATM.convertFrom(2.0265, Unit.BAR), 9)
         Assert.True(Double.IsNaN(Unit.METER.convertFrom(1.0, Unit.BAR)))
     End Sub
 

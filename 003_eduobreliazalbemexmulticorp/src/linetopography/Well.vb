@@ -230,12 +230,10 @@ Namespace linetopography
                     newDevSurvTable.Rows.Add(newRecord)
                 Next
 
-                ' Only the new table is built here. The trajectory is not computed, and the
-                ' assignment below bypasses the property.
                 newDevSurvTable.resumeUpdates(False)
 
-                ' Load the deviation survey table
-                _devSurv = newDevSurvTable
+                ' Load the deviation survey table: the property computes the trajectory and points
+                DeviationSurvey = newDevSurvTable
 
             Catch ex As Exception
                 ' Any exception is only traced, and the previous survey stays in place.

@@ -6,8 +6,7 @@ Namespace helper
 Public Class CSVReader
 
     ''' <summary>
-    ''' The first line gives the column names. Data lines are split on CR only, so an LF-only file
-    ''' merges all data into one row. Reading stops at the first line with fewer than two fields, so
+    ''' The first line gives the column names. Reading stops at the first line with fewer than two fields, so
     ''' a blank line ends the data and a one-column file loads no rows.
     ''' </summary>
     Public Function read(ByVal mFile As String, ByVal mTablename As String, ByVal delimiter As String) As DataSet
@@ -49,7 +48,7 @@ Public Class CSVReader
         Next
 
         Dim mAllData As String = xStreamReader.ReadToEnd
-        Dim row As String() = mAllData.Split(vbCr.ToCharArray)
+        Dim row As String() = mAllData.Split(New String() {vbCrLf, vbCr, vbLf}, StringSplitOptions.None)
 
 
         For Each dataRow As String In row

@@ -279,8 +279,6 @@ Namespace param
                 checkLimit = False
             End If
 
-            getValidityAgainstHardLimits(value, currentUnit, checkLimit)
-
             ' not take consideration of the degree of dissociation
             Dim mValue As Double
             If Me.getDependingParam Is Nothing Then
@@ -295,6 +293,7 @@ Namespace param
                 ' The depending parameter's current value feeds the conversion.
                 mValue = mParameterBaseUnit.convertFrom(value, currentUnit, getDependingParam.getDoubleValue)
             End If
+            getValidityAgainstHardLimits(mValue, currentUnit, checkLimit)
 
             If mValue = mParamValue Then
                 ' No changes

@@ -220,7 +220,7 @@ Namespace chemistry
         Public Shared Function GasMolecularWT(tempKelvin, pressureBar, density) As Double
             ' Ideal-gas molar mass, rho R T / P, with P in Pa. 1.2 kg/m3 at 293 K and 1.013 bar
             ' gives about 0.0289 kg/mol.
-            Return density * tempKelvin * 8.314 / Unit.PA.convertFrom(pressureBar, Unit.BAR, False) 'kg/mol
+            Return density * tempKelvin * 8.314 / (pressureBar * 100000.0) 'kg/mol
         End Function
 
         Public Shared Function OilMolecularWT() As Double

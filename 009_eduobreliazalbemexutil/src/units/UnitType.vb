@@ -116,7 +116,7 @@ Public Class UnitType
 
         factorList.Add(Unit.BAR, New UnitFactor(New Double() {1}, New String() {"*"}))
         factorList.Add(Unit.PSI, New UnitFactor(New Double() {14.5}, New String() {"*"}))
-        factorList.Add(Unit.ATM, New UnitFactor(New Double() {1.01325}, New String() {"*"}))
+        factorList.Add(Unit.ATM, New UnitFactor(New Double() {1 / 1.01325}, New String() {"*"}))
         ' PA and KPA are scaled against PA, which is the base of STRESS.
         factorList.Add(Unit.PA, New UnitFactor(New Double() {1}, New String() {"*"}))
         factorList.Add(Unit.KPA, New UnitFactor(New Double() {0.001}, New String() {"*"}))
