@@ -8,8 +8,8 @@ Namespace multicorp
 
         <Fact>
         Public Sub FlowModelGivesVelocitiesShearStressReynoldsNumberAndTheTemperatureAlongASection()
-            ' The known-pH chemistry (CompositionModel), whose gas is CO2 with N2 for the rest.
-            Dim cc As AbstractCase = ModelingSetup.newCase(AbstractCase.CorrosionType.BLC, chemistryOf:=AbstractCase.CorrosionType.Topcorp)
+            ' The case's chemistry (ThermoComposition): a 2.5 % NaCl brine under 1 bar CO2 with N2 for the rest.
+            Dim cc As AbstractCase = ModelingSetup.newCase(AbstractCase.CorrosionType.BLC)
             Dim section As PipeSection = CType(cc.getModel(NameList.MODEL_TYPE_PIPELINE), PipeLine).getSection(0)
             section.getParameter(NameList.SECTION_LENGTH).setValue(1000.0)
             section.getParameter(NameList.OUTSIDE_TEMPERATURE).setValue(5.0)
@@ -22,6 +22,8 @@ Namespace multicorp
 
             ' 2 m/s in a 0.1 m pipe: 0.0157 m³/s, 1357 m³/day; Re = ρvD/μ of the water.
             Assert.Equal(1357.2, flow.getParameter(NameList.WATER_FLOW_RATE).getDoubleValue(), 1)
+            ' The brine is denser than pure water (983 kg/m³ at 60 °C).
+            Assert.InRange(flow.getWaterDensity(), 995.0, 1010.0)
             Dim re As Double = flow.calcReynoldsNumber()
             Assert.Equal(flow.getWaterDensity() * 2.0 * 0.1 / flow.getWaterViscosity(), re, 3)
             Assert.Equal(flow.calcFrictionFactor(re) * flow.getWaterDensity() * 4.0 / 2, flow.getWallShearStress(), 6)

@@ -221,10 +221,9 @@ Namespace composition
                     failed = True
                     Trace.WriteLine("Equilibrium calculation failed: " & ex.Message, TraceEventType.Error.ToString)
                 End Try
-                ' The equilibrated water is present: the density, and so the molarities, of a
-                ' phase that is not are NaN.
-                _fluid.AqPhase.IsPresent = True
                 handleAqueousPhaseCalculationResults(failed)
+                ' The brine ions, as CompositionModel sums them, are the dissolved solids (ppm).
+                getParameter(NameList.TOTAL_DISSOLVED_SOLIDS).setValue(BrineSpecies.Sum(Function(spec) Math.Max(getParameter(spec).getDoubleValue(), 0)), False, False)
 
                 If getParameter(NameList.PVT_MODEL).getIntegerValue() = Array.IndexOf(NameList.PVT_MODEL_OPTIONS, NameList.COMPOSITIONAL_MODEL) Then
                     calcCompositionalPVTProps(_fluid)
@@ -242,9 +241,9 @@ Namespace composition
         ''' <summary>
         ''' The fluid of the case's water and gas: 1 kg of water with the brine ions (ppm) and the
         ''' acetic acid, and 100 mol of gas at the case's partial pressures, nitrogen making up the
-        ''' total, saturated with water vapour. Species the thermo library does not hold are left out
-        ''' (traced), and only the reactions among the species present are set. The water takes
-        ''' the activity model of _actCoeffModel.
+        ''' total (written as the N2 Gas Content), saturated with water vapour. Species the thermo
+        ''' library does not hold are left out (traced), and only the reactions among the species
+        ''' present are set. The water, present, takes the activity model of _actCoeffModel.
         ''' </summary>
         Private Function buildFluid(ByVal T As Double, ByVal P As Double) As Fluid
             Dim gasComp As New Dictionary(Of String, Double)
@@ -259,6 +258,7 @@ Namespace composition
                 End If
             Next
             If partialSum < P Then gasComp(ThermoNameList.CHEM_N2) = 100 * (P - partialSum) / P
+            getParameter(NameList.N2_GAS_CONTENT).setValue(Math.Max(P - partialSum, 0), False, False)
             parentVolSpec = gasComp.Keys.Select(Function(n) VolatileSpecies.getVolatileSpecByName(n)).Where(Function(sp) sp IsNot Nothing).ToList()
             Dim yWater As Double = Math.Min(thermo.utils.ThermoUtilities.calcNaClSolutionVaporPressure(T, 0) / P, 0.5)
             gasComp(ThermoNameList.CHEM_WATER) = yWater * gasComp.Values.Sum() / (1 - yWater)
@@ -314,6 +314,8 @@ Namespace composition
                 result.addReaction(name, ReactionEquations(name))
             Next
             If _actCoeffModel = ActCoeffModels.MSE Then result.AqPhase.ActCoeffModel = New MixedSolventElectrolyte()
+            ' The water is present: the density, and so the molarities, of a phase that is not are NaN.
+            result.AqPhase.IsPresent = True
             Return result
         End Function
 

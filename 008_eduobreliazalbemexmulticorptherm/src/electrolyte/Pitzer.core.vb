@@ -188,7 +188,7 @@ Namespace electrolyte
                         C(i, j) = Cphi(i, j) / (2 * Math.Sqrt(-zz))
                     ElseIf zz > 0 AndAlso i <> j Then
                         ' Unsymmetrical mixing: equal charges give no E-theta terms.
-                        Dim Eth, dEth, d2Eth As Double
+                        Dim Eth As Double = 0, dEth As Double = 0, d2Eth As Double = 0
                         If spec_i.Charge <> spec_j.Charge Then
                             Eth = calc_E_theta_ij(spec_i.Charge, spec_j.Charge)
                             dEth = calc_E_theta_prime_ij(spec_i.Charge, spec_j.Charge)
