@@ -142,8 +142,8 @@ Public Module ModelingSetup
         model.registerListener(done)
         model.starSimulation()
         Assert.True(done.Told.Wait(TimeSpan.FromMinutes(3)), "told")
-        model.removeListener(done)
         model.SimulationTask?.Wait()
+        model.removeListener(done)
         Assert.Equal(CorrosionModel.SIMULATION_STATE.Finished, done.State)
     End Sub
 

@@ -151,6 +151,13 @@ Namespace program
             Assert.All(rows, Sub(r) Assert.InRange(number(r(2)), 0.01, 20.0))
             ' The rate follows the temperature of the combination.
             Assert.NotEqual(number(rows.First(Function(r) r(0) = "30")(2)), number(rows.First(Function(r) r(0) = "50")(2)))
+            ' And its pressure, as a single run of the case at that pressure does (the gas follows it).
+            Dim cc = ModelingSetup.openExample("parametric.mcinput")
+            cc.getParameter(NameList.TEMPERATURE).setValue(30.0)
+            cc.getParameter(NameList.TOTAL_PRESSURE).setValue(4.0)
+            Dim point As CorrosionModel = ModelingSetup.selectSimulation(cc, CorrosionModel.SimulationModelType.Single_run)
+            ModelingSetup.run(point)
+            Assert.Equal(point.getParameter(NameList.CORROSION_RATE).getDoubleValue(), number(rows.First(Function(r) r(0) = "30" AndAlso r(1) = "4")(2)), 6)
         End Sub
 
         <Fact>

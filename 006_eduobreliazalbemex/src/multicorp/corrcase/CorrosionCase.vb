@@ -1418,6 +1418,7 @@ Public Class CorrosionCase
             End If
             corrCase.setModel(key, CType(getModel(key).Clone(corrCase, True), AbstractModel))
         Next
+        corrCase.setupParamsDependency()
 
         If fileManager IsNot Nothing Then
             corrCase.fileManager = fileManager.clone()
