@@ -18,9 +18,10 @@ Public Class ConnectionTests
 
     <Fact>
     Public Sub AnOdbcDataSourceIsQueried()
-        ModelingSetup.odbcTable("McTest", "cases", {"Temperature", "Pressure"}, {60.0, 10.0})
+        ModelingSetup.odbcTable("McTest", "cases", {"Temperature", "Pressure"}, {60.0, 10.0}, {80.0, 20.0})
         Dim conn = DataController.getConnection("ODBC-General")
-        conn.parseConnectionString("Dsn=McTest;query=SELECT Temperature, Pressure FROM cases")
+        ' The query keeps the "=" of its condition.
+        conn.parseConnectionString("Dsn=McTest;query=SELECT Temperature, Pressure FROM cases WHERE Temperature<=70")
         Dim table = conn.loadData().Tables(0)
         Assert.Equal(1, table.Rows.Count)
         Assert.Equal(60.0, CDbl(table.Rows(0)("Temperature")), 9)

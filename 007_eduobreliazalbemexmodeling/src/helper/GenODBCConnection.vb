@@ -52,7 +52,7 @@ Public Class GenODBCConnection
 
         dsn = arrayofString(0).Split("=")(1)
 
-        query = arrayofString(1).Split("=")(1)
+        query = arrayofString(1).Split({"="c}, 2)(1)
 
     End Sub
 
