@@ -1,6 +1,8 @@
 Imports edu.obrelia.zalbemex.modeling.basemodel
+Imports edu.obrelia.zalbemex.modeling.controller
 Imports edu.obrelia.zalbemex.modeling.globalresources
 Imports edu.obrelia.zalbemex.modeling.param
+Imports edu.obrelia.zalbemex.modeling.tracer
 Imports edu.obrelia.zalbemex.multicorp.basemodel
 Imports edu.obrelia.zalbemex.multicorp.corrosion.multiplex
 Imports edu.obrelia.zalbemex.multicorp.postprocessing
@@ -80,6 +82,22 @@ Namespace corrosion
             Dim rates As Double() = data.Select(Function(l) Double.Parse(l.Split(","c).Last(), Globalization.CultureInfo.InvariantCulture)).ToArray()
             Assert.True(rates(0) > 0)
             Assert.True(rates(1) > rates(0))
+        End Sub
+
+        <Fact>
+        Public Sub ABatchOverAFolderThatIsNotThereKeepsItsData()
+            Dim model As BatchModel = multiplexCase(CorrosionModel.SimulationModelType.Batch_run).getModel(NameList.MODEL_TYPE_CORROSION_MODEL)
+            Dim data As DataSet = model.getDataSet()
+            Dim told As List(Of TraceMessage) = DataController.TraceManager.Collection.Items
+            told.Clear()
+            model.getParameter(NameList.CONNECTION_TYPE).setValue("DIRECTORY-mcorp", False)
+            model.getParameter(NameList.CONNECTION_STRING).setValue("Data Source=" & Path.Combine(ModelingSetup.Folder, "none") & ",Extended Properties=""mcinput""")
+            ' Loaded in the background; the load stops after telling that nothing was imported.
+            Dim until As Date = Now.AddMinutes(1)
+            While Not told.Exists(Function(m) m.Message = "No data is imported!") AndAlso Now < until
+                Threading.Thread.Sleep(50)
+            End While
+            Assert.Same(data, model.getDataSet())
         End Sub
 
         <Fact>

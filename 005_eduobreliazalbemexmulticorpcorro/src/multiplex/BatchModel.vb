@@ -332,8 +332,10 @@ Public Class BatchModel
         If e.Error IsNot Nothing Then
             Trace.WriteLine("Data could not be loaded from source due to " & e.Error.Message, TraceEventType.Warning.ToString)
             Exit Sub
+        ElseIf validateDataAfterLoad(e.Result) Is Nothing Then
+            Exit Sub
         Else
-            setDataSet(validateDataAfterLoad(e.Result))
+            setDataSet(e.Result)
         End If
         ' A directory connection names its columns after parameters, so each enabled, visible one
         ' is mapped automatically. Option parameters get no unit, and numeric ones get their base
@@ -425,10 +427,13 @@ Public Class BatchModel
     Private Function validateDataAfterLoad(ByVal dataSet As DataSet) As DataSet
         If dataSet Is Nothing Then
             Trace.WriteLine("No data is imported!", TraceEventType.Warning.ToString)
+            Return Nothing
         ElseIf dataSet.Tables Is Nothing Then
             Trace.WriteLine("No data is imported!", TraceEventType.Warning.ToString)
+            Return Nothing
         ElseIf dataSet.Tables.Count = 0 Then
             Trace.WriteLine("No data is imported!", TraceEventType.Warning.ToString)
+            Return Nothing
         ElseIf dataSet.Tables(0).Rows.Count = 0 Then
             Trace.WriteLine("No record is selected!", TraceEventType.Warning.ToString)
         End If
