@@ -410,7 +410,7 @@ Public Class BatchModel
         ' valid.
         Dim pp As VaryingParameter = mVaryingParams.Find(Function(x) x.ParamName = P.ParamName)
         If pp IsNot Nothing Then
-            If Not pp.getValue(0).Equals(P.getValue(0)) Then
+            If pp.getValue(0).ToString.Length > 0 AndAlso Not pp.getValue(0).Equals(P.getValue(0)) Then
                 Trace.WriteLine(String.Format("{0} is no longer mapped to column {1}", P.ParamName, pp.getValue(0)), TraceEventType.Warning.ToString)
             End If
             pp.setValue(P.getValue(), True, True, False)
@@ -715,6 +715,8 @@ Public Class BatchModel
     Protected Overrides Function scheduleNextSimulation() As PointModel
         Dim pm As PointModel = Nothing
         Dim row As DataRow = _data.Tables(0).Rows(combinIndex)
+        ' This is the row number assigned in validateDataAfterLoad, read back as text.
+        mCurrentRecord = row("#")
 
         ' An existing clone is reused as it is. For any parameter a row leaves unmapped, or gives
         ' an empty or "Null" cell, the row sees the value set by an earlier row.
@@ -763,8 +765,6 @@ Public Class BatchModel
 
         If _data.Tables(0).Columns.Contains("Record") Then record = row("Record").ToString
 
-        ' This is the row number assigned in validateDataAfterLoad, read back as text.
-        mCurrentRecord = row("#")
         cloneCase.identifyState()
         If CaseFilePath.Length > 0 Then
             Dim fileName As String
