@@ -38,15 +38,28 @@ Namespace multicorp
             result.doLoadData(writeRunsOutput("Row,Record,Status," & NameList.TEMPERATURE & "," & NameList.CORROSION_RATE, "1,A,0,25,1.5", "2,B,0,60,4.25"))
             Assert.Equal(2, result.getNumData())
 
+            Dim lines As String() = csvLines(result)
+            Assert.Equal("Record,Status," & NameList.TEMPERATURE & "*," & NameList.CORROSION_RATE & ",", lines(0))
+            Assert.Equal(4, lines.Length)
+            Assert.Equal("B,0,60,4.25", lines(3))
+
+            ' Results of each record's point run selected, the rate at time index 1 (its second loop)
+            ' and the pH of layer 2: a field each, in the header as in the rows.
+            result.addPointResult(0, New SinglePointModelResult(cc) With {.OutputPath = writePointOutput(3.5)})
+            result.addPointResult(1, New SinglePointModelResult(cc) With {.OutputPath = writePointOutput(2.5)})
+            result.selectPointResultOptions({NameList.CORROSION_RATE, NameList.PH}, {1, 0}, {0, 2})
+            lines = csvLines(result)
+            Assert.Equal("Record,Status," & NameList.TEMPERATURE & "*," & NameList.CORROSION_RATE & "," & NameList.CORROSION_RATE & "(t1:l0)," & NameList.PH & "(t0:l2)", lines(0))
+            Assert.Equal("B,0,60,4.25,2.5,4.4", lines(3))
+        End Sub
+
+        Private Shared Function csvLines(ByVal result As BatchModelResult) As String()
             Dim csv As String = Path.GetTempFileName()
             Using w As New StreamWriter(csv)
                 result.writeCSV(w)
             End Using
-            Dim lines As String() = File.ReadAllLines(csv)
-            Assert.Equal("Record,Status," & NameList.TEMPERATURE & "*," & NameList.CORROSION_RATE & ",", lines(0))
-            Assert.Equal(4, lines.Length)
-            Assert.Equal("B,0,60,4.25", lines(3))
-        End Sub
+            Return File.ReadAllLines(csv)
+        End Function
 
         <Fact>
         Public Sub LineResultWritesFlotoolsReportWithOneColumnPerPoint()

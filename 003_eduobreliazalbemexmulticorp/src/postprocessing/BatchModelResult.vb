@@ -269,9 +269,9 @@ Public Class BatchModelResult
         Dim removeOption As New List(Of String)
         If mSelectedPointResultOptions Is Nothing Then
             mSelectedPointResultOptions = options
-            ' While no time indices are stored yet, every option starts at time 0. Layers follow
-            ' the same rule below.
-            If mTimeIndices Is Nothing Then
+            ' Unless time indices are passed, every option starts at time 0. Layers follow the
+            ' same rule below.
+            If timeIndices Is Nothing Then
                 mTimeIndices = New Integer() {}
                 Dim tmpTime(options.Count - 1) As Integer
                 For j As Integer = 0 To options.Count - 1
@@ -282,7 +282,7 @@ Public Class BatchModelResult
             ElseIf timeIndices IsNot Nothing Then
                 mTimeIndices = timeIndices
             End If
-            If mLayerIndices Is Nothing Then
+            If layerIndices Is Nothing Then
                 mLayerIndices = New Integer() {}
                 Dim tmpLayer(options.Count - 1) As Integer
                 For j As Integer = 0 To options.Count - 1
@@ -485,7 +485,6 @@ Public Class BatchModelResult
                                 ' "pH(t3:l0)".
                                 selectedResults.Add([option] + "(t" + mTimeIndices(Array.IndexOf(mSelectedPointResultOptions, [option])).ToString() + ":l" + mLayerIndices(Array.IndexOf(mSelectedPointResultOptions, [option])).ToString() + ")")
                             Next
-                            writer.Write(",")
                             writer.WriteLine(String.Join(",", selectedResults))
                             flagTitle = True
                         End If
