@@ -165,9 +165,10 @@ Namespace program
             Dim lines = run("batch/batch.mcinput", "batch")
             Dim rows = dataLines(lines)
             Assert.Equal({"point_40C.mcinput", "point_70C.mcinput"}, rows.Select(Function(r) r(1)).OrderBy(Function(s) s).ToArray())
-            ' Each record ran (its case's options applied) and wrote its rate in the rate column.
+            ' Each record ran with no warning (its case's options applied, its columns mapped) and
+            ' wrote its rate in the rate column.
             Dim column As Integer = Array.IndexOf(lines.Last(Function(l) l.StartsWith("#")).Split(","c), NameList.CORROSION_RATE)
-            Assert.All(rows, Sub(r) Assert.NotEqual("errorExists", r(2)))
+            Assert.All(rows, Sub(r) Assert.Equal("proper", r(2)))
             Dim rates = rows.ToDictionary(Function(r) r(1), Function(r) number(r(column)))
             Assert.InRange(rates("point_40C.mcinput"), 0.01, 20.0)
             Assert.True(rates("point_70C.mcinput") > rates("point_40C.mcinput"))
