@@ -151,6 +151,13 @@ Namespace program
             Assert.All(rows, Sub(r) Assert.InRange(number(r(2)), 0.01, 20.0))
             ' The rate follows the temperature of the combination.
             Assert.NotEqual(number(rows.First(Function(r) r(0) = "30")(2)), number(rows.First(Function(r) r(0) = "50")(2)))
+            ' And its pressure, as a single run of the case at that pressure does (the gas follows it).
+            Dim cc = ModelingSetup.openExample("parametric.mcinput")
+            cc.getParameter(NameList.TEMPERATURE).setValue(30.0)
+            cc.getParameter(NameList.TOTAL_PRESSURE).setValue(4.0)
+            Dim point As CorrosionModel = ModelingSetup.selectSimulation(cc, CorrosionModel.SimulationModelType.Single_run)
+            ModelingSetup.run(point)
+            Assert.Equal(point.getParameter(NameList.CORROSION_RATE).getDoubleValue(), number(rows.First(Function(r) r(0) = "30" AndAlso r(1) = "4")(2)), 6)
         End Sub
 
         <Fact>
@@ -158,9 +165,10 @@ Namespace program
             Dim lines = run("batch/batch.mcinput", "batch")
             Dim rows = dataLines(lines)
             Assert.Equal({"point_40C.mcinput", "point_70C.mcinput"}, rows.Select(Function(r) r(1)).OrderBy(Function(s) s).ToArray())
-            ' Each record ran (its case's options applied) and wrote its rate in the rate column.
+            ' Each record ran with no warning (its case's options applied, its columns mapped) and
+            ' wrote its rate in the rate column.
             Dim column As Integer = Array.IndexOf(lines.Last(Function(l) l.StartsWith("#")).Split(","c), NameList.CORROSION_RATE)
-            Assert.All(rows, Sub(r) Assert.NotEqual("errorExists", r(2)))
+            Assert.All(rows, Sub(r) Assert.Equal("proper", r(2)))
             Dim rates = rows.ToDictionary(Function(r) r(1), Function(r) number(r(column)))
             Assert.InRange(rates("point_40C.mcinput"), 0.01, 20.0)
             Assert.True(rates("point_70C.mcinput") > rates("point_40C.mcinput"))
