@@ -21,7 +21,7 @@ Public Class MulticorpRunner
     ''' counts as not started.
     ''' </summary>
     Public Shared Timeout As TimeSpan = TimeSpan.FromMinutes(30)
-    Public Shared StartGrace As TimeSpan = TimeSpan.FromSeconds(10)
+    Public Shared StartGrace As TimeSpan = TimeSpan.FromSeconds(60)
 
     Public Shared Sub initialize()
         ' Later calls do nothing. The flag is set only after both steps finish, so an exception
@@ -100,26 +100,24 @@ Public Class MulticorpRunner
     ''' says it has finished.
     ''' </summary>
     Private Shared Sub simulate(ByVal model As CorrosionModel)
+        ' The waiter stays registered: a run on a thread may still be going through its listeners
+        ' when the wait ends.
         Dim done As New SimulationWaiter()
         model.registerListener(done)
-        Try
-            Dim started As DateTime = DateTime.Now
-            model.starSimulation()
-            Dim running As Boolean = False
-            Do Until done.Finished.WaitOne(100)
-                running = running OrElse model.SimulationState = CorrosionModel.SIMULATION_STATE.Running
-                If Not running AndAlso DateTime.Now - started > StartGrace Then Throw New MulticorpException(model.DisplayName & " did not start.")
-                If DateTime.Now - started > Timeout Then
-                    model.stopSimulation()
-                    Throw New MulticorpException(model.DisplayName & " did not finish in " & Timeout.ToString() & ".")
-                End If
-            Loop
-            ' The done listeners are told first: the rest of the listeners (the localized model
-            ' among them) are told on the run's task, before the list may change.
-            model.SimulationTask?.Wait()
-        Finally
-            model.removeListener(done)
-        End Try
+        Dim started As DateTime = DateTime.Now
+        model.starSimulation()
+        Dim running As Boolean = False
+        Do Until done.Finished.WaitOne(100)
+            running = running OrElse model.SimulationState = CorrosionModel.SIMULATION_STATE.Running
+            If Not running AndAlso DateTime.Now - started > StartGrace Then Throw New MulticorpException(model.DisplayName & " did not start.")
+            If DateTime.Now - started > Timeout Then
+                model.stopSimulation()
+                Throw New MulticorpException(model.DisplayName & " did not finish in " & Timeout.ToString() & ".")
+            End If
+        Loop
+        ' The done listeners are told first: the rest of the listeners (the localized model
+        ' among them) are told on the run's task, before the list may change.
+        model.SimulationTask?.Wait()
         If Not model.wasSimulationSuccess() Then Throw New MulticorpException(model.DisplayName & " ended without a result.")
     End Sub
 

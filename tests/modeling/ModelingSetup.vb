@@ -134,7 +134,8 @@ Public Module ModelingSetup
 
     ''' <summary>
     ''' The model started as the program starts it (starSimulation) and waited for as the runner waits:
-    ''' until it says it has finished, then, when it runs in a task, for the task. It must have
+    ''' until it says it has finished, then, when it runs in a task, for the task (the recorder stays
+    ''' registered, as a run on a thread may still be telling its listeners). It must have
     ''' finished when it says so (a sweep's model then goes back to idle as its ranges reset).
     ''' </summary>
     Public Sub run(ByVal model As CorrosionModel)
@@ -143,7 +144,6 @@ Public Module ModelingSetup
         model.starSimulation()
         Assert.True(done.Told.Wait(TimeSpan.FromMinutes(3)), "told")
         model.SimulationTask?.Wait()
-        model.removeListener(done)
         Assert.Equal(CorrosionModel.SIMULATION_STATE.Finished, done.State)
     End Sub
 
