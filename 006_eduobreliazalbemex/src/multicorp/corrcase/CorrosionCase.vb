@@ -651,6 +651,7 @@ Public Class CorrosionCase
 
         simuTypeParam.setOptionEnabled(7, True)
         simuTypeParam.notifyOptionsResetListeners()
+        CType(getParameter(NameList.FLOW_TYPE), OptionParameter).setOptionEnabled(13, True)
 
         ' If WALL_SIDE is neither internal nor external casing, no types are set here and only the
         ' enable/disable configuration is applied.
@@ -904,6 +905,24 @@ Public Class CorrosionCase
             End If
             getModel(MODEL_TYPE_PIPELINE).IsVisible = False
             Dim newGeom As Boolean = False
+
+            '   Well: its flow and simulation types are options that its geometry handler enables
+            '   (setGeometryTypeAsWell). The saved selections count them, so they are read again once
+            '   enabled. The well of an internal wall is made as a loading one and reads its inputs
+            '   before the models that use it are made.
+            If getParameter(NameList.GEOMETRY_TYPE).getStringValue = NameList.WELL Then
+                CType(getParameter(NameList.FLOW_TYPE), OptionParameter).setOptionEnabled(13, True)
+                CType(getParameter(NameList.SIMU_TYPE), OptionParameter).setOptionEnabled(7, True)
+                getParameter(NameList.FLOW_TYPE).readInputValue(inputDoc)
+                getParameter(NameList.SIMU_TYPE).readInputValue(inputDoc)
+                If getParameter(NameList.WALL_SIDE).getStringValue = NameList.INTERNAL_SIDE Then
+                    Dim wellFactory As WellFactory = AbstractModelFactory.getFactory(AbstractModelFactory.AbstractModels.WELL)
+                    Dim wellModel As Well = wellFactory.createModel(Me, True)
+                    wellModel.readInputValue(inputDoc)
+                    wellModel.autoCalculate()
+                    newGeom = True
+                End If
+            End If
 
             '   C-Model
             Dim corrosionType As Integer = getParameter(NameList.CORROSION_TYPE).getIntegerValue

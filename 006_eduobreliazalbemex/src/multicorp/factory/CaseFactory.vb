@@ -89,10 +89,11 @@ Public Class CaseFactory
             End If
         Next
 
-        ' The other types the factories build are offered after the defaults above: point
-        ' geometry, water flow (the edition allows no other flow), FREECORP corrosion, and the
-        ' steady-state, transient, batch and inhibited simulations.
+        ' The other types the factories build are offered after the defaults above: point and
+        ' well geometry, water flow (the edition allows no other flow), FREECORP corrosion, and
+        ' the steady-state, transient, batch and inhibited simulations.
         geomParam.setOptionEnabled(AbstractCase.GeometryType.Point, True)
+        geomParam.setOptionEnabled(AbstractCase.GeometryType.Well, True)
         flowTypeParam.setOptionEnabled(FlowModel.FlowType.Water_Flow, True)
         corrosionTypeParam.setOptionEnabled(AbstractCase.CorrosionType.Freecorp, True)
         For Each t As CorrosionModel.SimulationModelType In {CorrosionModel.SimulationModelType.FreecorpSteadyState, CorrosionModel.SimulationModelType.FreecorpMode,
