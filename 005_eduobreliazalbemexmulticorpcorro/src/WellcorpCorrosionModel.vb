@@ -235,7 +235,9 @@ Public Class WellcorpCorrosionModel
                     setPointStatus(row, PointStatus.Failed)
                     Trace.WriteLine("Point " & CStr(row(NameList.POINT)) & " failed: " & ex.Message, TraceEventType.Error.ToString)
                 End Try
-                saveCurrentSimuResult(outputWriter, getParameter(NameList.CORROSION_RATE).getDoubleValue())
+                ' A stop closes the output file (MultiPlexModel.stopSimulation): the stopped point
+                ' writes no line.
+                If mSimuState <> SIMULATION_STATE.Stopped Then saveCurrentSimuResult(outputWriter, getParameter(NameList.CORROSION_RATE).getDoubleValue())
                 _pointIndex += 1
             End While
             outputWriter.Close()
