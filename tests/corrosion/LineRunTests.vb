@@ -1,8 +1,9 @@
+Imports System.Xml.Linq
 Imports edu.obrelia.zalbemex.modeling.basemodel
+Imports edu.obrelia.zalbemex.modeling.controller
 Imports edu.obrelia.zalbemex.modeling.globalresources
 Imports edu.obrelia.zalbemex.multicorp.basemodel
 Imports edu.obrelia.zalbemex.multicorp.corrosion
-Imports edu.obrelia.zalbemex.multicorp.factory
 Imports edu.obrelia.zalbemex.multicorp.linetopography
 Imports edu.obrelia.zalbemex.multicorp.postprocessing
 
@@ -11,12 +12,11 @@ Namespace corrosion
     Public Class LineRunTests
 
         ''' <summary>
-        ''' A MULTICORP case (its own chemistry, or that of another corrosion type) on a pipeline of two
-        ''' sections (100 m in 2 steps at 0.1 m, then 100 m in 2 steps at 0.2 m), with the line model
-        ''' the case builds for a line run as its corrosion model.
+        ''' A MULTICORP case on a pipeline of two sections (100 m in 2 steps at 0.1 m, then 100 m in 2
+        ''' steps at 0.2 m), with the line model the case builds for a line run as its corrosion model.
         ''' </summary>
-        Private Function pipelineCase(ByVal mode As MultiPlexModel.SimulationMode, Optional ByVal chemistryOf As AbstractCase.CorrosionType = AbstractCase.CorrosionType.None) As WellcorpCorrosionModel
-            Dim cc As AbstractCase = ModelingSetup.newCase(AbstractCase.CorrosionType.BLC, CorrosionModel.SimulationModelType.Line_run, chemistryOf)
+        Private Function pipelineCase(ByVal mode As MultiPlexModel.SimulationMode) As WellcorpCorrosionModel
+            Dim cc As AbstractCase = ModelingSetup.newCase(AbstractCase.CorrosionType.BLC, CorrosionModel.SimulationModelType.Line_run)
             ' The case's pipeline holds the first section; the second is added.
             Dim line As PipeLine = cc.getModel(NameList.MODEL_TYPE_PIPELINE)
             line.addSection()
@@ -48,51 +48,33 @@ Namespace corrosion
             For i As Integer = 1 To rows.Length - 1
                 Assert.True(CDbl(rows(i)(NameList.WATER_SPEC_FE2)) > CDbl(rows(i - 1)(NameList.WATER_SPEC_FE2)))
             Next
+            ' The wider second section has the lower wall shear stress
+            Assert.True(CDbl(rows(4)(NameList.SINGLE_WALL_SHEAR)) < CDbl(rows(0)(NameList.SINGLE_WALL_SHEAR)))
             ' One output line per point, read back by the case's line result
             Dim result As LineModelResult = model.getCorrosionCase().getModel(NameList.MODEL_TYPE_CORROSION_RESULT)
             Assert.True(result.hasData())
             Assert.Equal(5, result.getNumData())
         End Sub
 
-        <Fact>
-        Public Sub WellRunGoesUpTheTubingPointByPoint()
-            ' The case's well (WellFactory), then the Wellcorp run the case builds for it.
-            Dim cc As AbstractCase = ModelingSetup.newCase(AbstractCase.CorrosionType.BLC)
-            Dim well As Well = WellFactory.getWellFactory().createModel(cc)
-            well.PauseAutoCalc = True
-            well.createDeviationSurvey({0, 1000}, {0, 0})
-            well.clearTubings()
-            well.clearCasings()
-            well.addTubing(0, 1000, 0.0889, 0.076)
-            well.addCasing(0, 1000, 0.1778, 0.1594)
-            well.clearPressurePoints()
-            well.addPressurePoint(0, 10)
-            well.addPressurePoint(1000, 50)
-            well.clearTemperaturePoints()
-            well.addTemperaturePoint(0, 30)
-            well.addTemperaturePoint(1000, 80, "MD")
-            well.clearDiscretization()
-            well.addDiscretizationLayer(0, 1000, 5, False)
-            well.PauseAutoCalc = False
-            well.generatePointsTable()
-            Dim model As WellcorpCorrosionModel = ModelingSetup.selectSimulation(cc, CorrosionModel.SimulationModelType.Wellcorp)
-            setValue(model, NameList.SIMULATION_MODE, CInt(MultiPlexModel.SimulationMode.KNOWN_FE2))
-            setValue(model, NameList.SIMU_DURATION, 1.0)
-            run(model)
+        ''' <summary>
+        ''' The example well (examples/well.mcinput: three points, its pH from its alkalinity) in that
+        ''' Simulation Mode of its case file, run by the runner (-m linerun); the line model it ran.
+        ''' </summary>
+        Private Function wellRun(ByVal mode As MultiPlexModel.SimulationMode) As WellcorpCorrosionModel
+            ModelingSetup.init()
+            Dim doc As XDocument = XDocument.Load(Path.Combine(ModelingSetup.root(), "examples", "well.mcinput"))
+            ' The modes run here are the first five options, all enabled: the saved selection is the mode.
+            doc.Descendants("Parameter").First(Function(p) p.@name = NameList.SIMULATION_MODE).@currentSelection = CStr(CInt(mode))
+            Dim file As String = Path.Combine(ModelingSetup.Folder, Guid.NewGuid().ToString() & ".mcinput")
+            doc.Save(file)
+            Assert.Equal(0, MulticorpRunner.run({"-f", file, "-o", Path.ChangeExtension(file, ".out"), "-m", "linerun"}))
+            Return DataController.getCorrosionCase().getModel(NameList.MODEL_TYPE_CORROSION_MODEL)
+        End Function
 
-            Dim rows As DataRow() = points(model)
-            ' Deeper is hotter (30 to 80 °C) and corrodes faster
-            Assert.True(CDbl(rows(4)(NameList.CORROSION_RATE)) > CDbl(rows(0)(NameList.CORROSION_RATE)))
-            ' A producing well is run from the bottom (point 1) up, into a run of the case's Wellcorp result
-            Dim result As WellcorpModelResult = cc.getModel(NameList.MODEL_TYPE_CORROSION_RESULT)
-            Dim rates As Double() = result.SimulationResults.Last().ParamResultsGroup.getParamResultNodeByParamName(NameList.CORROSION_RATE).getDoubleValues()
-            Assert.Equal(CDbl(rows(4)(NameList.CORROSION_RATE)), rates(0))
-            Assert.Equal(CDbl(rows(0)(NameList.CORROSION_RATE)), rates(4))
-        End Sub
-
+        ''' <summary>The points of the well's run, from the head (row 0) down, each calculated.</summary>
         Private Function points(ByVal model As WellcorpCorrosionModel) As DataRow()
             Dim rows As DataRow() = model.PointsTable.Rows.Cast(Of DataRow).ToArray()
-            Assert.Equal(5, rows.Length)
+            Assert.Equal(3, rows.Length)
             For Each row As DataRow In rows
                 Assert.Equal(CInt(WellcorpCorrosionModel.PointStatus.Calculated), CInt(row(NameList.SIMULATION_POINT_STATUS)))
             Next
@@ -100,33 +82,35 @@ Namespace corrosion
         End Function
 
         <Fact>
-        Public Sub KnownFe2RunKeepsFe2AndRatesFollowTheSections()
-            Dim model As WellcorpCorrosionModel = pipelineCase(MultiPlexModel.SimulationMode.KNOWN_FE2, AbstractCase.CorrosionType.Topcorp)
-            run(model)
+        Public Sub KnownFe2RunGoesUpTheWellPointByPoint()
+            Dim model As WellcorpCorrosionModel = wellRun(MultiPlexModel.SimulationMode.KNOWN_FE2)
             Dim rows As DataRow() = points(model)
-            ' The wider second section has the lower wall shear stress and corrosion rate
-            Assert.True(CDbl(rows(4)(NameList.SINGLE_WALL_SHEAR)) < CDbl(rows(0)(NameList.SINGLE_WALL_SHEAR)))
-            Assert.True(CDbl(rows(4)(NameList.CORROSION_RATE)) < CDbl(rows(0)(NameList.CORROSION_RATE)))
-            Assert.True(CDbl(rows(4)(NameList.CORROSION_RATE)) > 0)
-            Assert.Equal(CDbl(rows(0)(NameList.WATER_SPEC_FE2)), CDbl(rows(4)(NameList.WATER_SPEC_FE2)))
+            ' Each point runs at its own depth (30 °C at the head, hotter below), with the same Fe2+
+            Assert.Equal(30.0, CDbl(rows(0)(NameList.TEMPERATURE)), 6)
+            Assert.True(CDbl(rows(2)(NameList.TEMPERATURE)) > 75.0)
+            Assert.NotEqual(CDbl(rows(0)(NameList.CORROSION_RATE)), CDbl(rows(2)(NameList.CORROSION_RATE)))
+            Assert.Equal(CDbl(rows(0)(NameList.WATER_SPEC_FE2)), CDbl(rows(2)(NameList.WATER_SPEC_FE2)))
+            ' A producing well is run from the bottom (point 1) up, into a run of the case's Wellcorp result
+            Dim result As WellcorpModelResult = model.getCorrosionCase().getModel(NameList.MODEL_TYPE_CORROSION_RESULT)
+            Dim rates As Double() = result.SimulationResults.Last().ParamResultsGroup.getParamResultNodeByParamName(NameList.CORROSION_RATE).getDoubleValues()
+            Assert.Equal(CDbl(rows(2)(NameList.CORROSION_RATE)), rates(0))
+            Assert.Equal(CDbl(rows(0)(NameList.CORROSION_RATE)), rates(2))
         End Sub
 
         <Fact>
         Public Sub KnownFeCO3SaturationIsReachedAtEveryPoint()
-            Dim model As WellcorpCorrosionModel = pipelineCase(MultiPlexModel.SimulationMode.KNOWN_FECO3_SATURATION_LEVEL, AbstractCase.CorrosionType.Topcorp)
-            setValue(model, NameList.KNOWN_FECO3_SATURATION, 2.0)
-            run(model)
+            Dim model As WellcorpCorrosionModel = wellRun(MultiPlexModel.SimulationMode.KNOWN_FECO3_SATURATION_LEVEL)
+            Dim known As Double = model.getParameter(NameList.KNOWN_FECO3_SATURATION).getDoubleValue()
             For Each row As DataRow In points(model)
-                Assert.Equal(2.0, CDbl(row(NameList.FECO3_SATURATION_LEVEL)), 6)
-                ' The Fe2+ the search found is far above the 1 ppm given
+                Assert.Equal(known, CDbl(row(NameList.FECO3_SATURATION_LEVEL)), 6)
+                ' The Fe2+ the search found is above the 1 ppm of the case
                 Assert.True(CDbl(row(NameList.WATER_SPEC_FE2)) > 1.0)
             Next
         End Sub
 
         <Fact>
         Public Sub MICRunShowsWallShearAndGivesRates()
-            Dim model As WellcorpCorrosionModel = pipelineCase(MultiPlexModel.SimulationMode.OBSERVED_MIC, AbstractCase.CorrosionType.Topcorp)
-            run(model)
+            Dim model As WellcorpCorrosionModel = wellRun(MultiPlexModel.SimulationMode.OBSERVED_MIC)
             For Each row As DataRow In points(model)
                 Assert.True(CDbl(row(NameList.CORROSION_RATE)) > 0)
             Next
@@ -137,8 +121,7 @@ Namespace corrosion
 
         <Fact>
         Public Sub FlowOnlyRunLeavesTheCorrosionRateOut()
-            Dim model As WellcorpCorrosionModel = pipelineCase(MultiPlexModel.SimulationMode.FLOW_ONLY, AbstractCase.CorrosionType.Topcorp)
-            run(model)
+            Dim model As WellcorpCorrosionModel = wellRun(MultiPlexModel.SimulationMode.FLOW_ONLY)
             For Each row As DataRow In points(model)
                 Assert.True(IsDBNull(row(NameList.CORROSION_RATE)))
                 Assert.True(CDbl(row(NameList.SINGLE_WALL_SHEAR)) > 0)

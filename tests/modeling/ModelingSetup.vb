@@ -66,6 +66,18 @@ Public Module ModelingSetup
     End Function
 
     ''' <summary>
+    ''' A new case made a well as a user makes one: water flow (a new case's gas-water flow takes
+    ''' no other option), then Geometry Type Well, whose handler builds the well, the case's
+    ''' chemistry and flow and its Wellcorp run.
+    ''' </summary>
+    Public Function newWellCase() As CorrosionCase
+        Dim cc As CorrosionCase = newCase()
+        cc.getParameter(NameList.FLOW_TYPE).setValue(CInt(FlowModel.FlowType.Water_Flow))
+        cc.getParameter(NameList.GEOMETRY_TYPE).setValue(CInt(AbstractCase.GeometryType.Well))
+        Return cc
+    End Function
+
+    ''' <summary>
     ''' The case's chemistry replaced, as its corrosion type handler replaces it, by the one the
     ''' composition factory builds for that type (CompositionModel, the known-pH chemistry, for TLC;
     ''' SupercorpChemistry for CO2).

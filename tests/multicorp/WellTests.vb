@@ -1,7 +1,5 @@
 Imports edu.obrelia.zalbemex.modeling.basemodel
 Imports edu.obrelia.zalbemex.modeling.globalresources
-Imports edu.obrelia.zalbemex.multicorp.basemodel
-Imports edu.obrelia.zalbemex.multicorp.factory
 Imports edu.obrelia.zalbemex.multicorp.linetopography
 
 Namespace multicorp
@@ -10,7 +8,7 @@ Namespace multicorp
 
         <Fact>
         Public Sub WellImportsSurveyAndDiscretisesWithTubularsValvesAndProfiles()
-            Dim well As Well = WellFactory.getWellFactory().createModel(ModelingSetup.newCase(AbstractCase.CorrosionType.BLC))
+            Dim well As Well = ModelingSetup.newWellCase().getModel(NameList.MODEL_TYPE_WELL)
             well.PauseAutoCalc = True
 
             ' A survey in feet and degrees: vertical to 1000 ft, then building to 30°.

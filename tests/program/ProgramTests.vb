@@ -6,6 +6,7 @@ Imports edu.obrelia.zalbemex.modeling.param
 Imports edu.obrelia.zalbemex.multicorp.basemodel
 Imports edu.obrelia.zalbemex.multicorp.corrcase
 Imports edu.obrelia.zalbemex.multicorp.factory
+Imports edu.obrelia.zalbemex.multicorp.linetopography
 Imports Excel = Microsoft.Office.Interop.Excel
 
 Namespace program
@@ -171,6 +172,44 @@ Namespace program
             Dim rows = dataLines(run("pipeline.mcinput", "linerun"))
             Assert.Equal(11, rows.Length)
             Assert.All(rows, Sub(r) Assert.InRange(number(r(3)), 0.01, 20.0))
+        End Sub
+
+        <Fact>
+        Public Sub AWellCaseIsSavedAndLoadedBackWithItsWell()
+            ' Geometry Type Well: its handler builds the well, the case's chemistry, the thermo flow and the Wellcorp run.
+            Dim cc As CorrosionCase = ModelingSetup.newWellCase()
+            Assert.Equal(NameList.MODEL_NAME_THERMOCOMPOSITION, cc.getModel(NameList.MODEL_TYPE_CHEMISTRY_MODEL).ModelName)
+            Assert.Equal(NameList.MODEL_NAME_THERMO_FLOW_DISP, cc.getParameter(NameList.FLOW_TYPE).getStringValue())
+            Dim well As Well = cc.getModel(NameList.MODEL_TYPE_WELL)
+            well.clearPressurePoints()
+            well.addPressurePoint(0, 20)
+            well.addPressurePoint(3048, 150)
+            cc.getModel(NameList.MODEL_TYPE_CORROSION_MODEL).getParameter(NameList.SIMULATION_MODE).setValue(CInt(MultiPlexModel.SimulationMode.OBSERVED_MIC))
+            Dim file As String = Path.Combine(ModelingSetup.Folder, Guid.NewGuid().ToString() & ".mcinput")
+            cc.save(True, False, False, file)
+
+            Dim back = ModelingSetup.openCase(file)
+            Assert.Equal(NameList.WELLCORP_RUN, back.getParameter(NameList.SIMU_TYPE).getStringValue())
+            Assert.Equal(CInt(MultiPlexModel.SimulationMode.OBSERVED_MIC), back.getModel(NameList.MODEL_TYPE_CORROSION_MODEL).getParameter(NameList.SIMULATION_MODE).getIntegerValue())
+            ' Its points, from the head down, at the pressures of its P points
+            Dim points As DataRowCollection = CType(back.getModel(NameList.MODEL_TYPE_WELL), Well).PointsTable.Rows
+            Assert.Equal(20.0, CDbl(points(0)(NameList.TOTAL_PRESSURE)), 6)
+            Assert.Equal(150.0, CDbl(points(points.Count - 1)(NameList.TOTAL_PRESSURE)), 6)
+        End Sub
+
+        <Fact>
+        Public Sub AWellLineRunWritesALinePerPointUpTheWell()
+            Dim lines = run("well.mcinput", "linerun")
+            Dim header As String() = lines.Last(Function(l) l.StartsWith("#")).TrimStart("#"c).Split(","c)
+            Dim column = Function(name As String) Array.IndexOf(header, name)
+            Dim rows = dataLines(lines)
+            ' From the bottom (point 1) up to the head, at the depths, pressures and temperatures of the case
+            Assert.Equal({3048.0, 1524.0, 0.0}, rows.Select(Function(r) number(r(column(NameList.MEASURED_DEPTH)))).ToArray())
+            Assert.Equal({200.0, 105.0, 10.0}, rows.Select(Function(r) number(r(column(NameList.TOTAL_PRESSURE)))).ToArray())
+            Assert.Equal(30.0, number(rows(2)(column(NameList.TEMPERATURE))), 6)
+            ' The iron the bottom point releases is carried up
+            Assert.True(number(rows(1)(column(NameList.WATER_SPEC_FE2))) > number(rows(0)(column(NameList.WATER_SPEC_FE2))))
+            Assert.All(rows, Sub(r) Assert.True(number(r(column(NameList.CORROSION_RATE))) > 0))
         End Sub
 
         <Fact>
