@@ -6,21 +6,15 @@ Namespace multicorp
     <Collection("DataController")>
     Public Class ThermoCompositionTests
 
-        ''' <summary>The chemistry the composition factory builds for a BLC case, solved.</summary>
-        Private Shared Function solvedChemistry(Optional ByVal setUp As Action(Of AbstractCase) = Nothing) As ThermoComposition
-            Dim cc As AbstractCase = ModelingSetup.newCase(AbstractCase.CorrosionType.BLC)
-            setUp?.Invoke(cc)
-            Dim thermo As ThermoComposition = cc.getModel(NameList.MODEL_TYPE_CHEMISTRY_MODEL)
-            thermo.doCalculation()
-            Assert.True(thermo.IsCalculationDone)
-            Return thermo
-        End Function
-
         <Fact>
         Public Sub ThermoCompositionEquilibratesTheBrineWithTheGasThroughTheThermoLibrary()
             ' 25 °C, 1 bar CO2 over 10 bar total, 0.43 mol/kg NaCl at the new case's known pH 5:
             ' the alkalinity that holds it there is about 2.4 mmol/kg.
-            Dim thermo As ThermoComposition = solvedChemistry()
+            ' The chemistry the composition factory builds for a BLC case.
+            Dim thermo As ThermoComposition = ModelingSetup.newCase(AbstractCase.CorrosionType.BLC).getModel(NameList.MODEL_TYPE_CHEMISTRY_MODEL)
+            thermo.doCalculation()
+
+            Assert.True(thermo.IsCalculationDone)
             Assert.Equal(5.0, thermo.Fluid.AqPhase.pH, 3)
             Assert.InRange(thermo.Fluid.AqPhase.Alkalinity, 0.002, 0.003)
             ' Mean activity coefficient of NaCl at 0.43 mol/kg is about 0.68.

@@ -332,11 +332,11 @@ Public Class BatchModel
         If e.Error IsNot Nothing Then
             Trace.WriteLine("Data could not be loaded from source due to " & e.Error.Message, TraceEventType.Warning.ToString)
             Exit Sub
-        ElseIf validateDataAfterLoad(e.Result) Is Nothing Then
-            Exit Sub
-        Else
-            setDataSet(e.Result)
         End If
+        ' After "No data is imported!" the previous data stays too.
+        Dim data As DataSet = validateDataAfterLoad(e.Result)
+        If data Is Nothing Then Exit Sub
+        setDataSet(data)
         ' A directory connection names its columns after parameters, so each enabled, visible one
         ' is mapped automatically. Option parameters get no unit, and numeric ones get their base
         ' unit so no conversion happens.
