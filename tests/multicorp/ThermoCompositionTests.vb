@@ -17,6 +17,8 @@ Namespace multicorp
             Assert.True(thermo.IsCalculationDone)
             Assert.Equal(5.0, thermo.Fluid.AqPhase.pH, 3)
             Assert.InRange(thermo.Fluid.AqPhase.Alkalinity, 0.002, 0.003)
+            ' The case's Alkalinity is that result (mol/L): at pH 5 the carbonate balance is nearly all HCO3- (ppm / 61017 mg/mol).
+            Assert.Equal(thermo.getParameter(NameList.WATER_SPEC_HCO3).getDoubleValue() / 61017, thermo.getParameter(NameList.ALKALINITY).getDoubleValue(), 0.00005)
             ' Mean activity coefficient of NaCl at 0.43 mol/kg is about 0.68.
             Assert.InRange(thermo.getParameter("Na+ Activity Coefficient").getDoubleValue(), 0.6, 0.75)
         End Sub

@@ -222,6 +222,8 @@ Namespace composition
                     Trace.WriteLine("Equilibrium calculation failed: " & ex.Message, TraceEventType.Error.ToString)
                 End Try
                 handleAqueousPhaseCalculationResults(failed)
+                ' Under known pH the alkalinity (mol/L) is the result: the strong-ion charge that held the water at that pH.
+                If phOption = NameList.OPT_PH_KNOWN AndAlso Not failed Then getParameter(NameList.ALKALINITY).setValue(_fluid.AqPhase.Alkalinity / (_fluid.AqPhase.calcVolFlowRate(T, P) * 1000), False, False)
                 ' The brine ions, as CompositionModel sums them, are the dissolved solids (ppm).
                 getParameter(NameList.TOTAL_DISSOLVED_SOLIDS).setValue(BrineSpecies.Sum(Function(spec) Math.Max(getParameter(spec).getDoubleValue(), 0)), False, False)
 
