@@ -192,17 +192,28 @@ Namespace program
             well.clearPressurePoints()
             well.addPressurePoint(0, 20)
             well.addPressurePoint(3048, 150)
+            ' A deviated survey in feet and degrees
+            Dim csv As String = Path.Combine(ModelingSetup.Folder, Guid.NewGuid().ToString() & ".csv")
+            File.WriteAllLines(csv, {"MD,INC", "0,0", "4000,0", "8000,30", "12000,45"})
+            well.importDeviationSurvey(csv, "MD", "ft", "INC", "deg")
+            Dim tvd = Function(w As Well) w.PointsTable.Rows.Cast(Of DataRow)().Select(Function(r) CDbl(r(NameList.TRUE_VERTICAL_DEPTH))).ToArray()
+            Dim deviated As Double() = tvd(well)
+            Assert.True(deviated.Last() < 3000, "TVD " & deviated.Last())
             cc.getModel(NameList.MODEL_TYPE_CORROSION_MODEL).getParameter(NameList.SIMULATION_MODE).setValue(CInt(MultiPlexModel.SimulationMode.OBSERVED_MIC))
-            Dim file As String = Path.Combine(ModelingSetup.Folder, Guid.NewGuid().ToString() & ".mcinput")
-            cc.save(True, False, False, file)
+            Dim dir As String = Path.Combine(ModelingSetup.Folder, Guid.NewGuid().ToString()) & Path.DirectorySeparatorChar
+            cc.fileManager.setFileStructure("well", dir)
+            cc.fileManager.createDirectory()
+            cc.save(False, False, False)
 
-            Dim back = ModelingSetup.openCase(file)
+            Dim back = ModelingSetup.openCase(dir & "well" & NameList.MULTICORP_ARCHIVE_FILE_EXT)
             Assert.Equal(NameList.WELLCORP_RUN, back.getParameter(NameList.SIMU_TYPE).getStringValue())
             Assert.Equal(CInt(MultiPlexModel.SimulationMode.OBSERVED_MIC), back.getModel(NameList.MODEL_TYPE_CORROSION_MODEL).getParameter(NameList.SIMULATION_MODE).getIntegerValue())
             ' Its points, from the head down, at the pressures of its P points
             Dim points As DataRowCollection = CType(back.getModel(NameList.MODEL_TYPE_WELL), Well).PointsTable.Rows
             Assert.Equal(20.0, CDbl(points(0)(NameList.TOTAL_PRESSURE)), 6)
             Assert.Equal(150.0, CDbl(points(points.Count - 1)(NameList.TOTAL_PRESSURE)), 6)
+            ' on the survey saved in the archive
+            Assert.Equal(deviated, tvd(back.getModel(NameList.MODEL_TYPE_WELL)))
         End Sub
 
         <Fact>

@@ -134,16 +134,23 @@ Namespace linetopography
         End Sub
 
         ''' <summary>
-        ''' Rebuilds the survey from CSV text stored in the DEVIATION_SURVEY parameter, copying only
-        ''' MD and inclination. TVD and displacement are always recomputed and never read from the
-        ''' CSV.
+        ''' Rebuilds the survey of a loaded well from the DEVIATION_SURVEY parameter: the CSV file
+        ''' it names in the case's folder, or CSV text stored in it, copying only MD and
+        ''' inclination. TVD and displacement are always recomputed and never read from the CSV
+        ''' text. With no such file, or no text, the survey stays as it is.
         ''' </summary>
-        Private Sub loadDevSurvFromParam()
-            ' Create an empty table
-            Dim tbl As ExtendedDataTable = getEmptyDeviationSurveyTable(True)
-
+        Public Sub loadDevSurvFromParam()
             ' Read in the CSV string from the appropriate parameter
             Dim devSurvCSVString As String = getParameter(NameList.DEVIATION_SURVEY).getStringValue()
+            If devSurvCSVString = DevSurvTableCSVName Then
+                If IO.File.Exists(IO.Path.Combine(getCorrosionCase().fileManager.mtempFolderPath, DevSurvTableCSVName)) Then DeviationSurvey = New ExtendedDataTable(NameList.DEVIATION_SURVEY, Me, DevSurvTableCSVName, DevSurvParamNames.Select(Function(n) getParamGroup(DataColMapParamGroup).getParameter(n)))
+                Return
+            ElseIf devSurvCSVString = "" Then
+                Return
+            End If
+
+            ' Create an empty table
+            Dim tbl As ExtendedDataTable = getEmptyDeviationSurveyTable(True)
 
             ' Put it into a datatable
             Dim csvTable As DataTable = CSVReader.readCSVString(devSurvCSVString, True)
@@ -167,9 +174,8 @@ Namespace linetopography
             ' From here on the parameter holds the file-name marker instead of the CSV text.
             getParameter(NameList.DEVIATION_SURVEY).setValue(DevSurvTableCSVName, True, True, False, False)
 
-            ' Field assignment: the points table is not regenerated here and no listener is
-            ' notified.
-            _devSurv = tbl
+            ' The trajectory and points table follow the survey.
+            DeviationSurvey = tbl
         End Sub
 
         ''' <summary>

@@ -919,6 +919,7 @@ Public Class CorrosionCase
                     Dim wellFactory As WellFactory = AbstractModelFactory.getFactory(AbstractModelFactory.AbstractModels.WELL)
                     Dim wellModel As Well = wellFactory.createModel(Me, True)
                     wellModel.readInputValue(inputDoc)
+                    wellModel.loadDevSurvFromParam()
                     wellModel.autoCalculate()
                     newGeom = True
                 End If
