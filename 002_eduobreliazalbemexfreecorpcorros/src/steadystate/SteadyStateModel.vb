@@ -1102,7 +1102,7 @@ ErrorHandler:
         concH2Makmlpkg = ((P_CO2 * 14.5 / 1.00258) * 10 ^ (-(2.27 + 0.00565 * tempF - 0.00000806 * tempF ^ 2 + 0.0075))) 'Henry's Law, 0.00258 is H2CO3/CO2 concentration ratio at 20 degree celcius
         concH2CO3kmolpm3 = (0.00258) * concH2Makmlpkg
 
-        diticconst1 = 387.6 * 10 ^ (-(6.41 - 0.0015940000000000001 * tempF + 0.00000852 * tempF ^ 2 - 0.00044515 - 0.15090388994323506 + 0.0118))
+        diticconst1 = 387.6 * 10 ^ (-(6.41 - 0.0015940000000000001 * tempF + 0.00000852 * tempF ^ 2 - 0.00044515 * P_CO2 - 0.15090388994323506 + 0.0118))
 
         concHplusmoleps = diticconst1 * concH2CO3kmolpm3 / concHCO3kmolpm3
 
