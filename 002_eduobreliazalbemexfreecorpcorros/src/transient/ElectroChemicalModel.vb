@@ -111,9 +111,11 @@ Namespace transient
             b(2) = 0
             'solve for potential gradient
             For i = 0 To 20
-                ' Row 2 is electroneutrality. The charge of all species 0..20 at the surface goes
-                ' to the right-hand side.
-                b(2) = b(2) - GlobalData.Zcharge(i) * wc.concSpecies(i, 2)
+                ' Row 2 is electroneutrality. The charge of species 0..20 at the surface, other than
+                ' the unknowns 12 and 13, goes to the right-hand side.
+                If i <> 12 AndAlso i <> 13 Then
+                    b(2) = b(2) - GlobalData.Zcharge(i) * wc.concSpecies(i, 2)
+                End If
             Next
             ' D is passed ByVal, so the permutation sign is not returned.
             LUDCMP(v, ieqn, indx, 1)
@@ -440,9 +442,10 @@ Namespace transient
                 F_Lower = Csat * conc - L * thetasat / (1 - L * thetasat) * Exp(-a * L * thetasat)
                 thetasat = (theta_upper + theta_Lower) / 2
                 F_Mid = Csat * conc - L * thetasat / (1 - L * thetasat) * Exp(-a * L * thetasat)
-                ' The loop stops on a relative residual at the lower end below 0.1, not on bracket
-                ' width. The value returned is the last midpoint.
+                ' The loop stops on a relative residual at the lower end below 0.1, or when the
+                ' midpoint can no longer split the bracket. The value returned is the last midpoint.
                 relerror = Abs(F_Lower) / conc
+                If thetasat <= theta_Lower OrElse thetasat >= theta_upper Then Exit Do
                 If F_Lower * F_Mid > 0 Then
                     theta_Lower = thetasat
                     theta_upper = theta_upper
