@@ -219,8 +219,11 @@ Public MustInherit Class AbstractCase
             }
             ' getCorrosionCase returns Me here, so the writeCaseFile of the concrete subclass
             ' runs.
-            getCorrosionCase().writeCaseFile(caseFileStream)
-            caseFileStream.Close()
+            Try
+                getCorrosionCase().writeCaseFile(caseFileStream)
+            Finally
+                caseFileStream.Close()
+            End Try
             Trace.WriteLine("Case file was generated successfully and saved at " + caseFileName, TraceEventType.Information.ToString())
         Catch ex As Exception
             ' The error is logged and not rethrown, so the caller cannot tell that the write
