@@ -405,7 +405,7 @@ Namespace basemodel
 
             
             ' Gas properties are only recalculated for flow types that have a gas phase.
-            If fType = FlowType.Gas_Oil_Water_Flow Or fType = FlowType.Gas_Oil_Water_Flow Or fType = FlowType.Gas_Oil_Water_WW_Flow Or fType = FlowType.Gas_Oil_Water_ShellWW Or fType = FlowType.Gas_Water_Flow Then
+            If fType = FlowType.Gas_Oil_Water_Flow Or fType = FlowType.Gas_Oil_Water_Shale_Flow Or fType = FlowType.Gas_Oil_Water_WW_Flow Or fType = FlowType.Gas_Oil_Water_ShellWW Or fType = FlowType.Gas_Water_Flow Then
                 If getParameter(NameList.GAS_PROPERTIES_INPUT).getIntegerValue = GasPropertiesInput.Calculate Then
                     calcGasDensityAndViscosity()
                 End If
@@ -1078,7 +1078,7 @@ Namespace basemodel
                 ElseIf flowPattern = NameList.FLOW_PATTERN_WATER_IN_OIL_SEMI_DISPERSED Then
                     distAngle = Math.Acos(1 - 2 * getParameter(NameList.WATER_LAYER_THICKNESS).getDoubleValue / getParameter(NameList.SECTION_DIAMETER).getDoubleValue)
                 Else
-                    Return Math.PI
+                    distAngle = Math.PI
                 End If
 
             Else
