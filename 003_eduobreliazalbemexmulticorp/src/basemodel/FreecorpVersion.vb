@@ -12,7 +12,7 @@ Public Class FreecorpVersion
 
     Public Sub New()
         MyBase.Name = System.Reflection.Assembly.GetExecutingAssembly().GetName.Name
-        MyBase.Version = New System.Version(2.2)
+        MyBase.Version = New System.Version(2, 2)
     End Sub
 
     Public Shared ReadOnly Property Title() As String
