@@ -208,7 +208,7 @@ Namespace basemodel
         Public Function getMultipleSolutions(ByVal inputName As String) As Double()
             Dim p(0) As Double
 
-            Return getMultipleSolutions(p, inputName)
+            Return getMultipleSolutions(p, inputName, "")
 
         End Function
 
