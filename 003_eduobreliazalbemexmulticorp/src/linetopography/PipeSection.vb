@@ -24,10 +24,12 @@ Namespace linetopography
         Dim pl As PipeLine = CType(DataController.getCorrosionCase().getModel(NameList.MODEL_TYPE_PIPELINE), PipeLine)
         Dim plls As ParamGroup() = pl.getAllSections
         Dim index As Integer = -1
+        Dim pos As Integer = -1
         For Each ss As PipeSection In plls
-            index = index + 1
+            pos = pos + 1
 
             If ss.DisplayName.Equals(DisplayName) Then
+                index = pos
                 Exit For
             End If
 
