@@ -11,6 +11,7 @@ Namespace postprocessing
         ''' getValue looks here last.
         ''' </summary>
         Dim inputParamValue As New Hashtable
+        <NonSerialized()> Dim fileCulture As Globalization.CultureInfo
 
         ''' <summary>
         ''' Column layout: 0–2 go to non-graph data, the next numOfInputParams are inputs, and the
@@ -18,6 +19,7 @@ Namespace postprocessing
         ''' 5 onward are graphed. curDataStr must be at least as long as parameterNames.
         ''' </summary>
         Public Sub New(ByVal parameterNames() As String, ByVal curDataStr() As String, ByRef culture As Globalization.CultureInfo, ByVal numOfInputParams As Int32)
+            fileCulture = culture
 
             For i As Int32 = 0 To 2 'the first three: type, time, nIter
                 nonGraphData.Add(parameterNames(i), curDataStr(i))
@@ -38,7 +40,7 @@ Namespace postprocessing
 
         ''' <summary>
         ''' Lookup order is graph, then non-graph, then input. An unknown name returns 0, because
-        ''' the Hashtable gives Nothing and CDbl(Nothing) is 0.
+        ''' the Hashtable gives Nothing.
         ''' </summary>
         Public Overrides Function getValue(ByVal paramName As String) As Double
             If graphData.ContainsKey(paramName) Then
@@ -48,7 +50,9 @@ Namespace postprocessing
                 ' InvalidCastException.
                 Return CDbl(nonGraphData(paramName))
             Else
-                Return CDbl(inputParamValue(paramName))
+                Dim inputText As Object = inputParamValue(paramName)
+                If inputText Is Nothing Then Return 0
+                Return Double.Parse(CStr(inputText), fileCulture)
             End If
         End Function
 
