@@ -84,7 +84,7 @@ Namespace postprocessing
             sheet.Cells(rowColArr(0), rowColArr(1)) = Unit.MINUTE.getName
             sheet.Cells(rowColArr(0), rowColArr(1) + 1) = Unit.MM_PER_YEAR.getName
 
-            sheet.Range("A1:BS1").Style = "Heading 4"
+            sheet.Range("A2:BS2").Style = "Heading 4"
             'write in all result to excel
             For ix As Int32 = 0 To dataOfLoops.Count - 1
                 With dataOfLoops(ix)
