@@ -156,6 +156,7 @@ Namespace postprocessing
             identifyState()
             Trace.WriteLine("Finished loading output data.", TraceEventType.Information.ToString)
         Catch ex As Exception
+            If outputFileReader IsNot Nothing Then outputFileReader.Close()
             ' Failures are only traced. Rows read before the failure stay in allLineRunData, and
             ' mHasData is left as it was.
             Trace.WriteLine("Failed to load data for current line model.", TraceEventType.Error.ToString)
@@ -205,7 +206,7 @@ Namespace postprocessing
                 sheet.Cells(pos(0), pos(1) + 11 + additionalColumnNumber) = NameList.MEG_CONDENSATION_RATE
             End If
 
-            sheet.Range("A1:L1").Style = "Heading 3"
+            sheet.Range(sheet.Cells(pos(0), pos(1)), sheet.Cells(pos(0), pos(1) + 11)).Style = "Heading 3"
             ' The second row holds units under the matching headers. The returned pos points at
             ' this units row, not past the data.
             pos(0) += 1
@@ -222,7 +223,7 @@ Namespace postprocessing
 
             End If
 
-            sheet.Range("A1:L1").Style = "Heading 4"
+            sheet.Range(sheet.Cells(pos(0), pos(1)), sheet.Cells(pos(0), pos(1) + 11)).Style = "Heading 4"
             For Each myPointResult As PointResult In allLineRunData
                 ' Data rows start one below the units row.
                 sheet.Cells(pos(0) + numData + 1, pos(1)) = myPointResult.getNonGraphvalue(NameList.SECTION_NAME)
@@ -359,8 +360,8 @@ Namespace postprocessing
                     ' never written inside this loop. Example: start 0, end 10 and 4 steps give 0,
                     ' 2.5, 5 and 7.5.
                     Dim stepElevationLevel As Double = stepElevationStart + count * ((stepElevationEnd - stepElevationStart) / numSteps)
-                    distanceStr = distanceStr + cumStepLength.ToString() + ","
-                    sloptStr = sloptStr + stepElevationLevel.ToString() + ","
+                    distanceStr = distanceStr + cumStepLength.ToString(Globalization.CultureInfo.InvariantCulture) + ","
+                    sloptStr = sloptStr + stepElevationLevel.ToString(Globalization.CultureInfo.InvariantCulture) + ","
                     curStepLen = allSections(secCount).getParameter(NameList.STEP_LENGTH).getDoubleValue
                     count += 1
                     numOfPoints += 1
@@ -370,8 +371,8 @@ Namespace postprocessing
                 'If it's the last loop, add one more point
                 'Need to add in the last point at the end of the array
                 If secCount = allSections.Length - 1 Then
-                    distanceStr = distanceStr + CStr(cumStepLength) + ","
-                    sloptStr = sloptStr + allSections(secCount).getParameter(NameList.END_Y_PARAMETER).getDoubleValue.ToString + ","
+                    distanceStr = distanceStr + cumStepLength.ToString(Globalization.CultureInfo.InvariantCulture) + ","
+                    sloptStr = sloptStr + allSections(secCount).getParameter(NameList.END_Y_PARAMETER).getDoubleValue.ToString(Globalization.CultureInfo.InvariantCulture) + ","
                     numOfPoints += 1
                 End If
             Next
@@ -435,7 +436,7 @@ Namespace postprocessing
 
             profileStrings.Add(generateTimeProfileParamString(NameList.CORROSION_RATE, Unit.MM_PER_YEAR.getName()))
             profileStrings.Add(generateTimeProfileParamString(NameList.POROSITY, ""))
-            Dim speciesNames() As String = sampleSinglePointModelResult.getSpeciesNames()
+            Dim speciesNames() As String = If(sampleSinglePointModelResult.getSpeciesNames(), New String() {})
             If speciesNames IsNot Nothing Then
                 For Each sp As String In speciesNames
                     ' Catalog flux names use the trimmed species name. The data rows below key on
@@ -446,8 +447,8 @@ Namespace postprocessing
 
             If HasTimeVaryingSeriesData = True Then
                 profileStrings.Add(GenerateTimeVaryingProfileParamString(NameList.CORROSION_RATE, Unit.MM_PER_YEAR.getName()))
-                profileStrings.Add(GenerateTimeVaryingProfileParamString(NameList.POROSITY, ""))
                 profileStrings.Add(GenerateTimeVaryingProfileParamString(NameList.PH_FROM_SIMULATION, ""))
+                profileStrings.Add(GenerateTimeVaryingProfileParamString(NameList.POROSITY, ""))
             End If
 
             ' This count must equal the number of catalog entries written next.
@@ -475,7 +476,7 @@ Namespace postprocessing
                     ' (quoted) are written.
                     myParam = pointResults(pid).getCorrosionCase().getParameter(myParam.ParamName)
                     If TypeOf myParam Is Parameter Then
-                        CType(myOutputDictionary(myParam.ParamName), Dictionary(Of Integer, String)).Add(pid, CType(myParam, Parameter).getDoubleValue().ToString)
+                        CType(myOutputDictionary(myParam.ParamName), Dictionary(Of Integer, String)).Add(pid, CType(myParam, Parameter).getDoubleValue().ToString(Globalization.CultureInfo.InvariantCulture))
                     ElseIf TypeOf myParam Is StringParameter Then
                         CType(myOutputDictionary(myParam.ParamName), Dictionary(Of Integer, String)).Add(pid, """" + CType(myParam, StringParameter).getStringValue + """")
                     End If
@@ -505,17 +506,17 @@ Namespace postprocessing
 
                     ' Only the last Y value of each series, the final time step, goes into the
                     ' profile.
-                    myOutputDictionary("CR").Add(pid, CType(cr.getYValues()(cr.getNofPoints - 1), String))
+                    myOutputDictionary("CR").Add(pid, Convert.ToString(cr.getYValues()(cr.getNofPoints - 1), Globalization.CultureInfo.InvariantCulture))
 
                     Dim porositySeries As Series = pointResults(pid).getPorosityOnLayer(0)
-                    myOutputDictionary("PR").Add(pid, CType(porositySeries.getYValues()(porositySeries.getNofPoints - 1), String))
+                    myOutputDictionary("PR").Add(pid, Convert.ToString(porositySeries.getYValues()(porositySeries.getNofPoints - 1), Globalization.CultureInfo.InvariantCulture))
 
                     For Each sp As String In speciesNames
                         ' add SpeciesName flux
 
                         Dim s As Series = pointResults(pid).getFluxOnLayer(0, sp)
-                        myOutputDictionary("S-" & sp).Add(pid, CType(s.getYValues() _
-                                                                            (s.getNofPoints - 1), String))
+                        myOutputDictionary("S-" & sp).Add(pid, Convert.ToString(s.getYValues() _
+                                                                            (s.getNofPoints - 1), Globalization.CultureInfo.InvariantCulture))
                     Next
                 Else
 
@@ -568,7 +569,7 @@ Namespace postprocessing
                     curstr = ""
                     If psr IsNot Nothing AndAlso psr.TimeSeriesSimData IsNot Nothing Then
                         For Each ts As PointModel.PointModelSimData In psr.TimeSeriesSimData
-                            curstr = curstr & ts.SimulationTime.ToString() & ","
+                            curstr = curstr & ts.SimulationTime.ToString(Globalization.CultureInfo.InvariantCulture) & ","
                         Next
                     Else
                         curstr = "0"
@@ -598,9 +599,9 @@ Namespace postprocessing
 
                     sectionCount += 1
                 Next
-                ' Points with no series are dropped here, so they get no column at all rather than
-                ' a padded one.
-                writeTimeProfileValues(writer, myTimeSeriesPSR.Values.Where(Function(s As Series) s IsNot Nothing).ToList)
+                ' Points with no series get an empty series here, so each keeps a column padded
+                ' with 0.
+                writeTimeProfileValues(writer, myTimeSeriesPSR.Values.Select(Function(s As Series) If(s, New Series(New ArrayList(), NameList.CORROSION_RATE))).ToList)
                 myTimeSeriesPSR.Clear()
 
                 sectionCount = 0
@@ -615,7 +616,7 @@ Namespace postprocessing
                     sectionCount += 1
                 Next
 
-                writeTimeProfileValues(writer, myTimeSeriesPSR.Values.Where(Function(s As Series) s IsNot Nothing).ToList)
+                writeTimeProfileValues(writer, myTimeSeriesPSR.Values.Select(Function(s As Series) If(s, New Series(New ArrayList(), NameList.PH_FROM_SIMULATION))).ToList)
                 myTimeSeriesPSR.Clear()
 
                 sectionCount = 0
@@ -624,7 +625,7 @@ Namespace postprocessing
 
                     psr = pointResults.Item(sectionNum)
 
-                    If psr IsNot Nothing Then
+                    If psr IsNot Nothing AndAlso psr.TimeSeriesSimData IsNot Nothing Then
 
                         myTimeSeriesPSR.Add(sectionCount, New Series(GetArrayListForOutput(psr, Function(sd As PointModel.PointModelSimData)
                                                                                                     Return sd.Porosity(1, 1)
@@ -636,7 +637,7 @@ Namespace postprocessing
 
                     sectionCount += 1
                 Next
-                writeTimeProfileValues(writer, myTimeSeriesPSR.Values.Where(Function(s As Series) s IsNot Nothing).ToList)
+                writeTimeProfileValues(writer, myTimeSeriesPSR.Values.Select(Function(s As Series) If(s, New Series(New ArrayList(), NameList.POROSITY))).ToList)
                 myTimeSeriesPSR.Clear()
 
                 sectionCount = 0
@@ -729,7 +730,7 @@ Namespace postprocessing
             While innerCount < maxPts
                 For Each srs As Series In seriesList
                     If innerCount < srs.getNofPoints() Then
-                        linesToWrite(innerCount) = linesToWrite(innerCount) + srs.getYValues()(innerCount).ToString() + ","
+                        linesToWrite(innerCount) = linesToWrite(innerCount) + Convert.ToString(srs.getYValues()(innerCount), Globalization.CultureInfo.InvariantCulture) + ","
                     Else
                         linesToWrite(innerCount) = linesToWrite(innerCount) + "0,"
                     End If
