@@ -20,8 +20,8 @@ Public Class MultiplexModelResult : Inherits CorrosionResult
     Protected varyValsSelections As Integer() 'store the current value selection of varing parameters
     Protected valsTable As Hashtable 'store the values of all varing parameter  
     ''' <summary>
-    ''' The key is the row's parameter fields joined with no separator, e.g. "20" and "1" give
-    ''' "201". buildIds must produce the same text for a lookup to succeed.
+    ''' The key is the row's parameter fields, each followed by KEY_SEPARATOR, e.g. "20" and "1" give
+    ''' "20|1|". buildIds must produce the same text for a lookup to succeed.
     ''' </summary>
     Protected corrosionRateTable As Hashtable 'store all corrosion rates; use args for key
     ''' <summary>
@@ -31,6 +31,7 @@ Public Class MultiplexModelResult : Inherits CorrosionResult
     ''' </summary>
     Protected CorrosionRatetable1 As Hashtable
     Private Shared mInstance As MultiplexModelResult
+    Private Const KEY_SEPARATOR As String = "|"
 
     Private curSecondarySelection As Integer = 0
     Private curPrimarySelection As Integer = 0
@@ -181,7 +182,7 @@ Public Class MultiplexModelResult : Inherits CorrosionResult
                     ' All fields but the last form the key. After the loop, ind equals
                     ' sparts.Length - 1, which is the rate field index used below.
                     For ind = 0 To sparts.Length - 2
-                        multiKey = multiKey & sparts(ind)
+                        multiKey = multiKey & sparts(ind) & KEY_SEPARATOR
                     Next
 
                     Dim curRow As String()
@@ -209,6 +210,8 @@ Public Class MultiplexModelResult : Inherits CorrosionResult
             Trace.WriteLine("Finished loading output data.", TraceEventType.Information.ToString)
         Catch ex As Exception
             Trace.WriteLine("Failed to load data for current multiplex model.", TraceEventType.Error.ToString)
+        Finally
+            If outputFileReader IsNot Nothing Then outputFileReader.Close()
         End Try
     End Sub
 
@@ -242,7 +245,7 @@ Public Class MultiplexModelResult : Inherits CorrosionResult
     ''' Builds rate lookup keys for plotting. There is one list per secondary value, each holding
     ''' one key per primary value. Every other parameter uses its value at varyValsSelections. For
     ''' example, with A{1/2}, B{5}, C{7/8}, all selections 0, and names ("A","C"), the result is
-    ''' [["157","257"],["158","258"]]. dataNames needs at least two entries.
+    ''' [["1|5|7|","2|5|7|"],["1|5|8|","2|5|8|"]]. dataNames needs at least two entries.
     ''' </summary>
     Function buildIds(ByVal dataNames As String()) As ArrayList
         Dim allData As New ArrayList
@@ -267,11 +270,11 @@ Public Class MultiplexModelResult : Inherits CorrosionResult
                             ' The key text comes from Double.ToString in the current culture, not
                             ' the file's text. A header value "20.0" yields "20", while a row
                             ' field "20.0" keeps ".0", so the keys would differ.
-                            currId = currId & firCompVals(tmp1).ToString
+                            currId = currId & firCompVals(tmp1).ToString & KEY_SEPARATOR
                         ElseIf varyInd = secIndex Then
-                            currId = currId & secCompVals(tmp).ToString
+                            currId = currId & secCompVals(tmp).ToString & KEY_SEPARATOR
                         Else
-                            currId = currId & valsTable.Item(varyParamNames(varyInd))(varyValsSelections(varyInd)).ToString
+                            currId = currId & valsTable.Item(varyParamNames(varyInd))(varyValsSelections(varyInd)).ToString & KEY_SEPARATOR
                         End If
                     Next
                     oneLine.Add(currId)
@@ -286,9 +289,9 @@ Public Class MultiplexModelResult : Inherits CorrosionResult
                 Dim varyInd As Integer
                 For varyInd = 0 To varyParamNames.Length - 1
                     If varyInd = firIndex Then
-                        currId = currId & firCompVals(tmp1).ToString
+                        currId = currId & firCompVals(tmp1).ToString & KEY_SEPARATOR
                     Else
-                        currId = currId & valsTable.Item(varyParamNames(varyInd))(varyValsSelections(varyInd)).ToString
+                        currId = currId & valsTable.Item(varyParamNames(varyInd))(varyValsSelections(varyInd)).ToString & KEY_SEPARATOR
                     End If
                 Next
                 oneLine.Add(currId)
@@ -302,9 +305,9 @@ Public Class MultiplexModelResult : Inherits CorrosionResult
                 Dim varyInd As Integer
                 For varyInd = 0 To varyParamNames.Length - 1
                     If varyInd = secIndex Then
-                        currId = currId & secCompVals(tmp).ToString
+                        currId = currId & secCompVals(tmp).ToString & KEY_SEPARATOR
                     Else
-                        currId = currId & valsTable.Item(varyParamNames(varyInd))(varyValsSelections(varyInd)).ToString
+                        currId = currId & valsTable.Item(varyParamNames(varyInd))(varyValsSelections(varyInd)).ToString & KEY_SEPARATOR
                     End If
                 Next
                 oneLine.Add(currId)
@@ -314,7 +317,7 @@ Public Class MultiplexModelResult : Inherits CorrosionResult
             Dim oneLine As New ArrayList
             Dim varyInd As Integer
             For varyInd = 0 To varyParamNames.Length - 1
-                currId = currId & valsTable.Item(varyParamNames(varyInd))(varyValsSelections(varyInd)).ToString
+                currId = currId & valsTable.Item(varyParamNames(varyInd))(varyValsSelections(varyInd)).ToString & KEY_SEPARATOR
             Next
             oneLine.Add(currId)
             allData.Add(oneLine)
@@ -428,6 +431,8 @@ Public Class MultiplexModelResult : Inherits CorrosionResult
         ans.varyValsSelections = Me.varyValsSelections.Clone
         ans.valsTable = Me.valsTable.Clone
         ans.corrosionRateTable = Me.corrosionRateTable.Clone
+        ans.varyParamNames = CType(Me.varyParamNames.Clone, String())
+        ans.CorrosionRatetable1 = If(Me.CorrosionRatetable1 Is Nothing, New Hashtable, CType(Me.CorrosionRatetable1.Clone, Hashtable))
         ans.curSecondarySelection = Me.curSecondarySelection
         ans.curPrimarySelection = Me.curPrimarySelection
         Return ans
