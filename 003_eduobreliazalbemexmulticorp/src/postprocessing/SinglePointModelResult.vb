@@ -54,8 +54,8 @@ Namespace postprocessing
 
 #Region "update data"
         ''' <summary>
-        ''' Counts loops, while getLoadState reads mHasData. After a failed load the two can
-        ''' disagree.
+        ''' Counts loops, while getLoadState reads mHasData. After a load that keeps no loops the
+        ''' two can disagree.
         ''' </summary>
         Public Overrides Function hasData() As Boolean
             If dataOfLoops.Count > 0 Then
@@ -99,8 +99,8 @@ Namespace postprocessing
             Dim cultureInfo As New System.Globalization.CultureInfo("en-US")
             Dim NS As Integer
             Try
-                ' Only the loop list is cleared here, not mHasData. After a failed load, mHasData
-                ' and the manager flags keep their earlier values.
+                ' Only the loop list is cleared here, not mHasData. After a failed load, the list
+                ' and mHasData are cleared and the manager flags keep their earlier values.
                 dataOfLoops.Clear()
 
                 outputFileReader = New StreamReader(newPath)
@@ -230,12 +230,14 @@ Namespace postprocessing
                 ' and the list is empty.
                 mHasData = True
 
-                CorrosionResultManager.getInstance().IsGraphDisplayed = False
-                CorrosionResultManager.getInstance().IsDataSelected = False
+                IsGraphDisplayed = False
+                IsDataSelected = False
             Catch ex As Exception
-                ' Loops parsed before the failure stay in dataOfLoops. So hasData can report True
-                ' while getLoadState reflects the earlier flag.
+                ' Loops parsed before the failure are dropped, so hasData and getLoadState both
+                ' report no data.
                 Trace.WriteLine("Failed to load output data", TraceEventType.Error.ToString)
+                dataOfLoops.Clear()
+                mHasData = False
                 If outputFileReader IsNot Nothing Then outputFileReader.Close()
             End Try
         End Sub
@@ -882,8 +884,8 @@ Namespace postprocessing
         ''' <summary>
         ''' Writes a name row, then a unit row with units only in the time, corrosion rate and
         ''' precipitation columns. Data rows follow, one per loop, starting two rows below row. Time
-        ''' is written in minutes as stored. The style ranges are fixed to A1:F1 whatever row and
-        ''' column are.
+        ''' is written in minutes as stored. The style ranges are fixed to A1:F1 and A2:F2 whatever
+        ''' row and column are.
         ''' </summary>
         Public Overrides Function writeInExcel(sheet As Microsoft.Office.Interop.Excel.Worksheet, row As Integer, column As Integer) As Integer()
             Dim indexArray() As Integer = New Integer() {row, column}
@@ -902,7 +904,7 @@ Namespace postprocessing
                 sheet.Cells(indexArray(0), indexArray(1)) = Unit.MINUTE.getName
                 sheet.Cells(indexArray(0), indexArray(1) + 1) = Unit.MM_PER_YEAR.getName
                 sheet.Cells(indexArray(0), indexArray(1) + 4) = Unit.KMOL_M2_S.getName
-                sheet.Range("A1:F1").Style = "Heading 4"
+                sheet.Range("A2:F2").Style = "Heading 4"
 
                 For i = 0 To dataOfLoops.Count - 1
                     Dim tmpData As LoopResult = dataOfLoops(i)
