@@ -75,7 +75,7 @@ Public Class SteadyStateModelResult
             While outputFileReader.Peek >= 0
                 Dim newLine As String = outputFileReader.ReadLine
                 ' Splits on spaces only. Tokens that fail to parse, such as tab-joined values, are
-                ' skipped without error.
+                ' kept as NaN without error.
                 Dim st As String() = newLine.Split(" ".ToCharArray(), StringSplitOptions.RemoveEmptyEntries)
                 Dim newStep As New List(Of Double)()
 
@@ -83,16 +83,17 @@ Public Class SteadyStateModelResult
                     If s <> " " And s <> "" Then
                         Try
                             Dim tmp As Double = Double.Parse(s, Translator.DefaultCulture)
-                            ' Skipping a NaN or unparsable token shifts every later value one
-                            ' place left, so the fixed indices below then read the wrong fields.
-                            If Not Double.IsNaN(tmp) = True Then newStep.Add(tmp)
+                            ' A NaN or unparsable token keeps its place, so the fixed indices
+                            ' below still read the right fields.
+                            newStep.Add(tmp)
                         Catch
+                            newStep.Add(Double.NaN)
                         End Try
                     End If
                 Next
                 ' Expects at least four numbers per line: H+ reduction, H2O reduction, iron
-                ' dissolution, then potential. A blank or shorter line throws here and ends the
-                ' whole load in the Catch below.
+                ' dissolution, then potential. A blank or shorter line is skipped.
+                If newStep.Count < 4 Then Continue While
                 Dim res As New SteadyStateResult()
                 ' The sign is dropped so anodic and cathodic currents are both positive, and the
                 ' magnitude is scaled by 1000.
