@@ -60,7 +60,12 @@ Public Class WellcorpModelResult : Inherits LineModelResult
                 ' The deserialized group replaces the whole list; nothing is merged with results
                 ' already in memory.
                 Dim simGroup = CType(serial.Deserialize(textReader), WellcorpSimulationResultGroup)
-                _simResults = simGroup.ResultList
+                For Each res In simGroup.ResultList
+                    Dim restored As New WellcorpSimulationResult(res.SimulationName, res.SimulationMode, Me)
+                    restored.ParamResultsGroup = res.ParamResultsGroup
+                    l.Add(restored)
+                Next
+                _simResults = l
             End Using
 
         Catch ex As Exception
@@ -85,10 +90,14 @@ Public Class WellcorpModelResult : Inherits LineModelResult
         }
 
         ' Numbering is per mode and starts at 1, e.g. two PointRun calls give "Point Run 1", then
-        ' "Point Run 2". The counter lives only in memory, so a new instance starts again at 1
-        ' whatever results were loaded. A mode missing from namesDic throws KeyNotFoundException
+        ' "Point Run 2". The counter lives only in memory, so names already used by loaded
+        ' results are skipped. A mode missing from namesDic throws KeyNotFoundException
         ' here, before the counter is advanced.
         Dim result As String = namesDic(simMode) & " " & CStr(_simulationIndex.Item(simMode))
+        Do While getSimResultByName(result) IsNot Nothing
+            _simulationIndex(simMode) += 1
+            result = namesDic(simMode) & " " & CStr(_simulationIndex.Item(simMode))
+        Loop
         _simulationIndex(simMode) += 1
 
         Return result
