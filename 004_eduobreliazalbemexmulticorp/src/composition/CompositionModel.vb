@@ -237,6 +237,7 @@ Namespace composition
                 updateModelValue()
             Catch ex As OutOfHardLimitsException
                 Trace.Write(Messages.ERR_WATER_CHEMISTRY_CAL & " " & ex.Message & " " & ex.StackTrace, TraceEventType.Error.ToString())
+                Throw
             End Try
         End Sub
 
