@@ -167,7 +167,7 @@ Namespace composition
 			Dim ionicStrength_mol_per_kg As Double = 0
 			' This gives I = 0.5 * sum(c * z^2) over aqueous species, and neutral species add
 			' nothing. For example, 0.1 NaCl gives 0.5 * (0.1 + 0.1) = 0.1.
-			For Each kvp As KeyValuePair(Of Chemical, Double) In Fluid.AqPhase.Molarity
+			For Each kvp As KeyValuePair(Of Chemical, Double) In Fluid.AqPhase.Molality
 				If TypeOf kvp.Key Is AqueousSpecies Then
 					ionicStrength_mol_per_kg += kvp.Value * (CDbl(kvp.Key.Charge) ^ 2)
 				End If
