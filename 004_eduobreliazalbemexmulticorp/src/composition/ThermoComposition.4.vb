@@ -116,7 +116,7 @@ Namespace composition
                     If hasThisCompound Then
                         Dim newName As String = NameList.WATER_SPECS_LIST(i)
                         ' If the map has no entry for the name, this throws. The Catch below then
-                        ' turns that into a Nothing result.
+                        ' passes that exception on to the caller.
                         Dim oldName As String = listNames(newName)
                         ' mNameIndex is 1-based, so slot index - 1 holds this species. Slots are
                         ' filled in index order, not list order.
@@ -137,8 +137,9 @@ Namespace composition
                 Next
                 Return diffCoef
             Catch ex As Exception
+                Throw
             End Try
-            ' Any exception in the non-ideal path gives Nothing instead of an array.
+            ' Any exception in the non-ideal path is passed on to the caller.
             Return Nothing
         End Function
 
