@@ -14,9 +14,14 @@ Friend Class BatchRunMessageListener
 
     Public Overrides Sub WriteLine(ByVal message As String, ByVal category As String)
         If message.Length > 0 Then
-            ' category must exactly match a TraceEventType name, such as "Warning"; any other text
-            ' makes Enum.Parse throw ArgumentException.
-            MyBase.raiseMessageReceivedEvent(Me, New TraceEventArg(New TraceMessage(message, [Enum].Parse(GetType(System.Diagnostics.TraceEventType), category))))
+            ' category is matched to a TraceEventType name, such as "Warning", ignoring case; any other
+            ' text raises the message without an event type.
+            Dim eventType As System.Diagnostics.TraceEventType
+            If [Enum].TryParse(Of System.Diagnostics.TraceEventType)(category, True, eventType) Then
+                MyBase.raiseMessageReceivedEvent(Me, New TraceEventArg(New TraceMessage(message, eventType)))
+            Else
+                MyBase.raiseMessageReceivedEvent(Me, New TraceEventArg(New TraceMessage(message)))
+            End If
         End If
     End Sub
 
