@@ -62,10 +62,11 @@ Namespace multiplex.simulationmode
 
             ' The two starting guesses are the current Fe2+ and one unit below it. If that is not
             ' positive, half the current value is used instead. For example, cFe = 0.6 gives -0.4,
-            ' so 0.3 is used.
+            ' so 0.3 is used. If that still equals the current value (cFe = 0), one unit above is used.
             Dim startt As Double = cFe
             Dim start As Double = cFe - 1.0
             If start <= 0 Then start = cFe - (cFe / 2)
+            If start = startt Then start = cFe + 1.0
             ' Every evaluation of f changes the chemistry model, so after Solve it holds the Fe2+
             ' and alkalinity of the last trial. Tolerances are 1e-8, with at most 100 iterations.
             Dim x = edu.obrelia.zalbemex.util.mathematics.optimization.SecantMethod.Solve(f, startt, start, 0.00000001, 0.00000001, 100)
