@@ -566,8 +566,8 @@ Namespace point
    'Shared Parameters
    Dim paramNames As String() = {
                                  NameList.INHIBITION_SIMULATION_MODE, NameList.INHIBITOR_CONCENTRATION,
-                                 NameList.INHIBITOR_SSC, NameList.INHIBITOR_MWCC, NameList.ENVIRONMENTEPRC_EP,
-                                 NameList.OILWATERINTERMITTENT_WATER, NameList.STEELFE_TYPE, NameList.INHIBITOR_KAD,
+                                 NameList.INHIBITOR_SSC, NameList.INHIBITOR_MWCC, NameList.ENVIRONMENTEPRC_TYPE,
+                                 NameList.OILWATERINTERMITTENT_TYPE, NameList.STEELFE_TYPE, NameList.INHIBITOR_KAD,
                                  NameList.INHIBITOR_DELTA, NameList.INHIBITOR_ANODIC_GIBBS_ENERGY,
                                  NameList.INHIBITOR_CATHODIC_GIBBS_ENERGY,
                                  NameList.ISOTHERM_TYPE
