@@ -134,7 +134,11 @@ Public Class MulticorpRunner
         Dim recorder As New LocalizedCorrosionRecorder(loc)
         Dim started As DateTime = DateTime.Now
         loc.startSimulation()
+        Dim running As Boolean = False
         Do Until loc.SimulationState = CorrosionModel.SIMULATION_STATE.Finished
+            running = running OrElse loc.SimulationState = CorrosionModel.SIMULATION_STATE.Running
+            If running AndAlso loc.SimulationState = CorrosionModel.SIMULATION_STATE.Stopped Then Throw New MulticorpException(loc.DisplayName & " ended without a result.")
+            If Not running AndAlso DateTime.Now - started > StartGrace Then Throw New MulticorpException(loc.DisplayName & " did not start.")
             If DateTime.Now - started > Timeout Then
                 loc.stopSimulation()
                 Throw New MulticorpException(loc.DisplayName & " did not finish in " & Timeout.ToString() & ".")

@@ -145,12 +145,12 @@ Namespace point
 
                 n = DefaultAnimationWidth
                 Max_Corr_Prob = 0
-                For i = 0 To DefaultAnimationWidth - 1
+                For i = 1 To DefaultAnimationWidth
                     exx(i) = i
                     exy(i) = 1
                 Next
 
-                For m6 = 0 To DefaultAnimationWidth - 1
+                For m6 = 1 To DefaultAnimationWidth
                     For j = 1 To DefaultAnimationHeight
                         iron(m6, j) = Initial_Width
                         sides(m6, j) = 0
@@ -163,7 +163,7 @@ Namespace point
                 Next
                 ' Row 1 is the exposed surface, so each of its cells starts with one open face,
                 ' its top.
-                For m6 = 0 To DefaultAnimationWidth - 1
+                For m6 = 1 To DefaultAnimationWidth
                     sides(m6, 1) = 1
                 Next
 
@@ -206,8 +206,8 @@ Namespace point
                             j2 = Corr_Values + 1
                             If j2 > DefaultAnimationHeight Then j2 = DefaultAnimationHeight
                             ' Finds the first row, from Corr_Values + 1 downward, where column 1
-                            ' is intact both in that row and in the next.
-                            Do Until iron(1, j2) > 0 And iron(1, j2 + 1) > 0
+                            ' is intact both in that row and in the next, or stops at the last row.
+                            Do Until j2 >= DefaultAnimationHeight OrElse (iron(1, j2) > 0 And iron(1, j2 + 1) > 0)
 
                                 j2 = j2 + 1
                             Loop
@@ -596,26 +596,25 @@ Namespace point
                                         If PR(i_j1 / 1000) < CR(i_j1 / 1000) Then
                                             PR(i_j1 / 1000) = CR(i_j1 / 1000)
                                         End If
-                                    Else
-                                        RemoveCell(m1, Pres_Xsr, Pres_Ysr)
-                                        If j1 <= DefaultAnimationHeight Then
-                                            AddUpdateCell(m2, j1)
-                                            ' Setting the face flag lets a later scale column
-                                            ' close exactly this face.
-                                            TopSide(m2, j1) = True
-                                        End If
-                                        If k1 >= 1 Then
-                                            AddUpdateCell(m2, k1)
-                                            BottomSide(m2, k1) = True
-                                        End If
-                                        If k8 >= 1 Then
-                                            AddUpdateCell(k8, m3)
-                                            RightSide(k8, m3) = True
-                                        End If
-                                        If k7 <= DefaultAnimationWidth Then
-                                            AddUpdateCell(k7, m3)
-                                            LeftSide(k7, m3) = True
-                                        End If
+                                    End If
+                                    RemoveCell(m1, Pres_Xsr, Pres_Ysr)
+                                    If j1 <= DefaultAnimationHeight Then
+                                        AddUpdateCell(m2, j1)
+                                        ' Setting the face flag lets a later scale column
+                                        ' close exactly this face.
+                                        TopSide(m2, j1) = True
+                                    End If
+                                    If k1 >= 1 Then
+                                        AddUpdateCell(m2, k1)
+                                        BottomSide(m2, k1) = True
+                                    End If
+                                    If k8 >= 1 Then
+                                        AddUpdateCell(k8, m3)
+                                        RightSide(k8, m3) = True
+                                    End If
+                                    If k7 <= DefaultAnimationWidth Then
+                                        AddUpdateCell(k7, m3)
+                                        LeftSide(k7, m3) = True
                                     End If
 
                                 End If
@@ -715,7 +714,7 @@ Namespace point
         ''' </summary>
         Private Sub AddUpdateCell(ByVal x As Integer, ByVal y As Integer)
             If iron(x, y) > 0 Then
-                If sides(x, y) = 0 Then
+                If sides(x, y) = 0 AndAlso Not IsListed(x, y) Then
                     n += 1
                     exx(n) = x
                     exy(n) = y
@@ -723,6 +722,13 @@ Namespace point
                 sides(x, y) += 1
             End If
         End Sub
+        Private Function IsListed(ByVal x As Integer, ByVal y As Integer) As Boolean
+            Dim k As Long
+            For k = 1 To n
+                If exx(k) = x And exy(k) = y Then Return True
+            Next
+            Return False
+        End Function
         ''' <summary>
         ''' m is a list position, not a grid coordinate. Later entries shift down one to keep the
         ''' list packed in 1 to n, and the cell is painted at (x, y).
@@ -834,6 +840,7 @@ Namespace point
                     Call SimulateMulticorpV3Model()
                 End If
             Next
+            If mSimuState = 0 Then Exit Sub
             simulationfinished()
             Trace.WriteLine(DisplayName & " completed successfully.", TraceEventType.Information.ToString)
         End Sub
