@@ -1444,10 +1444,14 @@ Public MustInherit Class AbstractModel
 
         If mInputParamHashTable Is Nothing Then
             mInputParamHashTable = New Hashtable
+        Else
+            mInputParamHashTable.Clear()
         End If
 
         If mInputParamGroupsHashTable Is Nothing Then
             mInputParamGroupsHashTable = New Hashtable
+        Else
+            mInputParamGroupsHashTable.Clear()
         End If
 
         ''  read the parameters, which listed directly under model node in input file, into a parameter hashtable.
@@ -1621,7 +1625,9 @@ Public MustInherit Class AbstractModel
                 End If
             Next
         End If
-        Return CObj(mBook).createSheet(Globalresources.NameList.CASE_DATA)
+        Dim newSheet As Excel.Worksheet = CType(mBook.Sheets.Add(), Excel.Worksheet)
+        newSheet.Name = Globalresources.NameList.CASE_DATA
+        Return newSheet
 
     End Function
 
@@ -1829,7 +1835,7 @@ Public MustInherit Class AbstractModel
             End If
         End If
         If row.Table.Columns.Contains("showInTable") Then
-            If row("showInTable") IsNot "" Then
+            If row("showInTable").ToString() <> "" Then
                 If row("showInTable") IsNot System.DBNull.Value Then
                     ' Values are lowercased before Enum.Parse, which is case sensitive. Only true
                     ' and false can match, in any letter case. NOT_GIVEN is reached only by
@@ -2060,9 +2066,8 @@ Public MustInherit Class AbstractModel
                             newPG = New ParamGroup(Me, paramGrpName)
                         End If
 
-                        ' CStr of an XElement yields its Value, the concatenated text of all
-                        ' descendants, not its name.
-                        newPG.mParentModel = CStr(xNode)
+                        ' The parent model field holds the name of this model.
+                        newPG.mParentModel = mModelName
                         addParamGroup(newPG)
 
                     End If
@@ -2088,7 +2093,7 @@ Public MustInherit Class AbstractModel
             End If
 
         Catch ex As Exception
-            Trace.WriteLine("ERROR: in generateParamsOfNode in '" + Me.DisplayName + "' trying to read '" + tempParam.ParamName + "'" +
+            Trace.WriteLine("ERROR: in generateParamsOfNode in '" + Me.DisplayName + "' trying to read '" + If(tempParam Is Nothing, "", tempParam.ParamName) + "'" +
                 vbCrLf + "Details: " + ex.Message + vbCrLf + "StackTrace: " + ex.StackTrace, TraceEventType.Error.ToString)
             Throw ex
         End Try
