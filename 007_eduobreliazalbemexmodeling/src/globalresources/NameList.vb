@@ -1577,7 +1577,7 @@ Would you like to save your current case before exporting it?"
     Public Shared FILTER_MULTICORP_CASE As String = MULTICORP_CASE_FILE_FILTER_NAME & " (*" &
         MULTICORP_CASE_FILE_EXT & ") | *" & MULTICORP_CASE_FILE_EXT & FILTER_ALL_FILES
     Public Shared FILTER_EXCEL As String = EXCEL_FILE_FILTER_NAME & " (*" &
-        EXCEL_FILE_EXT & ") | *" & EXCEL_FILE_EXT & ";" & EXCEL_FILE_EXTX & FILTER_ALL_FILES
+        EXCEL_FILE_EXT & ") | *" & EXCEL_FILE_EXT & ";*" & EXCEL_FILE_EXTX & FILTER_ALL_FILES
     Public Shared FILTER_CSV As String = CSV_FILE_FILTER_NAME & " (*" &
         CSV_FILE_EXT & ") | *" & CSV_FILE_EXT & FILTER_ALL_FILES
     Public Shared FILTER_ACCESS As String = MDB_FILE_FILTER_NAME & " (*" &
