@@ -61,7 +61,7 @@ Public Class WaterSpecs
         {NameList.WATER_SPEC_K, 0.000000001},
         {NameList.WATER_SPEC_SO4, 0.000000001065},
         {NameList.WATER_SPEC_Mg, 0.000000001},
-        {NameList.WATER_SPEC_SR, 0.00000000791},
+        {NameList.WATER_SPEC_SR, 0.000000000791},
         {NameList.WATER_SPEC_O2, 0.0000000022},
         {NameList.WATER_SPEC_NH4, 0.0000000198}
     }
@@ -87,7 +87,7 @@ Public Class WaterSpecs
         {NameList.WATER_SPEC_SO4, 96.0},
         {NameList.WATER_SPEC_Mg, 24.3},
         {NameList.WATER_SPEC_SR, 87.6},
-        {NameList.WATER_SPEC_O2, 34.0},
+        {NameList.WATER_SPEC_O2, 32.0},
         {NameList.WATER_SPEC_NH4, 18.04}
     }
 
