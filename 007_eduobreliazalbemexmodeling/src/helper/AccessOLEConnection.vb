@@ -25,12 +25,13 @@ Public Class AccessOLEConnection
         Try
             Dim ProviderString As String = "PROVIDER=" & provider & ";"
             Dim dataSource As String = "Data Source=" & path & ";"
-            Dim oleConnection As New OleDbConnection
+            Using oleConnection As New OleDbConnection
             oleConnection.ConnectionString = ProviderString & dataSource
             Dim da As New OleDbDataAdapter(query, oleConnection)
             oleConnection.Open()
             da.Fill(ds)
             oleConnection.Close()
+            End Using
             Return ds
         Catch e As Exception
             Trace.WriteLine(e.Message & " in " & e.Source, TraceEventType.Error.ToString)
