@@ -12,6 +12,7 @@ Public Class CSVReader
     Public Function read(ByVal mFile As String, ByVal mTablename As String, ByVal delimiter As String) As DataSet
         Dim mDataSet As New DataSet
         Dim xStreamReader As StreamReader = New StreamReader(mFile)
+        Try
         Dim xArrayColumns As String() = xStreamReader.ReadLine().Split(delimiter.ToCharArray)
 
         mDataSet.Tables.Add(mTablename)
@@ -65,8 +66,10 @@ Public Class CSVReader
             End If
         Next
 
+        Finally
         xStreamReader.Close()
         xStreamReader.Dispose()
+        End Try
 
         Return mDataSet
 
