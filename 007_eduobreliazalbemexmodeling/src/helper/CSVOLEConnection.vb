@@ -50,13 +50,14 @@ Public Class CSVOLEConnection
             Dim ProviderString As String = "PROVIDER=" & provider & ";"
             Dim dataSource As String = "Data Source=" & path & ";"
             Dim Parameters As String = params
-            Dim oleConnection As New OleDbConnection
+            Using oleConnection As New OleDbConnection
             oleConnection.ConnectionString = ProviderString & dataSource & Parameters
             Dim da As New OleDbDataAdapter(query, oleConnection)
             oleConnection.Open()
             da.Fill(ds)
             oleConnection.Close()
             Return ds
+            End Using
         Catch e As Exception
             Trace.WriteLine(e.Message & " in " & e.Source, TraceEventType.Error.ToString)
             Return ds
@@ -74,7 +75,7 @@ Public Class CSVOLEConnection
             Dim ProviderString As String = "PROVIDER=" & provider & ";"
             Dim dataSource As String = "Data Source=" & path & ";"
 
-            Dim oleConnection As New OleDbConnection
+            Using oleConnection As New OleDbConnection
             If loadHeader Then
                 oleConnection.ConnectionString = ProviderString & dataSource & params
             Else
@@ -86,6 +87,7 @@ Public Class CSVOLEConnection
             da.Fill(ds)
             oleConnection.Close()
             Return ds
+            End Using
         Catch e As Exception
             Trace.WriteLine(e.Message & " in " & e.Source, TraceEventType.Error.ToString)
             Return ds

@@ -62,7 +62,7 @@ Public Class ExcelOLEConnection : Implements IConnect
             Dim provider = "PROVIDER=" & Me.provider & ";"
             Dim dataSource = "Data Source=" & Me.path & ";"
             Dim extProperty = Me.params
-            Dim connect As New OleDbConnection()
+            Using connect As New OleDbConnection()
             ' Builds "PROVIDER=...;Data Source=...;Extended Properties=..." with semicolons.
             ' params already carries its own quotes around the Excel options.
             connect.ConnectionString = provider & dataSource & extProperty
@@ -71,6 +71,7 @@ Public Class ExcelOLEConnection : Implements IConnect
             da.Fill(dsSp)
             connect.Close()
             Return dsSp
+            End Using
         Catch ex As Exception
             Trace.WriteLine(ex.Message & " in " & ex.Source, TraceEventType.Error.ToString())
             Return dsSp
