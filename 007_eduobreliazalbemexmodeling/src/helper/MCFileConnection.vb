@@ -25,6 +25,7 @@ Public Class MCFileConnection
             Trace.WriteLine("The folder " & path & " does not exist!", TraceEventType.Error.ToString)
             Return Nothing
         End If
+        paramNames.Clear()
 
         ' Get the file type ("mcorp" or "mcinput")
         Dim tok() As String = params.Split("=")
@@ -144,9 +145,9 @@ Public Class MCFileConnection
         For Each p In parameters
             If Not result.ContainsKey(p.Attribute("name").Value) Then
                 If p.Attribute("className").Value.Contains("OptionParameter") Then
-                    result.Add(p.Attribute("name").Value, Double.Parse(p.Attribute("currentSelection").Value))
+                    result.Add(p.Attribute("name").Value, Double.Parse(p.Attribute("currentSelection").Value, System.Globalization.CultureInfo.InvariantCulture))
                 ElseIf p.Attribute("className").Value.Contains("Parameter") Then
-                    result.Add(p.Attribute("name").Value, Double.Parse(p.Attribute("currentValue").Value))
+                    result.Add(p.Attribute("name").Value, Double.Parse(p.Attribute("currentValue").Value, System.Globalization.CultureInfo.InvariantCulture))
                 End If
             End If
         Next

@@ -175,9 +175,9 @@ Namespace param
             If mXMLNode Is Nothing Then Exit Sub
             ' Check the existence of the information and initialize the parameter's value
             If mXMLNode.Attribute("unitIndex") IsNot Nothing Then mCurrentUnitIndex = Integer.Parse(mXMLNode.Attribute("unitIndex").Value)
-            If mXMLNode.Attribute(XmlAttrName.xml_attr_startValue) IsNot Nothing Then mStartValue = Double.Parse(mXMLNode.Attribute(XmlAttrName.xml_attr_startValue).Value)
+            If mXMLNode.Attribute(XmlAttrName.xml_attr_startValue) IsNot Nothing Then mStartValue = Double.Parse(mXMLNode.Attribute(XmlAttrName.xml_attr_startValue).Value, DataController.DEFAULT_CULTURE.NumberFormat)
             If mXMLNode.Attribute(XmlAttrName.xml_attr_intervalValue) IsNot Nothing Then
-                mInterval = Double.Parse(mXMLNode.Attribute(XmlAttrName.xml_attr_intervalValue).Value)
+                mInterval = Double.Parse(mXMLNode.Attribute(XmlAttrName.xml_attr_intervalValue).Value, DataController.DEFAULT_CULTURE.NumberFormat)
                 ' The end is set one interval past the start, for example start 5 and interval 0.5
                 ' give 5.5. The step count is not changed. The start is read first so that this
                 ' uses the new start.
@@ -191,9 +191,9 @@ Namespace param
             MyBase.readParamInputAttributes()
             If mParamInputNode Is Nothing Then Exit Sub
             If mParamInputNode.Attribute("unitIndex") IsNot Nothing Then mCurrentUnitIndex = Integer.Parse(mParamInputNode.Attribute("unitIndex").Value)
-            If mParamInputNode.Attribute(XmlAttrName.xml_attr_startValue) IsNot Nothing Then mStartValue = Double.Parse(mParamInputNode.Attribute(XmlAttrName.xml_attr_startValue).Value)
-            If mParamInputNode.Attribute(XmlAttrName.xml_attr_endValue) IsNot Nothing Then mEndValue = Double.Parse(mParamInputNode.Attribute(XmlAttrName.xml_attr_endValue).Value)
-            If mParamInputNode.Attribute(XmlAttrName.xml_attr_intervalValue) IsNot Nothing Then mInterval = Double.Parse(mParamInputNode.Attribute(XmlAttrName.xml_attr_intervalValue).Value)
+            If mParamInputNode.Attribute(XmlAttrName.xml_attr_startValue) IsNot Nothing Then mStartValue = Double.Parse(mParamInputNode.Attribute(XmlAttrName.xml_attr_startValue).Value, DataController.getCorrosionCase.getCultureInfo())
+            If mParamInputNode.Attribute(XmlAttrName.xml_attr_endValue) IsNot Nothing Then mEndValue = Double.Parse(mParamInputNode.Attribute(XmlAttrName.xml_attr_endValue).Value, DataController.getCorrosionCase.getCultureInfo())
+            If mParamInputNode.Attribute(XmlAttrName.xml_attr_intervalValue) IsNot Nothing Then mInterval = Double.Parse(mParamInputNode.Attribute(XmlAttrName.xml_attr_intervalValue).Value, DataController.getCorrosionCase.getCultureInfo())
             If mParamInputNode.Attribute(XmlAttrName.xml_attr_stepCounter) IsNot Nothing Then
                 ' The step count is parsed as a Double and rounded to the nearest integer on
                 ' assignment.
