@@ -40,7 +40,9 @@ Public Class ParamResultNodeDataColumn
     ''' </summary>
     Public Overrides Function parseValue(val As Object) As Object
         Dim value As Double
-        Double.TryParse(val, value)
+        If Not Double.TryParse(val, value) Then
+            Return DBNull.Value
+        End If
         Dim param As Param.Parameter = CType(Parameter, Param.Parameter)
         Dim baseUnit = param.getParameterBaseUnit()
         Return baseUnit.convertFrom(value, param.getCurrentUnit)
