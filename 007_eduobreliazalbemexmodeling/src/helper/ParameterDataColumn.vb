@@ -57,8 +57,9 @@ Public Class ParameterDataColumn : Inherits AbstractParameterDataColumn
     ''' <remarks></remarks>
     Public Overrides Function parseValue(val As Object) As Object
         Dim dbl As Double
-        ' Input that does not parse leaves dbl at 0, so it is converted and stored as 0.
+        ' Input that does not parse is stored as an empty cell.
         Dim parsed As Boolean = Double.TryParse(val, dbl)
+        If Not parsed Then Return DBNull.Value
         Dim param As Parameter = DirectCast(Me.Parameter, Parameter)
         ''This method also contains implicit type conversion. All cases might be covered not sure though
         Dim converted As Double = param.getParameterBaseUnit().convertFrom(dbl, param.getCurrentUnit(), False)
