@@ -289,7 +289,7 @@ Public MustInherit Class AbstractParameter
                 mXMLNodeList = From e In defaultDoc.Descendants("Parameter")
                              Where e.@name = mParamName And e.Parent.@name = mUser.ModelName
             End If
-            If mXMLNodeList.Count > 0 Then mXMLNode = mXMLNodeList.FirstOrDefault 'xml files should not contain duplicate parameter names in a model
+            If mXMLNodeList IsNot Nothing AndAlso mXMLNodeList.Count > 0 Then mXMLNode = mXMLNodeList.FirstOrDefault 'xml files should not contain duplicate parameter names in a model
             ' When no matching element is found, the current settings are kept.
             If mXMLNode Is Nothing Then Exit Sub
             Me.readParamAttributes(isOverwriting)
