@@ -92,7 +92,7 @@ Namespace param
 				'Change to a new state. By default, the state is Unchecked
 				mCheckState = v
 				If mUser IsNot Nothing Then mUser.setModified(True)
-                If calculate Then mUser.autoCalculate()
+                If calculate AndAlso mUser IsNot Nothing Then mUser.autoCalculate()
                 notifyListeners("")
             End If
             ' Raised on every call, even when the state did not change.
