@@ -77,10 +77,11 @@ Namespace param
             If val.Count > 1 Then 'if there are 2 values
                 ' assign the value to column unit
                 If Not IsDBNull(val(1)) Then
-                    If Not val(1).Equals(_columnUnits(mCurrentUnitIndex)) Then
-                        ' The unit is matched by its name. A name not in the list sets the index
-                        ' to -1.
-                        mCurrentUnitIndex = Array.IndexOf(_columnUnits.Select(Function(x) x.getName()).ToArray(), val(1))
+                    If mCurrentUnitIndex < 0 OrElse mCurrentUnitIndex >= _columnUnits.Length OrElse Not val(1).Equals(_columnUnits(mCurrentUnitIndex)) Then
+                        ' The unit is matched by its name. A name not in the list keeps the
+                        ' current index.
+                        Dim foundIndex As Integer = Array.IndexOf(_columnUnits.Select(Function(x) x.getName()).ToArray(), val(1))
+                        If foundIndex >= 0 Then mCurrentUnitIndex = foundIndex
                     End If
                 End If
             End If
@@ -109,7 +110,7 @@ Namespace param
 			End If
 		End Function
 		Public Overrides Function getStringValue() As String
-			Return _columnName & "," & _columnUnits(mCurrentUnitIndex).getName & "," & _action & "," & _frozen.ToString
+			Return _columnName & "," & If(_columnUnits.Count > 0, _columnUnits(mCurrentUnitIndex).getName, Unit.NULL.getName) & "," & _action & "," & _frozen.ToString
 		End Function
 		''' <summary>
 		''' A mapping has no numeric value, so this always returns 0.
