@@ -105,7 +105,7 @@ Namespace param
             End If
             Dim values(steps + 1) As Double 'Model the value in a given format
             'gets the starting value for the array
-            For k As Integer = 0 To getStepCount()
+            For k As Integer = 0 To steps + 1
                 values(k) = getStartValue() + k * getInterval()
             Next
             Return values
