@@ -21,7 +21,7 @@ Public Class MCFactory
         Dim node As XmlNode = Nothing
         'Find correct element node
         node = xDoc.GetElementById(nodeId)
-        node = getNode(xDoc)
+        If node Is Nothing Then node = getNode(xDoc)
         If node Is Nothing = True Then
             Return Nothing
         End If
