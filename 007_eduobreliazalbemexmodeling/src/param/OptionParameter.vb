@@ -124,8 +124,8 @@ Public Class OptionParameter
         prev = mCurrentIndex
         ' The saved currentSelection counts only enabled options, as written by
         ' createParameterAttributes. It is converted back to an index among all options.
-        mCurrentIndex = Array.IndexOf(getAllOptions(), getOptions()(Integer.Parse(mParamInputNode.Attribute("currentSelection").Value)))
-        If mCurrentIndex >= getAllOptions.Length Then mCurrentIndex = prev
+        Dim sel As Integer = Integer.Parse(mParamInputNode.Attribute("currentSelection").Value)
+        If sel >= 0 AndAlso sel < getOptions().Length Then mCurrentIndex = Array.IndexOf(getAllOptions(), getOptions()(sel)) Else mCurrentIndex = prev
     End Sub
 
     Public Overrides Sub readParamAttributes(ByVal isOverwriting As Boolean)
