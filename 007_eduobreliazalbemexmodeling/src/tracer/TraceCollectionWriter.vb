@@ -66,13 +66,12 @@ Public Class TraceCollectionWriter
     Public Sub Deserialize()
         Dim filePath As String = getPath()
         If (filePath Is Nothing) Then Return
-        If (Items Is Nothing Or Items.Count() = 0) Then Return
 
         Dim xml As New XmlSerializer(GetType(Generic.List(Of TraceMessage)))
         ' True makes the reader detect the encoding from a byte order mark.
-        Dim reader As TextReader = New StreamReader(filePath, True)
-        Items = xml.Deserialize(reader)
-        reader.Close()
+        Using reader As TextReader = New StreamReader(filePath, True)
+            Items = xml.Deserialize(reader)
+        End Using
     End Sub
 
     ''' <summary>
