@@ -126,7 +126,7 @@ Partial Public Class Fluid
             While True
                 iter += 1
                 ' A pass can move moles back onto a secondary species through a shared
-                ' reaction, so passes repeat. After 20 passes without a zero total extent,
+                ' reaction, so passes repeat. After 20 passes without all extents near zero,
                 ' ReactionException is thrown.
                 If iter > 20 Then Throw New ReactionException("Could not migrate moles to primary species")
                 ' Construct the extent of rxn vector
@@ -173,8 +173,8 @@ Partial Public Class Fluid
                     extentsRxn(rxnIndex) = -molesNew(spCompNdx) / stoicMat(rxnIndex, spCompNdx)
                 Next
 
-                ' A zero total extent is taken to mean nothing remains to migrate.
-                If extentsRxn.Sum.Equals(0.0) Then
+                ' All extents near zero are taken to mean nothing remains to migrate.
+                If extentsRxn.AbsoluteMaximum() < 1 * 10 ^ -9 Then
                     'we have migrated all we can
                     Exit While
                 End If
