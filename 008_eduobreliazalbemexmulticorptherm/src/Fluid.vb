@@ -139,7 +139,7 @@ Partial Public Class Fluid
                 End If
 
                 If Not list.Contains(specP.Parent) Then
-                    list.Add(spec.Parent)
+                    list.Add(specP.Parent)
                 End If
             Next
             Return list
