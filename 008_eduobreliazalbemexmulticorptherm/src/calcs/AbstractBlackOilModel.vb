@@ -121,6 +121,8 @@ Namespace calcs
                 If gas_phase.ContainsSpecies("CO2") Then
                     yCO2 = gas_phase.MoleFractions(gas_phase.getSpeciesByName("CO2"))
                     If Double.IsNaN(yCO2) Then yCO2 = 0
+                Else
+                    yCO2 = 0
                 End If
                 If gas_phase.ContainsSpecies("N2") Then
                     yN2 = gas_phase.MoleFractions(gas_phase.getSpeciesByName("N2"))
@@ -129,6 +131,8 @@ Namespace calcs
                 If gas_phase.ContainsSpecies("H2S") Then
                     yH2S = gas_phase.MoleFractions(gas_phase.getSpeciesByName("H2S"))
                     If Double.IsNaN(yH2S) Then yH2S = 0
+                Else
+                    yH2S = 0
                 End If
 
                 ' Gravity is relative to air at 28.9647 g/mol; NaN from the phase becomes 0.
@@ -363,6 +367,7 @@ Namespace calcs
         'Returns the Gas-phase formation volume factor for the black oil model
         Protected Overridable Function calcGasFVF() As Double
 
+            Zgas = Double.NaN
             If Not gas_phase Is Nothing Then
                 If gas_phase.MolarFlowRate > 0 Then
                     Zgas = gas_phase.calcCompressibilityFactor(T_K, P_bar)
@@ -457,7 +462,7 @@ Namespace calcs
             Dim Y As Double = 0.001245 * Math.Exp(5.1726 * Tr ^ -0.3286) / Tr
             Dim Z As Double = Y * (1.6553 * Tr - 1.2723)
             Dim B As Double = 0.4489 * Math.Exp(3.0578 * Tr ^ -37.7332) / Tr
-            Dim C As Double = 1.7368 * Math.Exp(2.231 * Tr ^ -7.6351)
+            Dim C As Double = 1.7368 * Math.Exp(2.231 * Tr ^ -7.6351) / Tr
             Dim D As Double = 0.9425 * Math.Exp(-0.1853 * Tr ^ 0.4489)
             Dim FkHP As Double = (1.0 + Y * Pr ^ 1.3088 / (Z * Pr ^ D + (1.0 + B * Pr ^ C) ^ -1)) * Fp
             Return FkHP / 1000.0
