@@ -12,7 +12,7 @@ Namespace calcs
     Public Class CaloricPropertyCalculator
 
         Public Function getIdealGasGibbsEnergy(T As Double, chem As VolatileSpecies) As Double
-            Return chem.GibbsEnergyFormation + IdealGasEnthalpyChange(chem, T) - T * ICPS(chem, T)
+            Return calcIdealEnthalpyPureComponent(T, chem) - T * calcIdealEntropyPureComponent(chem, T)
         End Function
 
         ''' <summary>
