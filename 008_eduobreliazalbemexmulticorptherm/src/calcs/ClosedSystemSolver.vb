@@ -514,9 +514,9 @@ Namespace calcs
 
                 naza = comMat * nans - b
                 naza_minusone = ln_n - ln_n_old
-                ' This is the element-wise relative change in ln n. The pass converges only when
-                ' every element is below relErr.
-                naza_one = MathNet.Numerics.LinearAlgebra.Vector(Of Double).Abs(naza_minusone) / ln_n
+                ' This is the element-wise change in ln n, relative to |ln n| but never to less
+                ' than 1. The pass converges only when every element is below relErr.
+                naza_one = MathNet.Numerics.LinearAlgebra.Vector(Of Double).Abs(naza_minusone) / ln_n.Map(Function(v) Math.Max(Math.Abs(v), 1.0))
                 nf = naza_one.InfinityNorm
                 If (nf < relErr) Then
                     Exit Do
