@@ -228,12 +228,13 @@ Public Class GibbsMinimizer
                 Dim namesub3 As Vector(Of Double) = namesub2 / sumsub
                 Dim logOfNodes As Vector(Of Double) = namesub3.PointwiseLog()
 
-                ' logOfNodes is indexed by active-species position. This holds only when this
-                ' phase holds every active species in the same order.
-                For i = 0 To _nActiveSpecies - 1
+                ' logOfNodes is indexed by position within this phase; namesub maps each entry
+                ' to its active-species position.
+                For k = 0 To namesub.Length - 1
+                    Dim i As Int32 = namesub(k)
                     ' mu_i = mu0_i + RT ln(phi_i) + RT ln(x_i). With phi=1 and x=0.5, mu_i = mu0_i
                     ' - 0.693*RT.
-                    chem_pot_vect(i) += _RT * fug_coeffs(i) + _RT * logOfNodes(i)
+                    chem_pot_vect(i) += _RT * fug_coeffs(i) + _RT * logOfNodes(k)
 
                 Next
             Else
