@@ -45,8 +45,8 @@ Namespace calcs
                 If i = indWater Then
                     _kf(i) = Krf
                 Else
-                    Dim t1 = (1 - yrf) * z(i)
-                    _kf(i) = z(i) / t1
+                    Dim t1 = 1 - yrf
+                    _kf(i) = 1 / t1
                 End If
             Next
             Dim yw(0 To numOfSpecies - 1) As Double
@@ -103,7 +103,7 @@ Namespace calcs
                     For i As Integer = 0 To numOfSpecies - 1
                         ' Successive substitution: each K is scaled by the aqueous-to-gas fugacity
                         ' ratio until every species matches within 1e-8.
-                        _kf(i) *= fwaq(i) / fwv(i)
+                        If fwv(i) <> 0 Then _kf(i) *= fwaq(i) / fwv(i)
                     Next
                 End If
             Loop
