@@ -79,7 +79,7 @@ Namespace calcs
 					' Pairwise weights use the pure-gas viscosities and molecular weights, and
 					' each species' value is divided by the mole-fraction sum of its weights.
 					Dim visc_comp_sum =
-						1 / (Math.Sqrt(1 + chem1.MW / chem2.MW) ^ -0.5) *
+						1 / Math.Sqrt(8 * (1 + chem1.MW / chem2.MW)) *
 						(1 + (tmp_visc(chem1) / tmp_visc(chem2)) ^ 0.5 * (chem2.MW / chem1.MW) ^ 0.25) ^ 2
 					tmp_visc_sum += spec2.Value * visc_comp_sum
 
@@ -135,7 +135,7 @@ Namespace calcs
 			Dim xi = (0.807 * Tr ^ 0.618 - 0.357 * Math.Exp(-0.449 * Tr) + 0.34 * Math.Exp(-4.058 * Tr) + 0.018) / gamma
 			Dim Pr = P / Tg_pc_over_pc
 
-			Dim visc = (1 + A * Pr ^ 1.3088 / (B * Pr ^ F + (1 + C * Pr ^ D) ^ -1)) / xi 'in cp
+			Dim visc = (1 + A * Pr ^ 1.3088 / (B * Pr ^ F + (1 + C * Pr ^ D) ^ -1)) * xi 'in cp
 
 			Return visc
 
@@ -396,6 +396,8 @@ Namespace calcs
 			Dim m_total = molal_comp.Values.Sum
 			Dim NaCl_visc As Double = calcSingleSpecViscosityMaoDuan(T, P, "NaCl", 1, water_visc)
 			Dim laliberte_NaCl_visc = calcSingleSpecViscosityLaliberte(T, P, "NaCl", 1, water_visc)
+
+			If molal_comp.Count = 0 Then Return water_visc
 
 			Dim mixed_log_visc_phi As Double = 0.0
 			For Each kvp In molal_comp
@@ -734,7 +736,7 @@ Namespace calcs
 					Dim pc = CType(spec.Key, PseudoComponent)
 					Dim C7_rho_c As Double = 0.06242788633365504 ''cuft/lbmol ==> lbmol/cuft
 					Dim tmp_rho_pc = (21.573 + 0.015122 * pc.MW - 27.656 * pc.SpecificGravity + 0.070615 * pc.MW * pc.SpecificGravity) * C7_rho_c
-					visc_term += tmp_rho_pc
+					visc_term += tmp_rho_pc * spec.Value
 				Else
 					visc_term += spec.Key.Vc * spec.Value
 				End If
