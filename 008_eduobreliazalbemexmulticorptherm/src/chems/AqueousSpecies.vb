@@ -218,8 +218,9 @@ Namespace chems
                 HardCodedSpec = getSpecNotInDB()
             End If
             Dim xElems As XElement = Nothing
-            Dim inStream As Stream = Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream(ThermoNameList.AQSPEC_PROP_FILE)
-            xElems = XElement.Load(inStream)
+            Using inStream As Stream = Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream(ThermoNameList.AQSPEC_PROP_FILE)
+                xElems = XElement.Load(inStream)
+            End Using
             ' Water is left out on purpose, and the hard-coded species are appended. This list is
             ' the gate that getAqSpecByName checks before searching the database index.
             Dim avSpecList As List(Of String) = (From el In xElems.Elements Where el.Elements("Type").Value = "Aqueous" And el.Elements("Name").Value <> "H2O(l)" Select el.Elements("Name").Value).ToList()
@@ -240,8 +241,9 @@ Namespace chems
             Next
             Dim retChems As List(Of XElement)
             Dim xElems As XElement = Nothing
-            Dim inStream As Stream = Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream(ThermoNameList.AQSPEC_PROP_FILE)
-            xElems = XElement.Load(inStream)
+            Using inStream As Stream = Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream(ThermoNameList.AQSPEC_PROP_FILE)
+                xElems = XElement.Load(inStream)
+            End Using
             retChems = xElems.Elements.Where _
                 (Function(el As XElement) el.Name.LocalName = "Species" AndAlso el.Elements("Elements").Value.Contains(aqCompFormula(0))).ToList()
             Return retChems
@@ -249,8 +251,10 @@ Namespace chems
 
         Private Shared Sub getSpecXelems()
 
-            Dim inStream As Stream = Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream(ThermoNameList.AQSPEC_PROP_FILE)
-            Dim xElems As XElement = XElement.Load(inStream)
+            Dim xElems As XElement
+            Using inStream As Stream = Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream(ThermoNameList.AQSPEC_PROP_FILE)
+                xElems = XElement.Load(inStream)
+            End Using
             ' Keys are database names. A duplicate Name in the resource makes ToDictionary throw
             ' during type initialization, which breaks every use of the class.
             dbSpecXelems = (From el In xElems.Elements _
@@ -502,7 +506,7 @@ Namespace chems
                                                   ' makes a clone.
                                                   Dim gfHS As Double = getAqSpecByName("HS-").calcStandardGibbsEnergy(T, P)
                                                   Dim gfHplus As Double = getAqSpecByName("H+").calcStandardGibbsEnergy(T, P)
-                                                  Dim Kat As Double = 10 ^ (-23.93 + 0.030446 * (T + 273.15) - 2.4831E-05 * (T + 273.15) ^ 2)
+                                                  Dim Kat As Double = 10 ^ (-23.93 + 0.030446 * T - 2.4831E-05 * T ^ 2)
                                                   Dim retVal As Double = -8.31446261815324 * T * Math.Log(Kat) - gfHplus + gfHS
                                                   Return retVal
                                               End Function

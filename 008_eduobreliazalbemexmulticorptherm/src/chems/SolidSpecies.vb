@@ -38,6 +38,7 @@ Public Class SinglePhaseMineral
         'Reading database from xml file about chemical species data
         Dim strm As Global.System.IO.Stream = thisAssembly.GetManifestResourceStream(ThermoNameList.AQSPEC_PROP_FILE)
         Dim xmldoc As XElement = XElement.Load(strm)
+        strm.Close()
         Dim els As List(Of String) = (From el As XElement In xmldoc.Elements Where el.<Type>.Value = "Mineral" Select el.<Name>.Value).ToList
         Return els
     End Function
@@ -51,6 +52,7 @@ Public Class SinglePhaseMineral
         'Reading database from xml file about chemical species data
         Dim strm As Global.System.IO.Stream = thisAssembly.GetManifestResourceStream(ThermoNameList.AQSPEC_PROP_FILE)
         Dim xmldoc As XElement = XElement.Load(strm)
+        strm.Close()
         ' If names repeat, the first match wins. An unknown name gives Nothing.
         Dim el As XElement = (From ell As XElement In xmldoc.Elements
                               Where ell.<Type>.Value = "Mineral" And
