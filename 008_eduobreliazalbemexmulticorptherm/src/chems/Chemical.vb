@@ -81,7 +81,7 @@ Public MustInherit Class Chemical
     End Sub
     Private Sub getElemCompFromDBString()
         Dim comp As New Dictionary(Of Element, Double)
-        For Each entry As String In ElemComp.Split(";"c)
+        For Each entry As String In ElemComp.Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries)
             Dim parts = entry.Split(":"c)
             comp.Add(PeriodicTable.getElement(parts(0)), CDbl(parts(1)))
         Next
@@ -102,7 +102,7 @@ Public MustInherit Class Chemical
             Dim count As Double
             If countMatch.Success Then
                 count = CDbl(countMatch.Value)
-                tokenStr = tokenStr.Replace(countMatch.Value, "")
+                tokenStr = tokenStr.Substring(0, countMatch.Index)
             Else
                 count = 1
             End If
@@ -157,6 +157,9 @@ Public MustInherit Class Chemical
             Try
                 For Each kvp In ElementalComposition
                     If Not totals(kvp.Key).Equals(kvp.Value) Then Throw New Exception()
+                Next
+                For Each kvp In totals
+                    If Not ElementalComposition.ContainsKey(kvp.Key) Then Throw New Exception()
                 Next
             Catch ex As Exception
                 Throw New MaterialBalanceException("Functional Group elemental composition does not match species elemental composition.")
@@ -241,6 +244,7 @@ Public MustInherit Class Chemical
         Else
             root = Me
         End If
+        If root.Instances Is Nothing Then Return Nothing
         For Each chem In root.Instances
             If chem.Phase IsNot Nothing Then
                 If chem.Phase.Equals(p) Then Return chem
@@ -255,6 +259,7 @@ Public MustInherit Class Chemical
         Else
             root = Me
         End If
+        If root.Instances Is Nothing Then Return Nothing
         For Each chem In root.Instances
             ' Every instance must have a Phase here; unlike getChemByPhase, Nothing is not
             ' skipped.
