@@ -207,6 +207,9 @@ Namespace chems
         Public Shared Function setUserVolatileSpeciesFromXMLString(xmlString As String) As List(Of VolatileSpecies)
             ' LoadVolatileSpeciesFromXMLString returns Nothing when the XML cannot be read.
             Dim list As List(Of VolatileSpecies) = LoadVolatileSpeciesFromXMLString(xmlString)
+            If list Is Nothing Then
+                Return New List(Of VolatileSpecies)
+            End If
             Dim remList As New List(Of VolatileSpecies)
             For Each spec In list
                 Try
