@@ -178,9 +178,12 @@ Public Class DebyeHuckel
         Next
         ionic = ionic * 0.5
         sqrt_I = Math.Sqrt(ionic)
-        ' With no ions, sqrt_I is 0 and this becomes infinite, so the derivative terms come out
-        ' NaN.
-        dsqrt_IdI = 1 / (2 * sqrt_I)
+        ' With no ions, sqrt_I is 0 and dI/dm is zero, so the derivative terms are zero.
+        If sqrt_I > 0 Then
+            dsqrt_IdI = 1 / (2 * sqrt_I)
+        Else
+            dsqrt_IdI = 0
+        End If
 
         calc_f_gamma()
 
@@ -233,10 +236,10 @@ Public Class DebyeHuckel
 
                 specLnActCoeffDeriv.Add(chem, New Generic.Dictionary(Of Chemical, Double))
                 For Each chem2 As chems.AqueousSpecies In aqSpecList
-                    If spec.Contains(chem2) Then specLnActCoeffDeriv(chem).Add(chem2, 0)
+                    If spec.Contains(chem2) Then specLnActCoeffDeriv(chem).Add(chem2, -solvent.MW / 1000 * dmdn.Column(chem2.ActCoeffIndex).Sum())
                 Next
                 ' The solvent key is always added, even when the solvent was not requested.
-                specLnActCoeffDeriv(chem).Add(solvent, 0)
+                specLnActCoeffDeriv(chem).Add(solvent, -solvent.MW / 1000 * dmdn.Column(n_spec).Sum())
 
             End If
         Next
