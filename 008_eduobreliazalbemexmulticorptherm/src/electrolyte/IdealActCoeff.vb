@@ -62,6 +62,10 @@ Public Class IdealActCoeff
                     ' Each solute depends on water only through the kg of solvent: d ln m_i/dn_w =
                     ' -1/n_w, which is -0.018 for 55.51 mol.
                     der = -1 / nSolvent
+                ElseIf chem2.Equals(chem) Then
+                    der = 1 / nChem
+                Else
+                    der = 0
                 End If
                 lnActCoeffDer(chem).Add(chem2, der)
                 iChem = iChem + 1
