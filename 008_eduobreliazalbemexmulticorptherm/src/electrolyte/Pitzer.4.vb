@@ -136,8 +136,8 @@ End Function
                         ' has n_spec + 1 columns.
                         sum += activityCoeffDerivs_x(j) * _lnGammaCompositionDerivs(j, i)
                     Next
-                    actCoeffDerivs_n(i) = sum
-                    logActCoeffDerivs_n(i) = sum * lngamma
+                    actCoeffDerivs_n(i) = sum * actCoeff
+                    logActCoeffDerivs_n(i) = sum
                 Next
                 'get row corresponding to this aqSpecies
                 logActCoeffDerivs_dict.Add(chem, New Dictionary(Of chems.Chemical, Double))
@@ -178,12 +178,12 @@ End Function
             specDict.Add(kvp.Key, kvp.Value)
         Next
         'add water
-        Dim w = chems.VolatileSpecies.getVolatileSpecByName("Water")
+        Dim w = chems.VolatileSpecies.getVolatileSpecByName(solvent)
         ' 1000/MW moles of water is exactly 1 kg, so the given molalities equal the mole amounts.
         ' For example, with MW 18.015 this adds 55.51 mol. The entry is named by the solvent
-        ' argument but is sized with the MW of water.
+        ' argument and is sized with the MW of that solvent.
         specDict.Add(solvent, 1000.0 / w.MW)
-        Dim aqPhase = New phase.AqueousPhase(specDict, "Water")
+        Dim aqPhase = New phase.AqueousPhase(specDict, solvent)
         Dim actCoeffDict = calcActivityCoeffsAndSolventActivity(Temp_K, P_bar, aqPhase)
         Dim outDict As New Dictionary(Of String, Double)
         For Each kvp In molality_dict
