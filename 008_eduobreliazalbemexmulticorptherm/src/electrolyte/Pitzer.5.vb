@@ -568,12 +568,12 @@ Partial Public Class Pitzer
         Return moller_func(T, a)
     End Function
     ''' <summary>
-    ''' c must hold at least 12 entries, c(0) to c(11). temp = 277 and temp = 647 are poles, and
+    ''' c must hold at least 12 entries, c(0) to c(11). temp = 227 and temp = 647 are poles, and
     ''' Math.Log needs temp &gt; 0. The c(1) and c(3), c(6), c(8), c(11) terms are linear in pres.
     ''' </summary>
     Private Function NaOH_eq(ByVal temp As Double, ByVal pres As Double, ByVal c As Double()) As Double
         Dim val As Double = c(0) + c(1) * pres + (c(2) + c(3) * pres) / temp + c(4) * Math.Log(temp) + (c(5) + c(6) * pres) * temp + (c(7) + c(8) * pres) * (temp ^ 2) _
-            + c(9) / (temp - 277) + (c(10) + c(11) * pres) / (647 - temp)
+            + c(9) / (temp - 227) + (c(10) + c(11) * pres) / (647 - temp)
         Return val
     End Function
     ''' <summary>
@@ -581,7 +581,7 @@ Partial Public Class Pitzer
     ''' The two are not interchangeable.
     ''' </summary>
     Private Function Na_OH_beta0(ByVal temp As Double, ByVal pres As Double) As Double
-        Dim vals As Double() = New Double() {0.0, 276.82478, -0.0028141778, -7375.5443, 0.3701254, -49.35997, 0.10945106, 0.0000071788733, -0.000040218506, -0.0000000058847404, 11.931122, 2.4824963, -0.004821741}
+        Dim vals As Double() = New Double() {276.82478, -0.0028141778, -7375.5443, 0.3701254, -49.35997, 0.10945106, 0.0000071788733, -0.000040218506, -0.0000000058847404, 11.931122, 2.4824963, -0.004821741}
         Return NaOH_eq(temp, pres, vals)
     End Function
 
