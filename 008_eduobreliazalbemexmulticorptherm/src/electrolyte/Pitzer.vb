@@ -347,14 +347,14 @@ Namespace electrolyte
 
             theta1_v.Add(New Tuple(Of String, String, Double)(ThermoNameList.CHEM_SODIUM_ION,
                                           ThermoNameList.CHEM_MAGNESIUM_ION,
-                                          psi_v_calc(cl_ca_na)))
+                                          psi_v_calc(cl_na_mg_coeffs)))
 
             ' These psi entries are keyed by species name and are added whatever species the phase
             ' holds.
             _psiParams.Add(New Tuple(Of String, String, String, Double)(ThermoNameList.CHEM_SODIUM_ION,
                                            ThermoNameList.CHEM_CALCIUM_ION,
                                           ThermoNameList.CHEM_CHLORIDE_ION,
-                                           psi_v_d2_calc(cl_na_mg_coeffs)))
+                                           psi_v_d2_calc(cl_ca_na)))
 
             _psiParams.Add(New Tuple(Of String, String, String, Double)(ThermoNameList.CHEM_SODIUM_ION,
                                         ThermoNameList.CHEM_MAGNESIUM_ION,
