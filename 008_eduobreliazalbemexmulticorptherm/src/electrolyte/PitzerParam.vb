@@ -63,7 +63,7 @@ Namespace electrolyte
             For Each chem In Chems
                 chemsString &= chem & ","
             Next
-            chemsString.Remove(chemsString.Length - 2, 1)
+            If chemsString.Length > 0 Then chemsString = chemsString.Remove(chemsString.Length - 1, 1)
             Return String.Format("{0} - {1}: {2}", chemsString, ParamType.ToString, Value.ToString("G4"))
         End Function
 
