@@ -405,9 +405,9 @@ Namespace eos
                     Try
                         rho_liq = Secant.FindRoot(int_l, rho_l, rho_l + 0.01)
                     Catch ex As Exception
-                        ' When the secant fails, the saturated density is returned with no error.
+                        ' When the secant fails, the exception is passed on to the caller.
                         ' The vapor branch does the same.
-                        rho_liq = rho_l
+                        Throw
                     End Try
 
                     Return rho_liq
@@ -423,7 +423,7 @@ Namespace eos
                     Try
                         rho_gas = Secant.FindRoot(int_gas, rho_v, rho_v - 0.01)
                     Catch ex As Exception
-                        rho_gas = rho_v
+                        Throw
                     End Try
 
                     Return rho_gas
@@ -480,9 +480,8 @@ Namespace eos
                                      - 1)
 
             Dim T_val As Double = T - 91
-            ' C is tanh(T - 91). Math.Exp overflows to infinity once |T - 91| exceeds about 709,
-            ' and C then becomes NaN.
-            Dim C As Double = (Math.Exp(T_val) - Math.Exp(-T_val)) / (Math.Exp(T_val) + Math.Exp(-T_val))
+            ' C is tanh(T - 91), which stays finite for any T.
+            Dim C As Double = Math.Tanh(T_val)
             ' alpha + Beta = 1, and each is 0.5 at 91 K. At 94 K alpha is already 0.9975, so
             ' eta_EX dominates above about 91 K and eta_IK below.
             Dim alpha = (C + 1) / 2
