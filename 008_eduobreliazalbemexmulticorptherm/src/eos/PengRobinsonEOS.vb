@@ -671,8 +671,8 @@ Public Class PengRobinsonEOS
                 alpha_ = (-omegaru * Math.Sqrt(a_ / (chem.Tc * T)))
 
             ElseIf AlphaFunction = PengRobinsonAlphaFunc.PR78 Then
-                If chem.Omega > 0.49 Then
-                    omegaru = 0.3796 + 1.4850 * chem.Omega - 0.1644 * chem.Omega ^ 2 + 0.01667 * chem.Omega ^ 3
+                If chem.Omega > 0.491 Then
+                    omegaru = 0.379642 + 1.48503 * chem.Omega - 0.164423 * chem.Omega ^ 2 + 0.016667 * chem.Omega ^ 3
                 Else
                     omegaru = 0.37464 + 1.54226 * chem.Omega - 0.26992 * chem.Omega ^ 2
                 End If
