@@ -207,7 +207,7 @@ Public MustInherit Class SingleComponentEOS
         Dim SmolJperMolK As Double = (tau * (phi_0_t + phi_r_t) - phi_0 - phi_r) * _R
         Dim HmolJperMol As Double = (1.0 + tau * (phi_0_t + phi_r_t) + delta * phi_r_d) * _R * _T
         Dim AmolJperMol As Double = (phi_0 + phi_r) * _R * _T
-        Dim GmolJperMol As Double = AmolJperMol + _P / rho * 1000.0
+        Dim GmolJperMol As Double = AmolJperMol + P_calc_bar / rho * 1000.0
 
         'Derivative properties
         Dim V_CM3perMol As Double = 1 / _rho
@@ -233,7 +233,7 @@ Public MustInherit Class SingleComponentEOS
         Dim dSdP As Double = term3 / (term3 ^ 2 - term1 * term2) / rho / _R
 
         'Misc properties
-        Dim Zfactor As Double = _P * 1000.0 * _MW / (_rho * 8.31446261815324 * _T)
+        Dim Zfactor As Double = P_calc_bar * 1000.0 * _MW / (_rho * 8.31446261815324 * _T)
         ' The fugacity coefficient uses Z = 1 + delta * phi_r_d.
         Dim lnfugcoeff As Double = phi_r + delta * phi_r_d - Math.Log(1 + delta * phi_r_d)
 
@@ -409,7 +409,7 @@ Public MustInherit Class SingleComponentEOS
         If _T >= _Tt AndAlso _T <= _Tc Then
             'This is an equilibrium calc so first check to see if the state conditions are at saturation
             Dim satProps = calcSaturationProperties(_T)
-            If Math.Abs(_P - satProps.SaturationPressure) < 0.000001 Then
+            If Math.Abs(_P * 10 - satProps.SaturationPressure) < 0.000001 Then
                 'This state is at VSE
                 _rho = satProps.SaturatedLiquidDensity
                 Exit Sub
