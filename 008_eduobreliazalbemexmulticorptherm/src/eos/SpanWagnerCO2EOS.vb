@@ -148,7 +148,7 @@ Public Class SpanWagnerCO2EOS
     Protected Overrides Function SatLiqDensityGuess(ByVal T_K As Double) As Double
         If T_K > Me._Tc OrElse T_K < Me._Tt Then Throw New ArgumentOutOfRangeException("T_K", "T_K must be between the triple point and critical point temperatures")
         Dim N() = {0, 1.9245108, -0.62385555, -0.32731127, 0.39245142}
-        Dim t() = {0, 0.34, 0.5, 5 / 3, 11 / 3}
+        Dim t() = {0, 0.34, 0.5, 5 / 3, 11 / 6}
         Dim lnrhobarbyrhoc As Double = 0.0
         Dim cap_tht = 1 - T_K / Me._Tc 'for convenience
         For i = 1 To 4
