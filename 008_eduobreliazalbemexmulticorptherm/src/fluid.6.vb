@@ -104,7 +104,7 @@ Partial Public Class Fluid
             End If
             ' When aqComp has entries, none of waterMass, nacl_wtperc, aqSolutes_molal or
             ' aqSolutes_ppmw is used, although the warning names only two of them.
-            If waterMass > 0 OrElse nacl_wtperc > 0 OrElse aqSolutes_ppmw IsNot Nothing Then
+            If waterMass > 0 OrElse nacl_wtperc > 0 OrElse aqSolutes_molal IsNot Nothing OrElse aqSolutes_ppmw IsNot Nothing Then
                 Console.WriteLine("Warning: Aqueous phase composition provided, ignoring water_mass and nacl_wtperc")
                 waterMass = Double.NaN
                 ' Resetting nacl_wtperc here also makes the gas water-vapor step below use a
