@@ -393,10 +393,14 @@ Namespace phase
                 Else
                     Me.molesBeforeFlash = Nothing
                 End If
+                Dim currentFracs As Dictionary(Of VolatileSpecies, Double) = Nothing
+                If copyCurrentMoleFracs Then
+                    currentFracs = VolatileSpeciesMoleFractions
+                End If
                 Me.flashMoleFracs = New Dictionary(Of Chemical, Double)
                 For Each vs In VolSpecies
                     If copyCurrentMoleFracs Then
-                        flashMoleFracs.Add(vs, VolatileSpeciesMoleFractions(vs)) 'inherit current mole fraction.
+                        flashMoleFracs.Add(vs, currentFracs(vs)) 'inherit current mole fraction.
                     Else
                         flashMoleFracs.Add(vs, 0.0) 'return to zero after flash.
                     End If
@@ -483,8 +487,8 @@ Namespace phase
 
         Friend Overridable Sub setMoleFracs(ByVal moleFracs As IEnumerable(Of Double))
             'this method is intended to only be used for flash calculations with dynamic models, or in adjustments/mcblock class functions.
-            If Not moleFracs.Count = Species.Count Then
-                Throw New ArgumentException("Mole fractions length must match the number of species.")
+            If Not moleFracs.Count = VolSpecies.Count Then
+                Throw New ArgumentException("Mole fractions length must match the number of volatile species.")
             End If
             ' Values are matched by position to VolSpecies, which is Species order filtered to
             ' volatile species.
