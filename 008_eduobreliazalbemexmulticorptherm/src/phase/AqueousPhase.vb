@@ -637,9 +637,8 @@ Namespace phase
         '''          Second item in tuple indicates the nested Dictionary containing 
         '''          dln(Activity)/dT and dln(Activity)/dP for each species</returns>
         Public Overrides Function calcLnActivityAndDerivative(T As Double, P As Double, spec As IEnumerable(Of Chemical)) As Tuple(Of Dictionary(Of Chemical, Double), Dictionary(Of Chemical, Dictionary(Of Chemical, Double)))
-            ' The model is fixed on the first call, so later changes to ActCoeffModel do not reach
-            ' this method.
-            If currentActCoeffModel Is Nothing Then
+            ' The cached model follows ActCoeffModel, so a model set later is used here as well.
+            If currentActCoeffModel IsNot Me.ActCoeffModel Then
                 currentActCoeffModel = Me.ActCoeffModel
             End If
             Return currentActCoeffModel.calcLnActivityAndDerivative(T, P, Me, spec)
