@@ -11,7 +11,7 @@ Namespace phase
 
 #Region "Constructors"
         Public Sub New()
-            MyBase.New()
+            MyBase.New(New Dictionary(Of VolatileSpecies, Double)(), PhaseTypes.Oil)
 
             ' Every constructor picks Constant, so Viscosity returns the value from setViscosity,
             ' which is NaN until that is called.
