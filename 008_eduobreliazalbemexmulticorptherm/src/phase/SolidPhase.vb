@@ -35,8 +35,8 @@ Namespace phase
                 Dim spec = SinglePhaseMineral.getMineralByName(specName)
                 If spec IsNot Nothing Then
                     addSpecies(CType(spec, Chemical))
+                    Me.setSpeciesFlowRate(spec, specMoles(i))
                 End If
-                Me.setSpeciesFlowRate(spec, specMoles(i))
                 i += 1
             Next
         End Sub
