@@ -31,10 +31,16 @@ Public Class HKF
     Private _solvProps As eos.EOSCalculationResult = Nothing
 
     Private Sub calcSolventProperties(T As Double, P As Double)
-        ' Exactly Tref, Pref is refused here; calc_g and calc_dgdP_constT read _refWaterProps at
-        ' that point instead.
+        ' At exactly Tref, Pref the cache takes _refWaterProps and the reference dielectric values;
+        ' calc_g and calc_dgdP_constT also read _refWaterProps at that point.
         If (isRefCondition(T, P)) Then
-            Throw New Exception("Reference conditions")
+            _solvProps = _refWaterProps
+            _T = T
+            _P = P
+            dielect = _e_ref
+            dedT = dedT_ref
+            dedP = dedP_ref
+            Return
         End If
         ' dielect, dedT, dedP and _solvProps always belong to _T, _P and are refreshed together
         ' only when T or P moves more than tol.
@@ -90,7 +96,7 @@ Public Class HKF
 
         Dim Q1i = (ion.Charge ^ 2) / ((ion.HKF_wref / 166027) + ion.Charge / 3.082)
         Dim Q2i = Q1i + (Math.Abs(ion.Charge) * g)
-        Dim X1 = 166027 * ((Math.Abs(ion.Charge) ^ 3 / Q2i) - (ion.Charge / (3.082 + g) ^ 2)) * dgdP
+        Dim X1 = 166027 * ((Math.Abs(ion.Charge) ^ 3 / Q2i ^ 2) - (ion.Charge / (3.082 + g) ^ 2)) * dgdP
         ' A neutral species makes Q1i and Q2i zero, so X1 would be 0/0; it is set to 0 instead.
         If ion.Charge = 0 Then
             X1 = 0
@@ -138,7 +144,7 @@ Public Class HKF
     End Function
     Public Function calcSolutePartialGibbsEnergy(T As Double, P As Double, ion As chems.AqueousSpecies) As Double
 
-        ' Must run before dielect is read; at exactly Tref, Pref this throws.
+        ' Must run before dielect is read.
         calcSolventProperties(T, P)
 
         ' Values are moved to calories to match the HKF coefficients and converted back by 4.184
@@ -296,12 +302,12 @@ Public Class HKF
 
         Dim ddT_part As Double = 0
         If T_C >= 155 And T_C <= 355 And P < 1000 Then
-            ddT_part = (((T_C - 155) / 300) ^ 4.8 + 3.666666E-17 * ((T_C - 155) / 300) ^ 16) * (4.514868 * 10 ^ -10 * (1000 - P) ^ 2 - 2.0071988E-13 * (1000 - P) ^ 3)
+            ddT_part = (((T_C - 155) / 300) ^ 4.8 + 3.666666E-16 * ((T_C - 155) / 300) ^ 16) * (4.514868 * 10 ^ -10 * (1000 - P) ^ 2 - 2.0071988E-13 * (1000 - P) ^ 3)
         End If
 
         ' Chain rule on n·(1-rho)^v; ddT_part coefficients are 3× and 4× those in calc_g's
         ' correction.
-        Dim val = -n * v * (1.0 - rho) ^ (v - 1) * _solvProps.drhodP_T - ddT_part
+        Dim val = -n * v * (1.0 - rho) ^ (v - 1) * (_solvProps.drhodP_T / 1000) - ddT_part
         Return val
 
     End Function
