@@ -33,6 +33,7 @@ Public Module Utils
                     Else
                         Dim col_it As Integer = 0
                         For Each currentField In currentRow
+                            If col_it >= col_dict.Count Then Exit For
 
                             Try
                                 ' Fields are matched to header names by position only.
@@ -85,7 +86,7 @@ Public Module Utils
                             result_dict.Add(header_names(col_ind), New List(Of String))
                         Next
                     Else
-                        For col_ind As Integer = 0 To currentRow.Length - 1
+                        For col_ind As Integer = 0 To Math.Min(currentRow.Length, header_names.Length) - 1
                             ' A short row adds nothing to its missing columns, so the lists can
                             ' end up with different lengths.
                             result_dict(header_names(col_ind)).Add(currentRow(col_ind))
