@@ -131,7 +131,7 @@ Public Module LinAlg
             Dim u_max As Double = U(j, j)
 
             'find current max value
-            For row As Integer = j + 1 To R - 1
+            For row As Integer = j To R - 1
                 For col As Integer = j To C - 1
                     If Math.Abs(U(row, col)) > Math.Abs(u_max) Then
                         p_max = row
@@ -150,9 +150,9 @@ Public Module LinAlg
                     U(j, k) = U(p_max, k)
                     U(p_max, k) = t1
 
-                    t2 = Q(j, k)
-                    Q(j, k) = Q(p_max, k)
-                    Q(p_max, k) = t2
+                    t2 = P(j, k)
+                    P(j, k) = P(p_max, k)
+                    P(p_max, k) = t2
                 Next
 
                 'Swap elements for L
