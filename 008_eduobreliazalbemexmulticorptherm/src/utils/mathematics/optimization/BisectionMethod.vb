@@ -25,7 +25,7 @@ Public Class BisectionMethod
             fm = func(xm)
 
             ' The sign of the product picks the half; fl always keeps the sign at the left end.
-            If fm * fl < 0 Then
+            If fm * fl <= 0 Then
                 'root is in left interval, change upper value
                 xu = xm
                 fu = fm
