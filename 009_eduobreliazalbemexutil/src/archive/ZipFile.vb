@@ -55,6 +55,7 @@ Namespace archive
             ' simultaneous saves apart.
             Dim tempfolder2 As String = tempfolder & newtempfolder
             Directory.CreateDirectory(tempfolder2)
+            Try
             'Copy files to temp folder
             For Each sourcePath As String In _filesToCompress
                 Dim fileName As String = Path.GetFileName(sourcePath)
@@ -74,8 +75,10 @@ Namespace archive
             If Not File.Exists(ZipFileName) Then
                 Throw New Exception("Compression of the files failed.")
             End If
+            Finally
             'delete the temporary folder
             Directory.Delete(tempfolder2, True)
+            End Try
 
         End Sub
 
