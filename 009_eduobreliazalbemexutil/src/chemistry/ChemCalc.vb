@@ -59,7 +59,7 @@ Namespace chemistry
         End Function
 
         Public Shared Function getDenGas(celsius As Double, totalpress As Double) As Double
-            Dim PH20 As Double = H2Opressure(celsius)
+            Dim PH20 As Double = H2Opressure(celsius + 273.15)
             Dim relativeDensity As Double = PH20 / totalpress
             Return Double.NaN
         End Function
