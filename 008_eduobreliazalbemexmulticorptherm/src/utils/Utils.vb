@@ -168,11 +168,11 @@ Public Module Utils
     ''' <param name="num_vals">Total number of values</param>
     ''' <returns></returns>
     Function Linspace(ByVal Start As Double, ByVal Finish As Double, num_vals As Integer) As Double()
-        ' num_vals must be at least 2, because with 1 the step divides by zero. Example:
+        ' With num_vals 1 the single value is Start. Example:
         ' Linspace(0, 1, 5) gives 0, 0.25, 0.5, 0.75, 1. The last value is Start plus step times
         ' (num_vals - 1), so it can differ from Finish by rounding.
         Dim values(0 To num_vals - 1) As Double
-        Dim step_size As Double = (Finish - Start) / (num_vals - 1)
+        Dim step_size As Double = If(num_vals > 1, (Finish - Start) / (num_vals - 1), 0.0)
         For val_ind As Integer = 0 To num_vals - 1
             values(val_ind) = Start + step_size * val_ind
         Next

@@ -90,7 +90,7 @@ Namespace Global.edu.obrelia.zalbemex.utils.mathematics.linalg
         ''' </summary>
         Public Shared Function Linspace(start As Double, finish As Double, num_vals As Integer) As Vector
             Dim ret = New Double(num_vals - 1) {}
-            Dim rng = (finish - start) / (num_vals - 1)
+            Dim rng = If(num_vals > 1, (finish - start) / (num_vals - 1), 0.0)
             For i As Integer = 0 To num_vals - 1
                 ret(i) = start + rng * i
             Next
