@@ -9,7 +9,7 @@ Namespace mathematics.linalg
 
             Dim vals = New Double(num_vals - 1) {}
 
-            Dim spacing As Double = (Finish - Start) / (num_vals - 1)
+            Dim spacing As Double = If(num_vals > 1, (Finish - Start) / (num_vals - 1), 0.0)
 
             For j As Integer = 0 To num_vals - 1
 
