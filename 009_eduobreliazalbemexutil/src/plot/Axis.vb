@@ -56,6 +56,10 @@ Public Class Axis
         End Get
         Set(ByVal value As Integer)
             number_of_ticks = value
+            createTicks()
+            setAxisFont(mAxisFont)
+            setSecondary(isSecondary)
+            updateTicks()
         End Set
     End Property
 
@@ -132,6 +136,8 @@ Public Class Axis
     Public Sub setLength(ByVal length As Double)
         axis_length = length
         crteateAxis()
+        setAxisFont(mAxisFont)
+        setSecondary(isSecondary)
         updateTicks()
     End Sub
 
@@ -192,7 +198,7 @@ Public Class Axis
                     If (isVertical) Then
                         ' Vertical distances are measured from the top, so mMinValue lands at the
                         ' bottom: length 400, range 0..100 and value 50 give 200.
-                        ticks(cnt).setTickDist(axis_length - (ticks(cnt).getTickValue - mMinValue) / value2length_ratio_regularScale)
+                        ticks(cnt).setTickDist(axis_start + axis_length - (ticks(cnt).getTickValue - mMinValue) / value2length_ratio_regularScale)
                     Else
                         ticks(cnt).setTickDist(axis_start + (ticks(cnt).getTickValue - mMinValue) / value2length_ratio_regularScale)
                     End If
@@ -201,17 +207,21 @@ Public Class Axis
             Else
                 While (Not cnt > number_of_ticks - 1)
                     If (cnt2 < mLogSeries.Length - 1) Then
-                        ' Horizontal axes begin at the first decade not below 0.9 times the
-                        ' minimum; vertical axes compare against the maximum instead.
+                        ' Both horizontal and vertical axes begin at the first decade not below
+                        ' 0.9 times the minimum.
                         If (mLogSeries(cnt2) / mMinValue < 0.9 And Not isVertical) Then
                             cnt2 = cnt2 + 1
                         Else
-                            If (mLogSeries(cnt2) / mMaxValue < 0.9 And isVertical) Then
+                            If (mLogSeries(cnt2) / mMinValue < 0.9 And isVertical) Then
                                 cnt2 = cnt2 + 1
                             Else
                                 ticks(cnt).setTickValue(mLogSeries(cnt2))
                                 Dim tickLength As Double = (Math.Log10(mLogSeries(cnt2)) - Math.Log10(mMinValue)) / value2length_ratio_LogScale
-                                ticks(cnt).setTickDist(axis_start + tickLength)
+                                If (isVertical) Then
+                                    ticks(cnt).setTickDist(axis_start + axis_length - tickLength)
+                                Else
+                                    ticks(cnt).setTickDist(axis_start + tickLength)
+                                End If
                                 cnt = cnt + 1
                                 cnt2 = cnt2 + 1
                             End If

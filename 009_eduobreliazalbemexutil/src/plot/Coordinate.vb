@@ -213,8 +213,7 @@ Public Class Coordinate
     End Sub
 
     ''' <summary>
-    ''' Tick arrays are resized only when an axis is rebuilt, for example by setCanvasWidth; the
-    ''' secondary axis keeps its own count.
+    ''' The secondary axis keeps its own count.
     ''' </summary>
     Public Sub setNumberOfTicks(ByVal numOfTicksOnX As Integer, ByVal numOfTicksOnY As Integer)
         Me.x_Axis.NumberOfTicks = numOfTicksOnX
