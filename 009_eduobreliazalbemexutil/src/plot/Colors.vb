@@ -13,7 +13,7 @@ Public Class Colors
     Public Shared Property Red As Drawing.Color = Color.FromArgb(-65536)
     Public Shared Property Blue As Drawing.Color = Color.FromArgb(-16776961)
     Public Shared Property Green As Drawing.Color = Color.FromArgb(-16744448)
-    Public Shared Property Yellow As Drawing.Color = Color.FromArgb(-2987746)
+    Public Shared Property Yellow As Drawing.Color = Color.FromArgb(-256)
     Public Shared Property DarkGreen As Drawing.Color = Color.FromArgb(-16751616)
     Public Shared Property Chocolate As Drawing.Color = Color.FromArgb(-2987746)
     Public Shared Property Crimson As Drawing.Color = Color.FromArgb(-2354116)
