@@ -126,6 +126,8 @@ Public Class Coordinate
         End If
         ' Measured before the axis lines are added, so the bounds cover only the title text.
         callXAxisLabelPosition(path.GetBounds.Width)
+        path.Reset()
+        If x_AxisLabel IsNot Nothing Then path.AddString(x_AxisLabel, mCoordinateLabelFont, FontStyle.Regular, AXIS_LABEL_FONT_SIZE, x_LabelStartPoint, StringFormat.GenericDefault)
         path.AddPath(x_Axis.getDrawList, True)
 
         ' draw Y axis
@@ -137,9 +139,13 @@ Public Class Coordinate
         If y_AxisLabel IsNot Nothing Then
             Dim path_y_label As New Drawing2D.GraphicsPath
             path_y_label.AddString(y_AxisLabel, mCoordinateLabelFont, FontStyle.Regular, AXIS_LABEL_FONT_SIZE, y_LabelStartPoint, StringFormat.GenericDefault)
+            callYAxisLabelPosition(path_y_label.GetBounds.Width)
+            path_y_label.Reset()
+            path_y_label.AddString(y_AxisLabel, mCoordinateLabelFont, FontStyle.Regular, AXIS_LABEL_FONT_SIZE, y_LabelStartPoint, StringFormat.GenericDefault)
             t.RotateAt(y_LabelRotationAngle, y_LabelStartPoint)
             path_y_label.Transform(t)
             path_y.AddPath(path_y_label, False)
+            path_y_label.Dispose()
         End If
         ' Measured before the axis is appended, so the height is that of the rotated title alone.
         callYAxisLabelPosition(path_y.GetBounds.Height)
@@ -151,7 +157,7 @@ Public Class Coordinate
         If (hasSecY) Then
 
             ' transform back
-            t.RotateAt(-1 * y_LabelRotationAngle, y_LabelStartPoint)
+            t.Reset()
 
             If secY_AxisLabel IsNot Nothing Then
                 Dim path_secY_label As New Drawing2D.GraphicsPath
@@ -161,11 +167,13 @@ Public Class Coordinate
                 path_secY_label.Transform(t)
 
                 path_secY.AddPath(path_secY_label, False)
+                path_secY_label.Dispose()
             End If
             callSecYAxisLabelPosition(path_secY.GetBounds.Height)
             path_secY.AddPath(secY_Axis.getDrawList, True)
         End If
 
+        t.Dispose()
         Dim se_x As ShapeElement = New ShapeElement(path)
         se_x.FillColor = xAxisColor
         se_x.BorderColor = xAxisColor
