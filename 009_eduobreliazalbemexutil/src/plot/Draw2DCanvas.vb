@@ -22,6 +22,7 @@ Public Class Draw2DCanvas
 
     Dim context As BufferedGraphicsContext
     Dim grafx As BufferedGraphics
+    Dim grafxTarget As Graphics
 
     Dim mBackBuffer As Bitmap
 
@@ -141,7 +142,8 @@ Public Class Draw2DCanvas
     Private Sub setBufferedGraphics()
         context = BufferedGraphicsManager.Current
         context.MaximumBuffer = New Size((drawRectangle.Width) + 1, drawRectangle.Height + 1)
-        grafx = context.Allocate(Me.CreateGraphics, _
+        grafxTarget = Me.CreateGraphics
+        grafx = context.Allocate(grafxTarget, _
             New Rectangle(0, 0, drawRectangle.Width, drawRectangle.Height))
 
         Me.SetStyle(ControlStyles.OptimizedDoubleBuffer, True)
@@ -260,7 +262,7 @@ Public Class Draw2DCanvas
             sfd.FileName = graphFileName
 
             If (sfd.ShowDialog() = DialogResult.OK) Then
-                mBackBuffer.Save(sfd.FileName)
+                mBackBuffer.Save(sfd.FileName, System.Drawing.Imaging.ImageFormat.Bmp)
             End If
 
         Catch ex As Exception
@@ -301,7 +303,7 @@ Public Class Draw2DCanvas
                 'use the same X for each Y
                 graphFileName = graphFileName & String.Format("{0}", pair.YAxisName.Split("/")(0))
 
-                graphContent = graphContent + String.Format(pair.generateCSVContent())
+                graphContent = graphContent + pair.generateCSVContent()
 
                 counter = 1
             Next
@@ -404,7 +406,7 @@ Public Class Draw2DCanvas
                         Exit Try
                     End If
                     Dim pointstrings(0 To noOfElements - 1) As PointF
-                    .targetTable(i).Values.CopyTo(pointstrings, 0)
+                    .targetTable(i).Keys.CopyTo(pointstrings, 0)
                     ' After sorting with Point2DComparator around newPoint, the first element
                     ' becomes this plot's candidate point.
                     Array.Sort(pointstrings, New Point2DComparator(newPoint))
@@ -428,7 +430,7 @@ Public Class Draw2DCanvas
                         New PointF(selectedPoint1.X * Abs(.viewTransform(i).Elements(0)), selectedPoint1.Y * Abs(.viewTransform(i).Elements(3))), _
                         New PointF(newPoint.X * Abs(.viewTransform(i).Elements(0)), newPoint.Y * Abs(.viewTransform(i).Elements(3))))
 
-                    If selectedToMouse < distance Then
+                    If selectedToMouse < distance AndAlso .targetTable(i) IsNot Nothing AndAlso .targetTable(i).Values.Count > 0 Then
                         distance = selectedToMouse
                         selectedPoint = selectedPoint1
 
@@ -445,6 +447,9 @@ Public Class Draw2DCanvas
                     If distance < r Then
                         Me.Cursor = Cursors.Cross 'Hand
                         .setMouseMode(MouseModes.MODIFY_TARGET)
+                        If Not leftBtnDrag Then
+                            selectedObject = selectedPoint
+                        End If
                     Else
                         Me.Cursor = Cursors.Default 'Hand
                         .setMouseMode(MouseModes.MODIFY_VIEW)
@@ -480,6 +485,7 @@ Public Class Draw2DCanvas
             ElseIf e.Button = MouseButtons.Left Then
                 leftBtnDrag = False
             Else
+                rightBtnDrag = False
             End If
         End With
     End Sub
@@ -699,11 +705,11 @@ Public Class Draw2DCanvas
 
                 If parentPanel.IsCanvasLogScale Then
                     mCoordinate.setXValueRange(10 ^ (yValueRange(0).X), 10 ^ (yValueRange(1).X))
-                    mCoordinate.setYValueRange(10 ^ (yValueRange(0).Y), 10 ^ (yValueRange(1).Y))
+                    mCoordinate.setYValueRange(10 ^ (yValueRange(1).Y), 10 ^ (yValueRange(0).Y))
                 Else
                     mCoordinate.setXValueRange(yValueRange(0).X, yValueRange(1).X)
                     ' Screen corner 0 is the top, where Y is largest, so the corners are swapped
-                    ' to pass the Y minimum first. The log branch above passes them unswapped.
+                    ' to pass the Y minimum first. The log branch above swaps them the same way.
                     mCoordinate.setYValueRange(yValueRange(1).Y, yValueRange(0).Y)
                 End If
             Else
@@ -779,6 +785,7 @@ Public Class Draw2DCanvas
         If mBackBuffer IsNot Nothing Then
             g = System.Drawing.Graphics.FromImage(mBackBuffer)
             g.Clear(Color.White)
+            g.Dispose()
         End If
     End Sub
 
@@ -791,10 +798,13 @@ Public Class Draw2DCanvas
             End If
             Dim g As System.Drawing.Graphics = Nothing
             g = System.Drawing.Graphics.FromImage(mBackBuffer)
-            g.Clear(Color.White)
-            g.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
-            Me.DrawToBuffer(g)
-            g.Dispose()
+            Try
+                g.Clear(Color.White)
+                g.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
+                Me.DrawToBuffer(g)
+            Finally
+                g.Dispose()
+            End Try
             e.Graphics.DrawImageUnscaled(mBackBuffer, 0, 0)
         Catch ex As Exception
             Console.WriteLine("Failed to repaint panel." & vbCrLf & _
@@ -809,6 +819,17 @@ Public Class Draw2DCanvas
         parentPanel.transformedMouseInfo.Text += vbCrLf & "Mouse Point in Panel : " & vbCrLf & "( " & currentMouseP.X.ToString + ", " + currentMouseP.Y.ToString + ") "
     End Sub
 
+
+    Private Sub Draw2DCanvas_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Disposed
+        If grafx IsNot Nothing Then
+            grafx.Dispose()
+            grafx = Nothing
+        End If
+        If grafxTarget IsNot Nothing Then
+            grafxTarget.Dispose()
+            grafxTarget = Nothing
+        End If
+    End Sub
 
     Private Sub Draw2DCanvas_SizeChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.SizeChanged
         If mBackBuffer IsNot Nothing Then
