@@ -420,7 +420,7 @@ Public Class Draw2DPanel
             Dim N As Integer = targetTable(i).Values.Count
             ' With N = 0 the array has an upper bound of -1 and is empty.
             Dim a(N - 1) As PointF
-            targetTable(i).Values.CopyTo(a, 0)
+            targetTable(i).Keys.CopyTo(a, 0)
             For Each p As PointF In a
                 ' Each point gets a 2 by 2 pixel circle centered on its raw coordinates, so (10,
                 ' 20) gives a box from (9, 19). No view matrix is applied.
@@ -1059,6 +1059,7 @@ Public Class Draw2DPanel
                 ' the tool buttons skip that plot.
                 boundingBox(i) = New RectangleF(0, 0, 1, 1)
             End If
+            boundingPath.Dispose()
 
             'In Origin Alignment, because SystemOrigin setup at origin before Transformation (temp2 at Code Behind)
             'In order to calculate the correct bounding point through DrawingPort Point
