@@ -61,22 +61,26 @@ Public Class LegendBar
         Dim graphPath = New GraphicsPath
         graphPath.AddRectangle(frame)
 
-        g.DrawRectangle(System.Drawing.Pens.Black, frame)
         g.FillRectangle(System.Drawing.Brushes.White, frame)
+        g.DrawRectangle(System.Drawing.Pens.Black, frame)
         Dim l As Double
         Dim r As Double
         ' Rows start 3 px below the frame top and are LABEL_SHIFT px apart. Each sample line sits
         ' SAMPLE_LINE_SHIFT px below its row top.
         Dim u As Double = frame.Y + 3
         For i = 0 To (titles.Length - 1)
+            graphPath.Dispose()
             graphPath = New GraphicsPath
             l = u + LABEL_SHIFT * i
             r = frame.X + FRAME_LEFT_PADDING
             graphPath.AddLine(New PointF(r, l + SAMPLE_LINE_SHIFT), New PointF((r + SAMPLE_LINE_LENGTH), l + SAMPLE_LINE_SHIFT))
             r = r + (SAMPLE_LINE_LENGTH + LINE_STRING_GAP)
             graphPath.AddString(titles(i), mLegendBarFont, 0, FONT_SIZE, New PointF(r, l), StringFormat.GenericDefault)
-            g.DrawPath(New Pen(clr(i)), graphPath)
+            Using samplePen As New Pen(clr(i))
+                g.DrawPath(samplePen, graphPath)
+            End Using
         Next
+        graphPath.Dispose()
 
     End Sub
 
