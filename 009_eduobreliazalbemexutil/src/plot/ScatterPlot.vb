@@ -169,6 +169,7 @@ Namespace plot
             For Each s As Series In mSeriesGroup
                ' An empty series reports 0 for all four bounds, so it pulls the box out to include
                ' the origin.
+               If s Is Nothing Then Continue For
                xMax = Math.Max(s.getXMaximum(), xMax)
                yMax = Math.Max(s.getYMaximum(), yMax)
                xMin = Math.Min(s.getXMinimum(), xMin)
@@ -210,7 +211,9 @@ Namespace plot
          For Each s As Series In mSeriesGroup
             ' Every series receives the same box object, so a later size change through
             ' changeBoundingSize is seen by all of them.
-            s.setPlotBoundingBox(mBoundingBox)
+            If s IsNot Nothing Then
+               s.setPlotBoundingBox(mBoundingBox)
+            End If
          Next
       End Sub
 
