@@ -170,17 +170,23 @@ Public Class ShapeElement
         Else
             Dim gp As Drawing2D.GraphicsPath = CType(Me.toGraphicPath.Clone, Drawing2D.GraphicsPath)
             Dim points As PointF() = {New PointF}
+            Dim pathTypes As Byte() = {CByte(0)}
+            Dim srcTypes As Byte() = gp.PathTypes
             Dim i As Integer = 0
+            Dim j As Integer = 0
             For Each p In CType(gp.PathPoints, PointF())
                 If (p.X > 0 And p.Y > 0) Then
                     p.X = CType(System.Math.Log10(p.X), Single)
                     p.Y = CType(System.Math.Log10(p.Y), Single)
                     ReDim Preserve points(i)
+                    ReDim Preserve pathTypes(i)
                     points(i) = p
+                    pathTypes(i) = srcTypes(j)
                     i = i + 1
                 End If
+                j = j + 1
             Next
-            newSE = New ShapeElement(New Drawing2D.GraphicsPath(points, gp.PathTypes))
+            newSE = New ShapeElement(New Drawing2D.GraphicsPath(points, pathTypes))
             newSE.mSize = mSize
             newSE.BorderColor = Me.BorderColor
             newSE.FillColor = Me.FillColor
@@ -193,11 +199,26 @@ Public Class ShapeElement
     Public Sub drawShape(ByVal g As Graphics, ByVal M As Drawing2D.Matrix)
         mGraphics = g
 
+        If (mShapeType <> ShapeType.GraphicPath AndAlso mGraphicsPath IsNot Nothing) Then
+            mGraphicsPath.Dispose()
+        End If
         mGraphicsPath = Me.toGraphicPath()
 
         ' Nothing here means toGraphicPath failed or the shape type was not matched.
         If (mGraphicsPath Is Nothing) Then
             Throw New Exception("Empty graphics path exception, from ShapeElement.vb")
+        End If
+        If (mShapeType = ShapeType.GraphicPath) Then
+            Dim storedPath As Drawing2D.GraphicsPath = mGraphicsPath
+            mGraphicsPath = CType(storedPath.Clone, Drawing2D.GraphicsPath)
+            Try
+                mGraphicsPath.Transform(M)
+                drawShape()
+            Finally
+                mGraphicsPath.Dispose()
+                mGraphicsPath = storedPath
+            End Try
+            Return
         End If
         mGraphicsPath.Transform(M)
 
@@ -206,6 +227,9 @@ Public Class ShapeElement
 
     Public Sub drawShape(ByVal g As Graphics)
         mGraphics = g
+        If (mShapeType <> ShapeType.GraphicPath AndAlso mGraphicsPath IsNot Nothing) Then
+            mGraphicsPath.Dispose()
+        End If
         mGraphicsPath = Me.toGraphicPath()
         drawShape()
     End Sub
@@ -232,6 +256,9 @@ Public Class ShapeElement
                 mGraphics.FillEllipse(myBrush, mGraphicsPath.PathPoints(0).X - mSize / 2, mGraphicsPath.PathPoints(0).Y - mSize / 2, mSize, mSize)
             End If
         End If
+        myBrush.Dispose()
+        pen.Dispose()
+        myPen.Dispose()
     End Sub
 
 End Class
