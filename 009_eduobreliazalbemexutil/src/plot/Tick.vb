@@ -86,14 +86,15 @@ Friend Class Tick
             g.AddString(str, mTickLabelFont, FontStyle.Regular, 12, New PointF(tickLine(1).X, tickLine(1).Y + 4), StringFormat.GenericDefault)
         Else
             If (Not isSecondary) Then
-                Dim strLength As New Drawing2D.GraphicsPath
-                strLength.AddString(str, mTickLabelFont, FontStyle.Regular, 12, New PointF(0, 0), StringFormat.GenericDefault)
-                ' The label is measured first so it ends 4 px left of the tick and sits 13 px
-                ' higher.
-                g.AddString(str, mTickLabelFont, FontStyle.Regular, 12, New PointF(tickLine(1).X - strLength.GetBounds.Width - 4, tickLine(1).Y - 13), StringFormat.GenericDefault)
+                Using strLength As New Drawing2D.GraphicsPath
+                    strLength.AddString(str, mTickLabelFont, FontStyle.Regular, 12, New PointF(0, 0), StringFormat.GenericDefault)
+                    ' The label is measured first so it ends 4 px left of the tick and sits 13 px
+                    ' higher.
+                    g.AddString(str, mTickLabelFont, FontStyle.Regular, 12, New PointF(tickLine(1).X - strLength.GetBounds.Width - 4, tickLine(1).Y - 13), StringFormat.GenericDefault)
+                End Using
             Else
                 ' On a secondary axis the label starts 4 px to the right of the tick.
-                g.AddString(str, mTickLabelFont, FontStyle.Regular, 12, New PointF(tickLine(1).X + 4, tickLine(1).Y - 13), StringFormat.GenericDefault)
+                g.AddString(str, mTickLabelFont, FontStyle.Regular, 12, New PointF(tickLine(0).X + 4, tickLine(0).Y - 13), StringFormat.GenericDefault)
             End If
         End If
         Return g
