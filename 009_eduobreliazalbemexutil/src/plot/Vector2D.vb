@@ -47,7 +47,7 @@ Public Class Vector2D
         Dim x1 As Double = mVector.Length
         Dim x2 As Double = (v1.length)
         Dim alpha As Double = Me.angle(v1)
-        Return x1 ^ 2 + x2 ^ 2 - 2 * x1 * x2 * System.Math.Cos(alpha)
+        Return x1 * x2 * System.Math.Cos(alpha * System.Math.PI / 180)
     End Function
 
     ''' <summary>
