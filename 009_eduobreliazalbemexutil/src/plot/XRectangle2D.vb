@@ -190,6 +190,7 @@ Namespace plot
 
         Public Sub Intersect(ByVal rect As XRectangle2D)
             Dim result As XRectangle2D = XRectangle2D.Intersect(rect, Me)
+            If result Is Nothing Then result = New XRectangle2D()
 
             Me.X = result.X
             Me.Y = result.Y
