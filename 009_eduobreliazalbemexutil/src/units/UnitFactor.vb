@@ -71,7 +71,7 @@ Namespace units
 					del = factor / value
 
 				Case "-"
-					del = factor - value
+					del = value - factor
 
 				' Unknown operators pass the value through unchanged.
 				Case Else
@@ -102,9 +102,10 @@ Namespace units
    End Function
 
 		Public Sub setFactor(ByVal i As Integer, ByVal newValue As Double)
-			' Zero is refused because a "*" step divides by its factor in the reverse direction.
+			' Zero is refused except for a "+" or "-" step: a "*" step divides by its factor in the
+			' reverse direction, and a "/" step would map every value to zero.
 			' An index past the end is ignored silently.
-			If i > factors.Length - 1 Or newValue = 0 Then
+			If i > factors.Length - 1 OrElse (newValue = 0 AndAlso Not (operators(i).Equals("+") OrElse operators(i).Equals("-"))) Then
 				Return
 			End If
 
