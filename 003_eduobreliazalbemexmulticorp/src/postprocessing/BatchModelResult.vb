@@ -135,8 +135,8 @@ Public Class BatchModelResult
             outputFileReader.Close()
             mHasData = True
 
-            CorrosionResultManager.getInstance().IsGraphDisplayed = False
-            CorrosionResultManager.getInstance().IsDataSelected = False
+            IsGraphDisplayed = False
+            IsDataSelected = False
             notifyDataListener()
             identifyState()
             Trace.WriteLine("Finished loading output data.", TraceEventType.Information.ToString)

@@ -150,8 +150,8 @@ Namespace postprocessing
             ' mHasData is set even when no data rows were read, so getLoadState can report VISITED
             ' while hasData returns False.
             mHasData = True
-            CorrosionResultManager.getInstance().IsGraphDisplayed = False
-            CorrosionResultManager.getInstance().IsDataSelected = False
+            IsGraphDisplayed = False
+            IsDataSelected = False
             Me.notifyDataListener()
             identifyState()
             Trace.WriteLine("Finished loading output data.", TraceEventType.Information.ToString)

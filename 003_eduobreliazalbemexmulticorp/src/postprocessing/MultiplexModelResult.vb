@@ -203,8 +203,8 @@ Public Class MultiplexModelResult : Inherits CorrosionResult
             Loop
             outputFileReader.Close()
             mHasData = True
-            CorrosionResultManager.getInstance.IsGraphDisplayed = False
-            CorrosionResultManager.getInstance.IsDataSelected = False
+            IsGraphDisplayed = False
+            IsDataSelected = False
             identifyState()
             notifyDataListener()
             Trace.WriteLine("Finished loading output data.", TraceEventType.Information.ToString)
