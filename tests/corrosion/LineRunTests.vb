@@ -60,11 +60,12 @@ Namespace corrosion
         ''' The example well (examples/well.mcinput: three points, its pH from its alkalinity) in that
         ''' Simulation Mode of its case file, run by the runner (-m linerun); the line model it ran.
         ''' </summary>
-        Private Function wellRun(ByVal mode As MultiPlexModel.SimulationMode) As WellcorpCorrosionModel
+        Private Function wellRun(ByVal mode As MultiPlexModel.SimulationMode, Optional ByVal fe2 As String = "1") As WellcorpCorrosionModel
             ModelingSetup.init()
             Dim doc As XDocument = XDocument.Load(Path.Combine(ModelingSetup.root(), "examples", "well.mcinput"))
             ' The modes run here are the first five options, all enabled: the saved selection is the mode.
             doc.Descendants("Parameter").First(Function(p) p.@name = NameList.SIMULATION_MODE).@currentSelection = CStr(CInt(mode))
+            doc.Descendants("Parameter").First(Function(p) p.@name = NameList.WATER_SPEC_FE2).@currentValue = fe2
             Dim file As String = Path.Combine(ModelingSetup.Folder, Guid.NewGuid().ToString() & ".mcinput")
             doc.Save(file)
             Assert.Equal(0, MulticorpRunner.run({"-f", file, "-o", Path.ChangeExtension(file, ".out"), "-m", "linerun"}))
@@ -105,6 +106,15 @@ Namespace corrosion
                 Assert.Equal(known, CDbl(row(NameList.FECO3_SATURATION_LEVEL)), 6)
                 ' The Fe2+ the search found is above the 1 ppm of the case
                 Assert.True(CDbl(row(NameList.WATER_SPEC_FE2)) > 1.0)
+            Next
+        End Sub
+
+        <Fact>
+        Public Sub KnownFeCO3SaturationIsReachedFromWaterWithoutFe2()
+            Dim model As WellcorpCorrosionModel = wellRun(MultiPlexModel.SimulationMode.KNOWN_FECO3_SATURATION_LEVEL, "0")
+            Dim known As Double = model.getParameter(NameList.KNOWN_FECO3_SATURATION).getDoubleValue()
+            For Each row As DataRow In points(model)
+                Assert.Equal(known, CDbl(row(NameList.FECO3_SATURATION_LEVEL)), 6)
             Next
         End Sub
 

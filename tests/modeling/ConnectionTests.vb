@@ -14,6 +14,17 @@ Public Class ConnectionTests
         Dim row = table.Select("Record = 'case80.mcinput'").Single()
         Assert.Equal(80.0, Double.Parse(CStr(row(NameList.TEMPERATURE))), 9)
         Assert.Equal(10.0, Double.Parse(CStr(row(NameList.TOTAL_PRESSURE))), 9)
+
+        ' The example cases, written with decimal points, read alike under a comma-decimal culture.
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            conn.parseConnectionString({Path.Combine(ModelingSetup.root(), "examples", "batch", "cases"), "mcinput"})
+            Dim example = conn.loadData().Tables(0).Select("Record = 'point_40C.mcinput'").Single()
+            Assert.Equal(0.1, CDbl(example(NameList.SECTION_DIAMETER)), 9)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
     End Sub
 
     <Fact>

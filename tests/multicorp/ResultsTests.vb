@@ -53,6 +53,16 @@ Namespace multicorp
             Assert.Equal("B,0,60,4.25,2.5,4.4", lines(3))
         End Sub
 
+        <Fact>
+        Public Sub ParametricResultKeepsARateForEachCombination()
+            ' 1 with 11 and 11 with 1 would join to the same key
+            Dim cc As AbstractCase = ModelingSetup.newCase(AbstractCase.CorrosionType.BLC, CorrosionModel.SimulationModelType.Parametric_run)
+            Dim result As MultiplexModelResult = cc.getModel(NameList.MODEL_TYPE_CORROSION_RESULT)
+            result.doLoadData(writeRunsOutput(NameList.TEMPERATURE & "{1/11}," & NameList.TOTAL_PRESSURE & "{1/11}," & NameList.CORROSION_RATE,
+                                              "1,1,1.5", "1,11,2.5", "11,1,3.5", "11,11,4.5"))
+            Assert.Equal({1.5, 2.5, 3.5, 4.5}, result.getCorrosionRates().OrderBy(Function(r) r).ToArray())
+        End Sub
+
         Private Shared Function csvLines(ByVal result As BatchModelResult) As String()
             Dim csv As String = Path.GetTempFileName()
             Using w As New StreamWriter(csv)
@@ -105,6 +115,11 @@ Namespace multicorp
             Assert.Contains("Wall Shear Stress / (Pa)", text)
             Assert.Contains(NameList.SIMU_DURATION, text)
             Assert.Contains(NameList.OUTPUT_OPTIONS, text)
+
+            ' The inhibited simulation in its place writes its block through to its output options.
+            ModelingSetup.selectSimulation(cc, CorrosionModel.SimulationModelType.InhibitedPoint)
+            cc.generateCaseFile(caseFile)
+            Assert.Contains(NameList.OUTPUT_OPTIONS, File.ReadAllText(caseFile))
         End Sub
 
     End Class

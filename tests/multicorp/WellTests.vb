@@ -62,6 +62,10 @@ Namespace multicorp
             Assert.Equal(80.0, CDbl(last(NameList.TEMPERATURE)), 3)
             Assert.Equal(200.0, CDbl(last(NameList.TOTAL_PRESSURE)), 3)
             Assert.True(well.isGeometryValid())
+
+            ' A layer of one point puts that point at its start depth.
+            well.addDiscretizationLayer(2000, 2000, 1, False)
+            Assert.Contains(2000.0, well.PointsTable.Rows.Cast(Of DataRow)().Select(Function(r) CDbl(r(NameList.MEASURED_DEPTH))))
         End Sub
 
     End Class

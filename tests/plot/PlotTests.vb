@@ -144,6 +144,7 @@ Public Class PlotTests
             Using saved As New Bitmap(file)
                 Assert.Equal(panel.Canvas.ClientSize, saved.Size)
             End Using
+            Assert.Equal("BM", System.Text.Encoding.ASCII.GetString(System.IO.File.ReadAllBytes(file), 0, 2))
             panel.FindForm().Close()
         Finally
             System.IO.File.Delete(file)

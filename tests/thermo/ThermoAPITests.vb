@@ -38,11 +38,15 @@ Public Class ThermoAPITests
         Dim aq = Function(name As String) CType(api.getAqueousSpeciesByName(name), Chemical)
         Dim pK = Function(T As Double, species As Chemical(), stoich As Double()) -Math.Log10(api.calcEquilibriumConstant(T, 2.0, species, stoich))
         AssertNear(14.0, pK(298.15, {h2o, aq("H+"), aq("OH-")}, {-1, 1, 1}), 0.03)
+        ' Exactly at the HKF reference state, 25 °C and 1 bar
+        AssertNear(14.0, -Math.Log10(api.calcEquilibriumConstant(298.15, 1.0, {h2o, aq("H+"), aq("OH-")}, {-1, 1, 1})), 0.03)
         AssertNear(12.26, pK(373.15, {h2o, aq("H+"), aq("OH-")}, {-1, 1, 1}), 0.03)
         AssertNear(6.35, pK(298.15, {h2o, aq(ThermoNameList.CHEM_CO2), aq("H+"), aq("HCO3-")}, {-1, -1, 1, 1}), 0.03)
         AssertNear(10.33, pK(298.15, {aq("HCO3-"), aq("H+"), aq("CO3--")}, {-1, 1, 1}), 0.03)
         AssertNear(4.76, pK(298.15, {aq(ThermoNameList.CHEM_HAC), aq("H+"), aq(ThermoNameList.CHEM_ACETATE_ION)}, {-1, 1, 1}), 0.03)
         AssertNear(6.99, pK(298.15, {aq(ThermoNameList.CHEM_H2S), aq("H+"), aq("HS-")}, {-1, 1, 1}), 0.03)
+        ' S-- from HS- by the library's own fit, 17.06 at 25 °C
+        AssertNear(17.06, pK(298.15, {aq("HS-"), aq("H+"), aq(ThermoNameList.CHEM_SULFIDE_ION)}, {-1, 1, 1}), 0.03)
         ' The minerals the scaling indices use.
         Dim mineral = Function(name As String) CType(SinglePhaseMineral.getMineralByName(name), Chemical)
         AssertNear(8.48, pK(298.15, {mineral(ThermoNameList.CHEM_CALCITE), aq("Ca++"), aq("CO3--")}, {-1, 1, 1}), 0.03)
