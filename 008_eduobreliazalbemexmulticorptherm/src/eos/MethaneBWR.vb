@@ -401,14 +401,7 @@ Namespace eos
                     Dim int_l = New Func(Of Double, Double)(AddressOf ftoreduceV_l.Invoke)
 
                     'Perform Newton-Raphson for liquid density
-                    Dim rho_liq As Double
-                    Try
-                        rho_liq = Secant.FindRoot(int_l, rho_l, rho_l + 0.01)
-                    Catch ex As Exception
-                        ' When the secant fails, the exception is passed on to the caller.
-                        ' The vapor branch does the same.
-                        Throw
-                    End Try
+                    Dim rho_liq As Double = Secant.FindRoot(int_l, rho_l, rho_l + 0.01)
 
                     Return rho_liq
 
@@ -419,12 +412,7 @@ Namespace eos
                     Dim int_gas = New Func(Of Double, Double)(AddressOf ftoreduceV_gas.Invoke)
 
                     'Perform Newton-Raphson for g density
-                    Dim rho_gas As Double
-                    Try
-                        rho_gas = Secant.FindRoot(int_gas, rho_v, rho_v - 0.01)
-                    Catch ex As Exception
-                        Throw
-                    End Try
+                    Dim rho_gas As Double = Secant.FindRoot(int_gas, rho_v, rho_v - 0.01)
 
                     Return rho_gas
 
