@@ -104,43 +104,37 @@ Namespace composition
             ' properties at the fluid's temperature and pressure.
             If usingIdealModel() Then Return MyBase.generateDiffCoefMx()
 
-            Try
-                Dim Aqphase As AqueousPhase = Fluid.AqPhase
-                Dim Temp As Double = Fluid.Temperature
-                Dim Press As Double = Fluid.Pressure
-                Dim Names(mSpecSize - 1) As String
-                Dim oldNames(mSpecSize - 1) As String
-                Dim listNames As Dictionary(Of String, String) = getSpeciesNameMap()
-                For i As Integer = 0 To NameList.WATER_SPECS_LIST.Length - 1
-                    Dim hasThisCompound As Boolean = Me.mNameIndex(i) > 0
-                    If hasThisCompound Then
-                        Dim newName As String = NameList.WATER_SPECS_LIST(i)
-                        ' If the map has no entry for the name, this throws. The Catch below then
-                        ' passes that exception on to the caller.
-                        Dim oldName As String = listNames(newName)
-                        ' mNameIndex is 1-based, so slot index - 1 holds this species. Slots are
-                        ' filled in index order, not list order.
-                        Names(Me.mNameIndex(i) - 1) = newName
-                        oldNames(Me.mNameIndex(i) - 1) = oldName
+            Dim Aqphase As AqueousPhase = Fluid.AqPhase
+            Dim Temp As Double = Fluid.Temperature
+            Dim Press As Double = Fluid.Pressure
+            Dim Names(mSpecSize - 1) As String
+            Dim oldNames(mSpecSize - 1) As String
+            Dim listNames As Dictionary(Of String, String) = getSpeciesNameMap()
+            For i As Integer = 0 To NameList.WATER_SPECS_LIST.Length - 1
+                Dim hasThisCompound As Boolean = Me.mNameIndex(i) > 0
+                If hasThisCompound Then
+                    Dim newName As String = NameList.WATER_SPECS_LIST(i)
+                    ' If the map has no entry for the name, this throws KeyNotFoundException to the
+                    ' caller.
+                    Dim oldName As String = listNames(newName)
+                    ' mNameIndex is 1-based, so slot index - 1 holds this species. Slots are
+                    ' filled in index order, not list order.
+                    Names(Me.mNameIndex(i) - 1) = newName
+                    oldNames(Me.mNameIndex(i) - 1) = oldName
 
-                    End If
-                Next
-                ' The calculation is keyed by the old species names, so lookups below use
-                ' oldNames.
-                Dim tdc As Dictionary(Of String, Double) = TransportProperties.calcAqueousDiffusionCoefficients(Temp, Press, Aqphase, Nothing, oldNames)
-                Dim diffCoef(mSpecSize - 1) As Double
+                End If
+            Next
+            ' The calculation is keyed by the old species names, so lookups below use
+            ' oldNames.
+            Dim tdc As Dictionary(Of String, Double) = TransportProperties.calcAqueousDiffusionCoefficients(Temp, Press, Aqphase, Nothing, oldNames)
+            Dim diffCoef(mSpecSize - 1) As Double
 
-                For i As Integer = 0 To mSpecSize - 1
-                    ' diffCoef follows the mNameIndex ordering. The writer reads
-                    ' diffCoef(mNameIndex(i) - 1) for list entry i.
-                    diffCoef(i) = tdc(oldNames(i))
-                Next
-                Return diffCoef
-            Catch ex As Exception
-                Throw
-            End Try
-            ' Any exception in the non-ideal path is passed on to the caller.
-            Return Nothing
+            For i As Integer = 0 To mSpecSize - 1
+                ' diffCoef follows the mNameIndex ordering. The writer reads
+                ' diffCoef(mNameIndex(i) - 1) for list entry i.
+                diffCoef(i) = tdc(oldNames(i))
+            Next
+            Return diffCoef
         End Function
 
         'Things like species, concentration, Deffusion coeffective, stoichionetric coeffs gets written
