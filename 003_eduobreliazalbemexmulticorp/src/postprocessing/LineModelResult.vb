@@ -437,13 +437,11 @@ Namespace postprocessing
             profileStrings.Add(generateTimeProfileParamString(NameList.CORROSION_RATE, Unit.MM_PER_YEAR.getName()))
             profileStrings.Add(generateTimeProfileParamString(NameList.POROSITY, ""))
             Dim speciesNames() As String = If(sampleSinglePointModelResult.getSpeciesNames(), New String() {})
-            If speciesNames IsNot Nothing Then
-                For Each sp As String In speciesNames
-                    ' Catalog flux names use the trimmed species name. The data rows below key on
-                    ' the untrimmed name.
-                    profileStrings.Add(generateTimeProfileParamString("Flux of " & sp.Trim(" "c), Unit.KMOL_M2_S.getName()))
-                Next
-            End If
+            For Each sp As String In speciesNames
+                ' Catalog flux names use the trimmed species name. The data rows below key on
+                ' the untrimmed name.
+                profileStrings.Add(generateTimeProfileParamString("Flux of " & sp.Trim(" "c), Unit.KMOL_M2_S.getName()))
+            Next
 
             If HasTimeVaryingSeriesData = True Then
                 profileStrings.Add(GenerateTimeVaryingProfileParamString(NameList.CORROSION_RATE, Unit.MM_PER_YEAR.getName()))
