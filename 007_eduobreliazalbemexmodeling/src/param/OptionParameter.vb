@@ -120,12 +120,11 @@ Public Class OptionParameter
 
     Public Overrides Sub readParamInputAttributes()
         MyBase.readParamInputAttributes()
-        Dim prev As Integer
-        prev = mCurrentIndex
         ' The saved currentSelection counts only enabled options, as written by
-        ' createParameterAttributes. It is converted back to an index among all options.
+        ' createParameterAttributes. It is converted back to an index among all options; one
+        ' out of their range keeps the current option.
         Dim sel As Integer = Integer.Parse(mParamInputNode.Attribute("currentSelection").Value)
-        If sel >= 0 AndAlso sel < getOptions().Length Then mCurrentIndex = Array.IndexOf(getAllOptions(), getOptions()(sel)) Else mCurrentIndex = prev
+        If sel >= 0 AndAlso sel < getOptions().Length Then mCurrentIndex = Array.IndexOf(getAllOptions(), getOptions()(sel))
     End Sub
 
     Public Overrides Sub readParamAttributes(ByVal isOverwriting As Boolean)
