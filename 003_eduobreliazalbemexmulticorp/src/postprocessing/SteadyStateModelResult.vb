@@ -82,10 +82,9 @@ Public Class SteadyStateModelResult
                 For Each s In st
                     If s <> " " And s <> "" Then
                         Try
-                            Dim tmp As Double = Double.Parse(s, Translator.DefaultCulture)
                             ' A NaN or unparsable token keeps its place, so the fixed indices
                             ' below still read the right fields.
-                            newStep.Add(tmp)
+                            newStep.Add(Double.Parse(s, Translator.DefaultCulture))
                         Catch
                             newStep.Add(Double.NaN)
                         End Try

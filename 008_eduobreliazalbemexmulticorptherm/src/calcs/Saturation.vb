@@ -45,8 +45,7 @@ Namespace calcs
                 If i = indWater Then
                     _kf(i) = Krf
                 Else
-                    Dim t1 = 1 - yrf
-                    _kf(i) = 1 / t1
+                    _kf(i) = 1 / (1 - yrf)
                 End If
             Next
             Dim yw(0 To numOfSpecies - 1) As Double
