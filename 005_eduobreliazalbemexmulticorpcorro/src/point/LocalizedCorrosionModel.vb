@@ -840,7 +840,7 @@ Namespace point
                     Call SimulateMulticorpV3Model()
                 End If
             Next
-            If mSimuState = 0 Then Exit Sub
+            If mSimuState = CorrosionModel.SIMULATION_STATE.Stopped Then Exit Sub
             simulationfinished()
             Trace.WriteLine(DisplayName & " completed successfully.", TraceEventType.Information.ToString)
         End Sub
