@@ -100,7 +100,7 @@ Namespace postprocessing
             Dim NS As Integer
             Try
                 ' Only the loop list is cleared here, not mHasData. After a failed load, the list
-                ' and mHasData are cleared and the manager flags keep their earlier values.
+                ' and mHasData are cleared and the shared display flags keep their earlier values.
                 dataOfLoops.Clear()
 
                 outputFileReader = New StreamReader(newPath)

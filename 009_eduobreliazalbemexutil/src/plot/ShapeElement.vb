@@ -170,7 +170,7 @@ Public Class ShapeElement
         Else
             Dim gp As Drawing2D.GraphicsPath = CType(Me.toGraphicPath.Clone, Drawing2D.GraphicsPath)
             Dim points As PointF() = {New PointF}
-            Dim pathTypes As Byte() = {CByte(0)}
+            Dim pathTypes As Byte() = {0}
             Dim srcTypes As Byte() = gp.PathTypes
             Dim i As Integer = 0
             Dim j As Integer = 0
