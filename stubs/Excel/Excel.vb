@@ -51,13 +51,6 @@ Namespace Microsoft.Office.Interop.Excel
             Sheets.Add()
         End Sub
 
-        ''' <summary>Adds a sheet with the given name after the last one.</summary>
-        Public Function createSheet(ByVal sheetName As String) As Worksheet
-            Dim s As Worksheet = Sheets.Add(After:=If(Sheets.Count > 0, Sheets(Sheets.Count), Nothing))
-            s.Name = sheetName
-            Return s
-        End Function
-
         Public Sub SaveAs(ByVal Filename As Object)
             FullName = CStr(Filename)
             File.WriteAllText(FullName, toText())
