@@ -293,7 +293,7 @@ Namespace electrolyte
         End Function
 
         ''' <summary>
-        ''' The temperature and pressure correlations of Pitzer.5.vb as parameters.
+        ''' The temperature and pressure correlations of Pitzer.SaltCorrelations.vb as parameters.
         ''' </summary>
         Private Function getBuiltInParams() As List(Of PitzerParam)
             Dim na As String = ThermoNameList.CHEM_SODIUM_ION, k As String = ThermoNameList.CHEM_POTASSIUM_ION
