@@ -505,6 +505,8 @@ Public Class ThermoAPI
                     ZSelect = Z.Min
                 ElseIf phase_type = "Vapor" Then
                     ZSelect = Z.Max
+                Else
+                    Throw New PhaseException(String.Format("Phase of type {0} not understood", phase_type))
                 End If
             End If
         Else
@@ -561,6 +563,8 @@ Public Class ThermoAPI
                 ZSelect = Z.Min
             ElseIf phase_type = "Vapor" Then
                 ZSelect = Z.Max
+            Else
+                Throw New PhaseException(String.Format("Phase of type {0} not understood", phase_type))
             End If
         End If
 

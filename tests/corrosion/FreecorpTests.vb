@@ -27,6 +27,24 @@ Namespace corrosion
             ' Bare steel at these conditions settles near 2.4 mm/y after the first fast steps
             Assert.InRange(final, 2.0, 3.0)
             Assert.NotEqual(loops(0).Corrosion_Rate, final)
+
+            ' A long run paused holds its time until it is continued.
+            setValue(model, NameList.SIMU_DURATION, 24000.0)
+            model.startSimulation()
+            Dim until As Date = Now.AddSeconds(20)
+            While model.SimulationState <> CorrosionModel.SIMULATION_STATE.Running AndAlso Now < until
+                Threading.Thread.Sleep(5)
+            End While
+            model.pauseSimulation()
+            Threading.Thread.Sleep(200)
+            Dim pausedAt As Double = model.getParameter(NameList.SIMU_TIME).getDoubleValue()
+            Threading.Thread.Sleep(1000)
+            Assert.Equal(pausedAt, model.getParameter(NameList.SIMU_TIME).getDoubleValue())
+            model.continueSimulation()
+            Threading.Thread.Sleep(500)
+            Assert.True(model.getParameter(NameList.SIMU_TIME).getDoubleValue() > pausedAt)
+            model.stopSimulation()
+            waitFor(model, 1)
         End Sub
 
         <Fact>

@@ -56,6 +56,20 @@ Namespace corrosion
             Assert.Equal(5, result.getNumData())
         End Sub
 
+        <Fact>
+        Public Sub ADryLineCarriesItsFe2Unchanged()
+            Dim model As WellcorpCorrosionModel = pipelineCase(MultiPlexModel.SimulationMode.LINE_RUN)
+            ' No water produced
+            setValue(model.getCorrosionCase().getModel(NameList.MODEL_TYPE_CHEMISTRY_MODEL), NameList.WATER_PRODUCTION_RATE, 0.0)
+            run(model)
+
+            Dim rows As DataRow() = model.PointsTable.Rows.Cast(Of DataRow).ToArray()
+            For Each row As DataRow In rows
+                Assert.Equal(CDbl(rows(0)(NameList.WATER_SPEC_FE2)), CDbl(row(NameList.WATER_SPEC_FE2)))
+                Assert.False(Double.IsNaN(CDbl(row(NameList.CORROSION_RATE))))
+            Next
+        End Sub
+
         ''' <summary>
         ''' The example well (examples/well.mcinput: three points, its pH from its alkalinity) in that
         ''' Simulation Mode of its case file, run by the runner (-m linerun); the line model it ran.

@@ -75,10 +75,15 @@ Namespace corrosion
             ' Column T holds the case's temperature in °C
             Dim map As VaryingParameter = model.getVaryingParameters().Find(Function(vp) vp.ParamName = NameList.TEMPERATURE)
             map.setValue(New Object() {"T", edu.obrelia.zalbemex.util.units.Unit.CELSIUS.getName(), "", False}, True, True, False)
+            ' Each record is named by its temperature before its row number, whichever column was mapped before
+            Dim record As VaryingParameter = model.getVaryingParameters().Find(Function(vp) vp.ParamName = "Record")
+            record.setValue(New Object() {"Selected", "", "", False}, True, True, False)
+            record.setValue(New Object() {"T", "", "", False}, True, True, False)
             run(model)
 
             Dim data As String() = dataLines(cc)
             Assert.Equal(2, data.Length)
+            Assert.Equal({"30-1", "70-2"}, data.Select(Function(l) l.Split(","c)(1)))
             Dim rates As Double() = data.Select(Function(l) Double.Parse(l.Split(","c).Last(), Globalization.CultureInfo.InvariantCulture)).ToArray()
             Assert.True(rates(0) > 0)
             Assert.True(rates(1) > rates(0))

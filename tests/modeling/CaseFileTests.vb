@@ -27,6 +27,19 @@ Public Class CaseFileTests
     End Sub
 
     <Fact>
+    Public Sub ACaseWithoutCorrosionTypeIsSavedAndOpened()
+        Dim cc = ModelingSetup.newCase(edu.obrelia.zalbemex.multicorp.basemodel.AbstractCase.CorrosionType.BLC)
+        cc.getParameter(NameList.CORROSION_TYPE).setValue(0)
+        Assert.False(cc.getParameter(NameList.CORROSION_TYPE).HasUseInput)
+        ModelingSetup.setValue(cc.getModel(NameList.MODEL_TYPE_FLOW_MODEL), NameList.SUPERFICIAL_WATER_VELOCITY, 2.5)
+        Dim file As String = Path.Combine(ModelingSetup.Folder, Guid.NewGuid().ToString(), "none.mcinput")
+        Directory.CreateDirectory(Path.GetDirectoryName(file))
+        cc.createContentForXMLFile(cc.generateInputXMLDoc()).Save(file)
+        Dim opened = ModelingSetup.openCase(file)
+        Assert.Equal(2.5, opened.getModel(NameList.MODEL_TYPE_FLOW_MODEL).getParameter(NameList.SUPERFICIAL_WATER_VELOCITY).getDoubleValue(), 9)
+    End Sub
+
+    <Fact>
     Public Sub TheZippedArchiveIsSavedAndOpened()
         Dim saved = saveCase("pipe2")
         Assert.True(saved.fileManager.saveMCORP())

@@ -66,6 +66,11 @@ Namespace multicorp
             ' A layer of one point puts that point at its start depth.
             well.addDiscretizationLayer(2000, 2000, 1, False)
             Assert.Contains(2000.0, well.PointsTable.Rows.Cast(Of DataRow)().Select(Function(r) CDbl(r(NameList.MEASURED_DEPTH))))
+
+            ' A survey too shallow to use leaves the well no depth.
+            well.createDeviationSurvey({0, 10}, {0, 0})
+            Assert.False(well.checkDevSurveyValidity().Item1)
+            Assert.Equal(0.0, well.MaxDepth)
         End Sub
 
     End Class

@@ -25,6 +25,16 @@ Public Class ElectrolyteModelTests
             ToDictionary(Function(kv) kv.Key.Name, Function(kv) kv.Value)
         Assert.InRange(Math.Sqrt(mse(ThermoNameList.CHEM_SODIUM_ION) * mse(ThermoNameList.CHEM_CHLORIDE_ION)), 0.63, 0.67)
         Assert.InRange(mse(ThermoNameList.CHEM_WATER), 0.9664, 0.9674)
+        ' The solvent's entry is its osmotic coefficient, 0.936.
+        Dim osmotic = New MixedSolventElectrolyte().calcActivityAndOsmoticCoefficients(298.15, 1.01325, brine)
+        Assert.InRange(osmotic(brine.Solvent), 0.92, 0.95)
+        ' Hydronium, the first species of the model, counts in every short-range sum: γ±(HCl) at 1 mol/kg is 0.809.
+        Dim hcl = New AqueousPhase(New Dictionary(Of String, Double) From {
+            {ThermoNameList.CHEM_HYDRONIUM_ION, 1.0}, {ThermoNameList.CHEM_CHLORIDE_ION, 1.0},
+            {ThermoNameList.CHEM_WATER, 1000.0 / brine.Solvent.MW}}, ThermoNameList.CHEM_WATER)
+        Dim acid = New MixedSolventElectrolyte().calcActivityCoeffsAndSolventActivity(298.15, 1.01325, hcl).
+            ToDictionary(Function(kv) kv.Key.Name, Function(kv) kv.Value)
+        Assert.InRange(acid(ThermoNameList.CHEM_HYDRONIUM_ION), 0.78, 0.84)
 
         ' Both models return ln a, so ln γ = ln a - ln m.
         Dim dilute = naclBrine(0.001)

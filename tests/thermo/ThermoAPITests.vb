@@ -61,6 +61,8 @@ Public Class ThermoAPITests
         Dim phi = api.getFugacityCoeff(300.0, 10.0, {ThermoNameList.CHEM_CO2, ThermoNameList.CHEM_METHANE}, {0.5, 0.5}, "Vapor")
         AssertNear(0.956, phi(0), 0.004)
         AssertNear(0.987, phi(1), 0.003)
+        ' Only a liquid or a vapour root can be asked for.
+        Assert.Throws(Of PhaseException)(Function() api.getLnFugacityCoeff(300.0, 10.0, {ThermoNameList.CHEM_CO2, ThermoNameList.CHEM_METHANE}, {0.5, 0.5}, "Gas"))
         Assert.InRange(api.getPsat(ThermoNameList.CHEM_CO2, 293.15), 57.29 * 0.98, 57.29 * 1.02)
 
         ' Residual enthalpy of CO2 at 300 K and 10 bar, P·(B - T·dB/dT) = -0.40 kJ/mol.

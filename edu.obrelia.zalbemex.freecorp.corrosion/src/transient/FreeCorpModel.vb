@@ -286,6 +286,8 @@ Namespace transient
         End Function
         Public Overrides Sub startSimulation()
             Try
+                ' A failure below still reaches simulationfinished, which hands this run's (empty) result on.
+                result = New List(Of LoopResult)
                 ' The bulk chemistry must be computed before WaterChemistry.importBulkConc reads
                 ' it in simulate.
                 If Not mCorrosionCase.getModel(NameList.MODEL_TYPE_CHEMISTRY_MODEL).IsCalculationDone Then
@@ -349,6 +351,10 @@ Namespace transient
             ' prepareSimulation read from settings.
             mCurveUpdateInterval = 3
             Do While (time < maxSimuTine)
+                ' A paused run waits here until it is continued or stopped.
+                Do While mSimuState = SimulationState.Pause
+                    Threading.Thread.Sleep(100)
+                Loop
 
                 ' Geometric growth: the step passes 60 s after about 92 steps and reaches the
                 ' one-hour cap after about 135.

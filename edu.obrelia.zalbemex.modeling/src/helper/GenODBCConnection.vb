@@ -57,8 +57,8 @@ Public Class GenODBCConnection
     End Sub
 
     Public Function toConnectionString() As String Implements iConnect.toConnectionString
-        Dsn = providerString
-        query = queryBox
+        If providerString IsNot Nothing Then Dsn = providerString
+        If queryBox IsNot Nothing Then query = queryBox
         Return String.Format("Dsn={0};query={1}", Dsn, query)
     End Function
 

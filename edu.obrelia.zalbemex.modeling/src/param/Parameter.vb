@@ -200,7 +200,7 @@ Namespace param
         Public Overloads Overrides Sub setValue(value As Object, Optional calculate As Boolean = True, Optional checkHardLimit As Boolean = True,
                                                 Optional checkSoftLimit As Boolean = False, Optional suppressLimitWarnings As Boolean = False)
 
-            If checkHardLimit = False Then
+            If Me.CheckHardLimit = False Then
                 checkHardLimit = False
             End If
 

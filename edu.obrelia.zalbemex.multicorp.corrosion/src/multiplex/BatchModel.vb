@@ -212,7 +212,8 @@ Public Class BatchModel
             Dim dpMap As DataColumnMapParameter = CType(param, DataColumnMapParameter)
             If dpMap.ParamName = "Record" Then
                 For Each row As DataRow In getDataSet.Tables(0).Rows
-                    row("#") = row(dpMap.ColumnName).ToString & "-" & row("#").ToString
+                    ' The record is that column's value before the row number, e.g. "30-1"; a new map replaces an old prefix.
+                    row("#") = row(dpMap.ColumnName).ToString & "-" & row("#").ToString.Split("-"c).Last()
                 Next
                 onSettingLegacyData(True)
             End If
@@ -440,7 +441,7 @@ Public Class BatchModel
         ' When "Selected" is added it takes position 0, and row(0) below relies on that. Adding
         ' "#" first and then "Selected" gives the order Selected, #, data.
         If Not dataSet.Tables(0).Columns.Contains("#") Then
-            Dim col As DataColumn = dataSet.Tables(0).Columns.Add("#", GetType(Integer))
+            Dim col As DataColumn = dataSet.Tables(0).Columns.Add("#", GetType(String))
             col.SetOrdinal(0)
         End If
         If Not dataSet.Tables(0).Columns.Contains("Selected") Then
@@ -715,7 +716,7 @@ Public Class BatchModel
     Protected Overrides Function scheduleNextSimulation() As PointModel
         Dim pm As PointModel = Nothing
         Dim row As DataRow = _data.Tables(0).Rows(combinIndex)
-        ' This is the row number assigned in validateDataAfterLoad, read back as text.
+        ' This is the row number assigned in validateDataAfterLoad, prefixed when Record is mapped.
         mCurrentRecord = row("#")
 
         ' An existing clone is reused as it is. For any parameter a row leaves unmapped, or gives

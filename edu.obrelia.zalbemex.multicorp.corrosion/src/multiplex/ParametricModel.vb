@@ -300,7 +300,7 @@ Namespace multiplex
                 Trace.WriteLine("Please set interval more than 0 for every varying parameter before starting simulation.", TraceEventType.Warning.ToString)
                 result = allParamsValid
             End If
-            Return result
+            Return result And allParamsValid
         End Function
 
         Protected Overridable Function checkIfHasVaryingParams() As Boolean

@@ -589,7 +589,7 @@ Namespace electrolyte
                 Dim temp6 As Double = 0.0
                 For j = 0 To nSpec - 1
                     Dim temp2 As Double = 0.0
-                    For k As Integer = 1 To nSpec - 1
+                    For k As Integer = 0 To nSpec - 1
                         temp2 += theta_SR(k) * tau_SR(k, j)
                     Next k
                     temp1 += moleFracsArray(j) * bondDistance(j)
@@ -773,10 +773,10 @@ Namespace electrolyte
                         End If
                     Next
 
-                    ' This is -1000 * a_w / (MW * sum of solute molalities), and the result is
-                    ' negative. If there are no solutes the sum is zero and the Double division
-                    ' gives Infinity or NaN, not an exception.
-                    Dim krationValSolv As Double = -1000 * solventActivity / phase.Solvent.MW / sumOfMolality
+                    ' The osmotic coefficient, -1000 * ln(a_w) / (MW * sum of solute molalities). If
+                    ' there are no solutes the sum is zero and the Double division gives Infinity or
+                    ' NaN, not an exception.
+                    Dim krationValSolv As Double = -1000 * Math.Log(solventActivity) / phase.Solvent.MW / sumOfMolality
                     ret.Add(spec.Key, krationValSolv)
                 Else
                     'Adjust mole fraction of all non-solvent species

@@ -252,7 +252,7 @@ Namespace composition
                 Dim eqConcsOverall As New Dictionary(Of String, Double) From {{ThermoNameList.CHEM_CO2, GasMolarFR_kmol_m3 * x_CO2},
                                                                               {ThermoNameList.CHEM_WATER, GasMolarFR_kmol_m3 * SOL_H2O}}
 
-                If molFracH2S > 0 Then eqConcsOverall.Add(ThermoNameList.CHEM_H2S, molFracH2S)
+                If molFracH2S > 0 Then eqConcsOverall.Add(ThermoNameList.CHEM_H2S, GasMolarFR_kmol_m3 * molFracH2S)
                 'set water stream params.
 
                 Dim WaterFR As Double = getParameter(NameList.WATER_PRODUCTION_RATE).getDoubleValue()

@@ -568,8 +568,8 @@ Namespace linetopography
 
         Public ReadOnly Property MaxDepth As Double
             Get
-                ' 0 is returned only before any trajectory exists.
-                If _modelTrajectory IsNot Nothing Then
+                ' 0 is returned before any trajectory exists and after an invalid survey (empty arrays).
+                If _modelTrajectory IsNot Nothing AndAlso _modelTrajectory(NameList.MEASURED_DEPTH).Length > 0 Then
                     Return _modelTrajectory(NameList.MEASURED_DEPTH).Max()
                 Else
                     Return 0
@@ -1620,8 +1620,8 @@ Namespace linetopography
                 ' table, and listeners are not notified.
                 System.Diagnostics.Trace.WriteLine("Could not update points table: " & ex.StackTrace, System.Diagnostics.TraceEventType.Error.ToString)
             Finally
-                ' Updates are resumed on every exit from the Try.
-                _pointsTable.resumeUpdates(False)
+                ' Updates are resumed on every exit from the Try; before any trajectory there is no table.
+                If _pointsTable IsNot Nothing Then _pointsTable.resumeUpdates(False)
             End Try
         End Sub
 

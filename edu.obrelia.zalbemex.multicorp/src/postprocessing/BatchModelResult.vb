@@ -427,6 +427,9 @@ Public Class BatchModelResult
             If Not PointResultLoaded Then
                 loadAllPointResult()
             End If
+        Else
+            ' Without point results there are no loops to report.
+            Return 0
         End If
         Dim maxNumLoops As Integer = 0
         For idx = 0 To getNumData() - 1

@@ -57,6 +57,9 @@ Namespace multiplex.simulationmode
                 Dim ccm As basemodel.ChemistryModel = CType(_ccase.getModel(MODEL_TYPE_CHEMISTRY_MODEL), basemodel.ChemistryModel)
                 Dim cfm As basemodel.FlowModel = CType(_ccase.getModel(MODEL_TYPE_FLOW_MODEL), basemodel.FlowModel)
                 Dim q As Double = ccm.getParameter(WATER_VOL_FLOW_RATE).getModelValue(METER_3_PER_SECOND, False)
+                ' With no water flowing (0, or NaN for no production), the next point keeps this
+                ' point's Fe2+ and alkalinity.
+                If Not q > 0 Then Exit Sub
                 Dim cFe2 As Double = ccm.getParameter(WATER_SPEC_FE2).getModelValue(MOL_PER_LITER, False)
                 ' m3/s times 1000 L/m3 times mol/L gives mol/s.
                 Dim fe2AddedFromUpstream As Double = q * 1000 * cFe2
@@ -84,7 +87,6 @@ Namespace multiplex.simulationmode
                 Dim fe2BulkBeforeLeavingNode As Double = fe2AddedFromUpstream + fe2MetalFromCorrosion - fe2Lost
                 ' Clamped so that the concentration is never negative.
                 If fe2BulkBeforeLeavingNode < 0 Then fe2BulkBeforeLeavingNode = 0.0
-                ' Requires q to be nonzero. With q = 0 the division gives infinity or NaN.
                 Dim fe2SpecKmolPerM3 As Double = fe2BulkBeforeLeavingNode / q / 1000.0
                 ' Scaled by 55.845 / 1000 * 1e6. For example, 0.0001 gives 5.5845.
                 Dim fe2SpecMolPerLiter As Double = fe2SpecKmolPerM3 * 55.845 / 1000 * 1000000

@@ -437,7 +437,7 @@ Public Class CorrosionCase
                         End If
                 End Select
 
-                getModel(MODEL_TYPE_CHEMISTRY_MODEL).getParameter(NameList.SHOW_LESS).registerListener(getModel(MODEL_TYPE_CHEMISTRY_MODEL))
+                getModel(MODEL_TYPE_CHEMISTRY_MODEL)?.getParameter(NameList.SHOW_LESS).registerListener(getModel(MODEL_TYPE_CHEMISTRY_MODEL))
 
                 If getModel(MODEL_TYPE_FLOW_MODEL) IsNot Nothing Then
                     getModel(MODEL_TYPE_FLOW_MODEL).listenToPrerequisiteModels()
@@ -948,7 +948,7 @@ Public Class CorrosionCase
                 getParameter(NameList.TEMPERATURE).registerListener(getModel(MODEL_TYPE_FLOW_MODEL))
                 getParameter(NameList.TOTAL_PRESSURE).registerListener(getModel(MODEL_TYPE_FLOW_MODEL))
 
-                getModel(MODEL_TYPE_CHEMISTRY_MODEL).getParameter(NameList.SHOW_LESS).registerListener(getModel(MODEL_TYPE_CHEMISTRY_MODEL))
+                getModel(MODEL_TYPE_CHEMISTRY_MODEL)?.getParameter(NameList.SHOW_LESS).registerListener(getModel(MODEL_TYPE_CHEMISTRY_MODEL))
 
                 getModel(MODEL_TYPE_FLOW_MODEL).getParameter(NameList.SUPERFICIAL_WATER_VELOCITY).registerListener(getModel(MODEL_TYPE_FLOW_MODEL))
                 getModel(MODEL_TYPE_FLOW_MODEL).getParameter(NameList.SECTION_DIAMETER).registerListener(getModel(MODEL_TYPE_FLOW_MODEL))

@@ -158,7 +158,7 @@ Namespace multicorp.factory
 
             ' Optimization differs from InhibitedPoint only in setting INHIBITION_SIMULATION_MODE
             ' to 1.
-            If simType = CorrosionModel.SimulationModelType.Optimization Then
+            If model IsNot Nothing AndAlso simType = CorrosionModel.SimulationModelType.Optimization Then
                 model.getParameter(NameList.INHIBITION_SIMULATION_MODE).setValue(1, True, True, False, False)
             End If
 
