@@ -298,7 +298,6 @@ Namespace multiplex
 
             If allParamsValid = False And showMessage = True Then
                 Trace.WriteLine("Please set interval more than 0 for every varying parameter before starting simulation.", TraceEventType.Warning.ToString)
-                result = allParamsValid
             End If
             Return result And allParamsValid
         End Function
