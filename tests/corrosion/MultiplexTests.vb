@@ -4,6 +4,7 @@ Imports edu.obrelia.zalbemex.modeling.globalresources
 Imports edu.obrelia.zalbemex.modeling.param
 Imports edu.obrelia.zalbemex.modeling.tracer
 Imports edu.obrelia.zalbemex.multicorp.basemodel
+Imports edu.obrelia.zalbemex.multicorp.corrcase
 Imports edu.obrelia.zalbemex.multicorp.corrosion.multiplex
 Imports edu.obrelia.zalbemex.multicorp.postprocessing
 
@@ -64,6 +65,10 @@ Namespace corrosion
             Dim rates As Double() = result.getCorrosionRates()
             Assert.Equal(4, rates.Distinct().Count())
             Assert.True(rates.All(Function(r) r > 0))
+            ' A file with a row that does not parse is no data
+            File.AppendAllText(outputFile(cc), "45,20,none" & Environment.NewLine)
+            result.doLoadData(outputFile(cc))
+            Assert.False(result.hasData())
         End Sub
 
         <Fact>
@@ -87,6 +92,31 @@ Namespace corrosion
             Dim rates As Double() = data.Select(Function(l) Double.Parse(l.Split(","c).Last(), Globalization.CultureInfo.InvariantCulture)).ToArray()
             Assert.True(rates(0) > 0)
             Assert.True(rates(1) > rates(0))
+        End Sub
+
+        <Fact>
+        Public Sub ABatchRowWithAnErrorIsNotRun()
+            ModelingSetup.odbcTable("McBatchErr", "records", {"T"}, {-10.0})
+            Dim cc As AbstractCase = multiplexCase(CorrosionModel.SimulationModelType.Batch_run)
+            Dim model As BatchModel = cc.getModel(NameList.MODEL_TYPE_CORROSION_MODEL)
+            connect(model, "ODBC-General", "Dsn=McBatchErr;query=SELECT T, 'none' AS P FROM records", "P")
+            ' An option given as no number, then a temperature held to its hard limit
+            For Each map As String() In {New String() {NameList.TEMPERATURE, "T", edu.obrelia.zalbemex.util.units.Unit.CELSIUS.getName()}, New String() {"pH Calculation", "P", ""}}
+                model.getVaryingParameters().Find(Function(vp) vp.ParamName = map(0)).setValue(New Object() {map(1), map(2), "", False}, True, True, False)
+            Next
+            run(model)
+            Assert.Equal(CorrosionModel.SIMULATION_STATE_RECORD.errorExists, model.getStatus(0))
+        End Sub
+
+        <Fact>
+        Public Sub ABatchCaseKeepsAColumnNameWithACommaWhenSavedAndOpened()
+            Dim cc As AbstractCase = multiplexCase(CorrosionModel.SimulationModelType.Batch_run)
+            Dim map As Object() = {"T, inlet", edu.obrelia.zalbemex.util.units.Unit.CELSIUS.getName(), "", "False"}
+            CType(cc.getModel(NameList.MODEL_TYPE_CORROSION_MODEL), BatchModel).getVaryingParameters().Find(Function(vp) vp.ParamName = NameList.TEMPERATURE).setValue(map, True, True, False)
+            Dim file As String = Path.Combine(ModelingSetup.Folder, Guid.NewGuid().ToString() & ".mcinput")
+            CType(cc, CorrosionCase).createContentForXMLFile(cc.generateInputXMLDoc()).Save(file)
+            Dim back As BatchModel = ModelingSetup.openCase(file).getModel(NameList.MODEL_TYPE_CORROSION_MODEL)
+            Assert.Equal(map, back.getVaryingParameters().Find(Function(vp) vp.ParamName = NameList.TEMPERATURE).getValue())
         End Sub
 
         <Fact>

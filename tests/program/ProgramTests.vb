@@ -68,7 +68,12 @@ Namespace program
 
         <Fact>
         Public Sub AnOlderCaseFileIsUpgradedWhenLoaded()
-            Dim cc = ModelingSetup.openExample("multicorp_5_1.mcinput")
+            ' With a table row other than a pipe section, whose name ends in no digit
+            Dim doc As XDocument = XDocument.Load(Path.Combine(ModelingSetup.root(), "examples", "multicorp_5_1.mcinput"))
+            doc.Descendants("Model").Last().Add(New XElement("ParamRow", New XAttribute("className", "edu.obrelia.zalbemex.multicorp.basemodel.ParamRow"), New XAttribute("name", "Survey"), New XAttribute("displayOrder", "1")))
+            Dim file As String = Path.Combine(ModelingSetup.Folder, Guid.NewGuid().ToString() & ".mcinput")
+            doc.Save(file)
+            Dim cc = ModelingSetup.openCase(file)
             ' 5.6.0 sets the corrosion type, 5.3.3 renames the flow and corrosion models and turns
             ' 200 ppm HCO3- into alkalinity.
             Assert.Equal(NameList.BLC_CORROSION, cc.getParameter(NameList.CORROSION_TYPE).getStringValue())

@@ -22,6 +22,10 @@ Public Class PitzerTests
         Dim meanGamma As Double = Math.Sqrt(byName(ThermoNameList.CHEM_SODIUM_ION) * byName(ThermoNameList.CHEM_CHLORIDE_ION))
         Assert.InRange(meanGamma, 0.652, 0.662)
         Assert.InRange(byName(ThermoNameList.CHEM_WATER), 0.9664, 0.9674)
+        ' The same ions at no molality: water, which has no excess volume
+        Dim water As New AqueousPhase(New Dictionary(Of String, Double) From {
+            {ThermoNameList.CHEM_SODIUM_ION, 0.0}, {ThermoNameList.CHEM_CHLORIDE_ION, 0.0}, {ThermoNameList.CHEM_WATER, waterMoles}}, ThermoNameList.CHEM_WATER)
+        Assert.Equal(0.0, New Pitzer().calcExcessVolume(298.15, 1.01325, water), 6)
     End Sub
 
     <Fact>

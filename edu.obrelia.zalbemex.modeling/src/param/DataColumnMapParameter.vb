@@ -153,6 +153,8 @@ Namespace param
             If mParamInputNode.Attribute("currentValue") IsNot Nothing Then
                 ' Parse the attributes of the parameter's parameter input
                 Dim values As String() = mParamInputNode.Attribute("currentValue").Value.Split(",")
+                ' A column name may hold commas: the last three fields are the unit, action and frozen flag.
+                If values.Length > 4 Then values = (New String() {String.Join(",", values.Take(values.Length - 3))}).Concat(values.Skip(values.Length - 3)).ToArray()
                 ' Set the value of the parameter
                 setValue(values)
             End If

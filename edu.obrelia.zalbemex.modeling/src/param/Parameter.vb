@@ -257,7 +257,7 @@ Namespace param
             End If
 
             'checking the soft limit when checkSoftLimit= true
-            Dim softLimitCheckMessage As String = getValidityAgainstSoftLimits(value, mParameterUnits(0), suppressLimitWarnings)
+            Dim softLimitCheckMessage As String = getValidityAgainstSoftLimits(value, If(mParameterUnits?(0), mParameterBaseUnit), suppressLimitWarnings)
             If checkSoftLimit = True Then
                 If softLimitCheckMessage.Length > 0 And Not suppressLimitWarnings Then
                     Trace.WriteLine(softLimitCheckMessage, TraceEventType.Warning.ToString)
@@ -313,6 +313,8 @@ Namespace param
                 Catch e As OutOfHardLimitsException
                     Trace.WriteLine(e.Message, TraceEventType.Error.ToString)
                     mParamValue = mOldValue
+                    If calculate Then mUser.autoCalculate()
+                    notifyListeners("")
                 End Try
 
                 ' This runs even after the catch has restored the old value.

@@ -161,8 +161,11 @@ Public Class BatchModel
                     addVaryingParameter(mp)
                 End If
                 ' The stored value is split on commas into the same field order as the arrays
-                ' passed to setValue elsewhere.
-                mp.setValue(pNode.Attribute("currentValue").Value.Split(","), True, True, False)
+                ' passed to setValue elsewhere. A column name may hold commas: the last three
+                ' fields are the unit, action and frozen flag.
+                Dim values As String() = pNode.Attribute("currentValue").Value.Split(",")
+                If values.Length > 4 Then values = (New String() {String.Join(",", values.Take(values.Length - 3))}).Concat(values.Skip(values.Length - 3)).ToArray()
+                mp.setValue(values, True, True, False)
             End If
         Next
     End Sub
@@ -915,7 +918,8 @@ Public Class BatchModel
                             End If
                         End If
 
-
+                        ' Messages of this row's earlier maps stay, so their errors still stop the run.
+                        Dim earlierMessages As Integer = messageList.Count
                         Try
                             If "Section Diameter,Section Inclination,Pipe Roughness,Pipe Thickness,Pipe Conductivity".Contains(map.ParamName) Then
                                 p = cloneCase.getModel(NameList.MODEL_TYPE_FLOW_MODEL).getParameter(map.ParamName.ToString)
@@ -934,7 +938,7 @@ Public Class BatchModel
                                 dValue = CType(p, Parameter).getHardUpperBound
                             End If
                             p.setValue(dValue, False)
-                            messageList.Clear()
+                            messageList.RemoveRange(earlierMessages, messageList.Count - earlierMessages)
                             Trace.WriteLine("Record " + mCurrentRecord.ToString + ": Value of parameter " + p.ParamName + " is adjusted to " + dValue.ToString + " to be within the hard limit.",
                                             TraceEventType.Warning.ToString)
                         End Try
@@ -946,10 +950,9 @@ Public Class BatchModel
                     Trace.WriteLine("Error in entering value for parameter " + p.ParamName, TraceEventType.Error.ToString)
                 End Try
             ElseIf TypeOf p Is OptionParameter Then
-                ' This parse sits outside the Try. A non-integer cell throws out of mapRow and is
-                ' swallowed by the caller without any trace.
-                Dim tempV As Integer = Integer.Parse(row.Item(map.ColumnName).ToString)
                 Try
+                    ' A non-integer cell is traced as an error of the row.
+                    Dim tempV As Integer = Integer.Parse(row.Item(map.ColumnName).ToString)
                     ' The cell counts the enabled options only, as a case file saves the selection.
                     p.setValue(CType(p, OptionParameter).getOptions()(tempV))
                 Catch ex As Exception

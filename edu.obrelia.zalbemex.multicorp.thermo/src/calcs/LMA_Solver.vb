@@ -131,7 +131,9 @@ Namespace calcs
                             Throw New ArgumentException($"Negative species flow rate: {spec_name}")
                         End If
                     Else
-                        ' An ion not yet in the phase is created with exactly the titrant amount.
+                        ' An ion not yet in the phase is created with exactly the titrant amount,
+                        ' which cannot be removed.
+                        If moles_to_add < 0 Then Throw New ArgumentException($"Negative species flow rate: {spec_name}")
                         spec = AqueousSpecies.getAqSpecByName(spec_name)
                         _aqPhase.addSpecies(spec)
                         _aqPhase.SpeciesFlowRates(spec) = moles_to_add

@@ -165,6 +165,8 @@ Public MustInherit Class Chemical
                 Throw New MaterialBalanceException("Functional Group elemental composition does not match species elemental composition.")
             End Try
             _funcGroups = value
+            ' The string that XML saves follows the groups, in the form getFuncGroup reads back.
+            _funcGroupStr = String.Join(";", value.Select(Function(grp) grp.Key.Symbol & ":" & grp.Value))
         End Set
     End Property
     Public Property FuncGroupStr As String

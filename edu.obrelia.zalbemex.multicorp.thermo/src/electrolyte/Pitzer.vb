@@ -168,7 +168,8 @@ Namespace electrolyte
             Next
 
             ionic *= 0.5
-
+            ' Raised to 1e-8 for a phase without ions, as the activity and osmotic routines do.
+            If ionic = 0 Then ionic = 0.00000001
             sqrt_I = Math.Sqrt(ionic)
 
             ReDim beta0_v(n_spec - 1, n_spec - 1)
@@ -275,8 +276,7 @@ Namespace electrolyte
             Next
 
             ' f(x) = 2[1 - (1 + x)e^-x] / x^2, for example f(2) = 0.5 * (1 - 3 * 0.135) ≈ 0.297.
-            ' At x = 0 it evaluates 0/0 and gives NaN, which happens when the ionic strength is
-            ' zero.
+            ' At x = 0 it would evaluate 0/0, which the floor on the ionic strength keeps away.
             Dim fx As InputMapper(Of Double, Double) = Function(x As Double) 2 * (1 - (1 + x) * Math.Exp(-x)) / (x ^ 2)
 
             Dim gx As InputMapper(Of Double, Double) = Function(x As Double) 4 * (6 - (6 + 6 * x + 3 * x ^ 2 + x ^ 3) _
@@ -323,7 +323,7 @@ Namespace electrolyte
                     ' Temperature is held at no less than 298.15 K. Pressure / 10 turns bar into
                     ' MPa.
                     Dim TAdj As Double = Math.Max(Temperature, 298.15)
-                    ' a(0) is not used. A zero ionic strength makes a(5) / ionic infinite.
+                    ' a(0) is not used. The ionic strength is at least 1e-8 here.
                     Return (a(1) + TAdj * (a(2) + a(3) * Pressure / 10 + a(4) * (Pressure / 10) ^ 2 + a(5) / ionic))
                 End Function
 

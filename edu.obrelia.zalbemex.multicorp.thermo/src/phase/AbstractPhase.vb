@@ -132,7 +132,7 @@ Namespace phase
             End Get
         End Property
         ''' <summary>
-        ''' Returns the molarity for each chemical/element [mol/m^3] (sum of all species molarities = <see cref="phase.AbstractPhase.Density">density</see>).
+        ''' Returns the molarity for each chemical/element [kmol/m^3, i.e. mol/L] (sum of all species molarities = <see cref="phase.AbstractPhase.Density">density</see> / MW).
         ''' </summary>
         ''' <returns></returns>
         ''' <remarks></remarks>

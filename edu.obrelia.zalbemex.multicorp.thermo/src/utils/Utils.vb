@@ -147,13 +147,13 @@ Public Module Utils
                     row_ind += 1
                 End Try
             End While
-            ' Only col_headers.Count values are copied from each row, so extra cells are dropped.
-            ' If there are no data rows, the first dimension has upper bound -1, which gives an
-            ' empty matrix.
+            ' Only col_headers.Count values are copied from each row, so extra cells are dropped
+            ' and missing ones are NaN. If there are no data rows, the first dimension has upper
+            ' bound -1, which gives an empty matrix.
             Dim data_arr(row_headers.Count() - 1, col_headers.Count() - 1) As Double
             For row_extract_ind As Integer = 0 To row_headers.Count() - 1
                 For col_extract_ind As Integer = 0 To col_headers.Count() - 1
-                    data_arr(row_extract_ind, col_extract_ind) = data(row_extract_ind)(col_extract_ind)
+                    data_arr(row_extract_ind, col_extract_ind) = If(col_extract_ind < data(row_extract_ind).Length, data(row_extract_ind)(col_extract_ind), Double.NaN)
                 Next
             Next
             Return New Tuple(Of Double(), Double(), Double(,))(col_headers.ToArray(), row_headers.ToArray(), data_arr)

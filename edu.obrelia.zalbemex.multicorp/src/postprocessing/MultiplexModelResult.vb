@@ -93,8 +93,8 @@ Public Class MultiplexModelResult : Inherits CorrosionResult
     End Function
 
     ''' <summary>
-    ''' Goes by the parsed parameter values, not mHasData, so a load that failed after its header
-    ''' was read still counts as having data.
+    ''' Goes by the parsed parameter values, not mHasData. A failed load clears them, so it does
+    ''' not count as having data.
     ''' </summary>
     Public Overrides Function hasData() As Boolean
         If valsTable.Count > 0 Then
@@ -109,8 +109,8 @@ Public Class MultiplexModelResult : Inherits CorrosionResult
         Dim cName As String = localCulture.Name
 
         ' Any exception aborts the load: a bad header, an unparsable number, a duplicate row key,
-        ' or the end of file after a marker. The exception is only traced, mHasData stays as
-        ' before, and the tables keep whatever was read so far.
+        ' or the end of file after a marker. The exception is traced, and the parameter values
+        ' read so far are cleared, so neither hasData nor the load state reports data.
         Try
             outputFileReader = New StreamReader(newPath)
             Dim strline As String = Nothing
@@ -210,6 +210,8 @@ Public Class MultiplexModelResult : Inherits CorrosionResult
             Trace.WriteLine("Finished loading output data.", TraceEventType.Information.ToString)
         Catch ex As Exception
             Trace.WriteLine("Failed to load data for current multiplex model.", TraceEventType.Error.ToString)
+            If valsTable IsNot Nothing Then valsTable.Clear()
+            mHasData = False
         Finally
             If outputFileReader IsNot Nothing Then outputFileReader.Close()
         End Try

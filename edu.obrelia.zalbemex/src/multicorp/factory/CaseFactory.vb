@@ -163,12 +163,12 @@ Public Class CaseFactory
         For Each node As XNode In nodeList
             If TypeOf node Is XComment Then
                 Dim comment As XComment = CType(node, XComment)
-                ' Any exception here, from parsing or from a conversion step, is swallowed. The
-                ' steps after the failing one are skipped, and newXML keeps whatever changes were
-                ' already made.
+                ' A comment that is no version is skipped. An exception from a conversion step
+                ' passes on to the caller, so a half-converted file is not read as valid.
+                Dim version As Version = Nothing
                 Try
 
-                    Dim version As Version = New Version(comment.Value.Replace("Multicorp Xml Input File", "").Trim())
+                    version = New Version(comment.Value.Replace("Multicorp Xml Input File", "").Trim())
                     Dim tempversion = New Version("5.1.204")
                     ' Steps run oldest first, and each one expects the layout left by the ones
                     ' before it. Version compares numerically per component. For example, a file
@@ -199,7 +199,7 @@ Public Class CaseFactory
                         convertfile_5_6_000(oldXML, newXML)
                     End If
 
-                Catch ex As Exception
+                Catch ex As Exception When version Is Nothing
                     'This is typically because the comment does not represent a version number for the input file
                 End Try
 
@@ -349,9 +349,8 @@ Public Class CaseFactory
 
         'section name should be changed to "Section #" instead of just "#"
         For Each table As XElement In newXML.Descendants(XName.Get("ParamRow", ""))
-            ' The last character of every ParamRow name is converted to an integer before the
-            ' class check. A row whose name does not end in a digit therefore throws and ends the
-            ' chain.
+            ' Only pipe sections are renamed; other rows may have any name.
+            If table.@className <> "edu.obrelia.zalbemex.multicorp.linetopography.PipeSection" Then Continue For
             Dim lastchar As String = table.@name(table.@name.Length - 1)
             Dim displayOrder As Integer = table.@displayOrder
 
