@@ -152,13 +152,21 @@ Namespace param
             If mParamInputNode Is Nothing Then Exit Sub
             If mParamInputNode.Attribute("currentValue") IsNot Nothing Then
                 ' Parse the attributes of the parameter's parameter input
-                Dim values As String() = mParamInputNode.Attribute("currentValue").Value.Split(",")
-                ' A column name may hold commas: the last three fields are the unit, action and frozen flag.
-                If values.Length > 4 Then values = (New String() {String.Join(",", values.Take(values.Length - 3))}).Concat(values.Skip(values.Length - 3)).ToArray()
+                Dim values As String() = splitStoredValue(mParamInputNode.Attribute("currentValue").Value)
                 ' Set the value of the parameter
                 setValue(values)
             End If
         End Sub
+
+        ''' <summary>
+        ''' The fields of a saved value. A column name may hold commas: the last three fields are
+        ''' the unit, action and frozen flag.
+        ''' </summary>
+        Public Shared Function splitStoredValue(ByVal text As String) As String()
+            Dim values As String() = text.Split(",")
+            If values.Length > 4 Then values = (New String() {String.Join(",", values.Take(values.Length - 3))}).Concat(values.Skip(values.Length - 3)).ToArray()
+            Return values
+        End Function
 
         Public Overrides Sub ValidateRange()
             ' We ignore this process for this parameter 

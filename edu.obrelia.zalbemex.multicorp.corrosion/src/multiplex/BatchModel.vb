@@ -160,12 +160,9 @@ Public Class BatchModel
                     mp = New DataColumnMapParameter(Me, getCorrosionCase.getParameter(pNode.Attribute("name").Value))
                     addVaryingParameter(mp)
                 End If
-                ' The stored value is split on commas into the same field order as the arrays
-                ' passed to setValue elsewhere. A column name may hold commas: the last three
-                ' fields are the unit, action and frozen flag.
-                Dim values As String() = pNode.Attribute("currentValue").Value.Split(",")
-                If values.Length > 4 Then values = (New String() {String.Join(",", values.Take(values.Length - 3))}).Concat(values.Skip(values.Length - 3)).ToArray()
-                mp.setValue(values, True, True, False)
+                ' The stored value is split into the same field order as the arrays passed to
+                ' setValue elsewhere.
+                mp.setValue(DataColumnMapParameter.splitStoredValue(pNode.Attribute("currentValue").Value), True, True, False)
             End If
         Next
     End Sub
